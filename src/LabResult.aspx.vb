@@ -797,7 +797,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' bmcslno. Whatever checks the scanned link must join the same two
                             ' values in the same order with the same key. If either side changes,
                             ' every printed code stops matching.
-                            appurl = appurl & "&Session=" & _genFun.GetHMACSHA256(DT2.Rows(0)("pdcode") & DT1.Rows(Cnt)("bmcslno"), "YOUR_HMAC_SESSION_KEY", True)
+                            appurl = appurl & "&Session=" & _genFun.GetHMACSHA256(DT2.Rows(0)("pdcode") & DT1.Rows(Cnt)("bmcslno"), ConfigurationManager.AppSettings("QRHmacKey"), True)
                             Dim qrGenerator_App As New QRCoder.QRCodeGenerator
                             ' ECC level L is the lowest QR error-correction level and needs the
                             ' fewest modules for a given URL length. GetGraphic(2) draws each

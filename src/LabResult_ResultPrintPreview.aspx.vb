@@ -340,7 +340,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
             Dim worker = New XMLWorker(pipeline, True)
 
-            Dim parser = New XMLParser(True, worker)
+            Dim parser = New iTextSharp.tool.xml.parser.XMLParser(True, worker)
             parser.Parse(New StringReader(stringWrite.ToString()))
             parser.Flush()
 

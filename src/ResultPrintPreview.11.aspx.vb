@@ -913,7 +913,7 @@ Partial Class LabResult_ResultPrintPreview
                                 ' Session carries an HMAC-SHA256 over Pdcode followed by BmcSlno,
                                 ' so changing either value in the link no longer matches the
                                 ' signature.
-                                QrvalueApi += "&Session=" + _genFun.GetHMACSHA256(DtFormatedresult.Rows(v).Item("pdcode") & DTProcedure.Rows(i).Item("bmcslno"), "YOUR_HMAC_KEY", True)
+                                QrvalueApi += "&Session=" + _genFun.GetHMACSHA256(DtFormatedresult.Rows(v).Item("pdcode") & DTProcedure.Rows(i).Item("bmcslno"), ConfigurationManager.AppSettings("QRHmacKey"), True)
                                 Dim qrGenerator As New QRCodeGenerator()
                                 ' Error correction level L gives the most capacity and the least
                                 ' damage tolerance. GetGraphic(2) draws each module as 2 x 2

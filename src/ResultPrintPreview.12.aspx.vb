@@ -46,7 +46,7 @@ Partial Public Class LabResult_ResultPrintPreview
     ''' bmccnt and mastpdcode are not read here.
     ''' </summary>
     Private Sub DrawDCResultCombined(ByVal bmcslno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String, ByRef _FileDataCombined As String)
-        Dim DCResult As New Text.StringBuilder
+        Dim DCResult As New System.Text.StringBuilder
         Try
             Dim dtgroup As DataTable
             dtgroup = New DataTable

@@ -66,7 +66,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' plain group name.
                     If PrintStat = "D" Then
                         Dim showdata As Integer = 0
-                        showdata = Configuration.ConfigurationManager.AppSettings("ShowDuplicate")
+                        showdata = System.Configuration.ConfigurationManager.AppSettings("ShowDuplicate")
                         If IsNothing(showdata) Then
                             showdata = 0
                         End If

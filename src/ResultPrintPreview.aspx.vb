@@ -533,7 +533,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         End If
                         If HospIp <> "" Then
                             QrCodeUrl = HospIp & "/Labresult/ResultPrintPreview.aspx?Page=APIQRview&Pdcode=" & DtGrp.Rows(0)("pdcode") & "&BmcSlno=" & DtDistinct.Rows(i)("bmcslno") & "&Mode=P&HoCode=" & Session("HoCode") & "&uscode=" & Request("usercode")
-                            QrCodeUrl = QrCodeUrl & "&Session=" & _genFun.GetHMACSHA256(DtGrp.Rows(0)("pdcode") & DtDistinct.Rows(i)("bmcslno"), "HMAC_KEY_PLACEHOLDER", True)
+                            QrCodeUrl = QrCodeUrl & "&Session=" & _genFun.GetHMACSHA256(DtGrp.Rows(0)("pdcode") & DtDistinct.Rows(i)("bmcslno"), ConfigurationManager.AppSettings("QRHmacKey"), True)
                             Dim objQrc As QRCoder.QRCodeGenerator = New QRCoder.QRCodeGenerator
                             Dim objQrcDat As QRCoder.QRCodeData = objQrc.CreateQrCode(QrCodeUrl, QRCoder.QRCodeGenerator.ECCLevel.L)
                             Dim qrCode = New QRCoder.Base64QRCode(objQrcDat)
