@@ -33,7 +33,7 @@ start() {
     stop
     dotnet build src/App.vbproj -v q -nologo
     database
-    mkdir -p "$RUN/tmp" src/Documents/Temp /tmp/labresult-mail
+    mkdir -p "$RUN/tmp" src/Documents/Temp
     cat > "$RUN/nginx.conf" <<CONF
 daemon off;
 pid $RUN/nginx.pid;

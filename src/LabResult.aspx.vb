@@ -166,7 +166,7 @@ Partial Class LabResult_ResultPrintPreview
 
             ' PDCODE is added only when DT1 lacked it, so the pdcode assignments below always find
             ' the column.
-            DTDetails.Columns.Add("PGN_ORDER")
+            DTDetails.Columns.Add("PGN_ORDER", GetType(Integer))
             DTDetails.Columns.Add("PDCODESUB")
             If Not IsBloodSugNrm Then
                 DTDetails.Columns.Add("PDCODE")
@@ -188,9 +188,8 @@ Partial Class LabResult_ResultPrintPreview
                 dr2("REPTYPE") = dr("REPTYPE")
                 If Pagebrk = "Y" Then
                     dr2("PGCODE") = dr("PGCODE")
-                    ' PGN_ORDER was added without a type, so it is a String column and the later
-                    ' sort is textual: an order of "10" comes before "9". A group with no order
-                    ' keeps DBNull. The lookup runs once per row.
+                    ' PGN_ORDER is an Integer column, so the later sort is numeric. A group with
+                    ' no order keeps DBNull. The lookup runs once per row.
                     Dim Pgnord As String = obj.GetPgnorder(dr("PGCODE").ToString)
                     If Not IsNothing(Pgnord) Then
                         dr2("PGN_ORDER") = Pgnord

@@ -613,7 +613,7 @@ Partial Class LabResult_ResultPrintPreview
                         Dim histoResult As DataTable
                         strMISResult = ""
 
-                        histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H')").CopyToDataTable()
+                        histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K')").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim steam As New FileInfo(FolderName & "HistopathologyPrint.html")
                         Dim Steamstreamreader As StreamReader = steam.OpenText()

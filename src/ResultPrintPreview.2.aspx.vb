@@ -27,7 +27,7 @@ Partial Class LabResult_ResultPrintPreview
         Dim testname As String
 
         Dim objsetBllS As LABParameterSettingDTO
-        objsetBllS = New LABParameterSettingDTO
+        objsetBllS = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
 
         Dim objresultBLL As New LabResultBLL
         Try

@@ -378,7 +378,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                     Case "H", "J", "K"
 
-                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('H')").CopyToDataTable()
+                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('H','J','K')").CopyToDataTable()
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "HistopathologyPrint.html")
                         FileReader = normalvaluefile.OpenText()
