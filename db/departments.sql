@@ -147,6 +147,7 @@ CREATE TABLE histo_result (
     hdc_comment text,
     hdc_commentdetl text,
     hpc_addendum text,
+    hpd_addendumdate timestamp,                         -- when the last addendum was entered
     hpc_fcheckdocode text,                              -- verifying doctor
     PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
 );
@@ -592,31 +593,31 @@ VALUES ('2005', '1', 'F01S1', 'RBC: Normocytic normochromic.<br />WBC: Normal in
 
 INSERT INTO histo_result (bmc_slno, bmc_cnt, pd_code, lab_no, hpd_collect, hpd_recvd, hpd_reporton, hdc_hosp, hpc_doctor,
     hdc_additional, hpc_specimen, hpc_sitetaken, hpc_history, hpc_clinical, hpc_macroscopic, hpc_microscopic, hpc_diagnosis,
-    hdc_comment, hdc_commentdetl, hpc_addendum, hpc_fcheckdocode)
+    hdc_comment, hdc_commentdetl, hpc_addendum, hpc_fcheckdocode, hpd_addendumdate)
 VALUES ('2007', '1', 'H01S1', 'HP-24-0107', '2024-06-07 09:00', '2024-06-07 11:00', '2024-06-09 16:00', 'City General Hospital',
         'Dr. John Carter', 'Blocks and slides are kept in the department.', 'One', 'Gastric antrum, endoscopic biopsy',
         'Epigastric pain for three months.', 'Chronic gastritis.',
         'Three grey-white tissue bits, the largest 0.3 cm. All embedded.',
         'Antral mucosa with moderate chronic inflammation and neutrophils in the glands. Helicobacter-like organisms are seen on the surface. No dysplasia.',
         'Chronic active gastritis, Helicobacter associated.', 'Comment', 'Eradication therapy and a follow-up endoscopy are suggested.',
-        'Giemsa stain confirms Helicobacter pylori (added on 10/06/2024).', 'D1'),
+        'Giemsa stain confirms Helicobacter pylori.', 'D1', '2024-06-10 12:15'),
        ('2008', '1', 'J01S1', 'HP-24-0108', '2024-06-08 09:00', '2024-06-08 11:00', '2024-06-10 16:00', 'City General Hospital',
         'Dr. John Carter', NULL, 'One', 'Gall bladder, cholecystectomy',
         'Recurrent right upper quadrant pain.', 'Chronic calculous cholecystitis.',
         'Gall bladder 7 x 3 cm with a wall of 0.4 cm. Two yellow stones of 1 cm.',
         'Gall bladder wall with chronic inflammation, fibrosis and Rokitansky-Aschoff sinuses.',
-        'Chronic calculous cholecystitis.', NULL, NULL, NULL, 'D1'),
+        'Chronic calculous cholecystitis.', NULL, NULL, NULL, 'D1', NULL),
        ('2009', '1', 'K01S1', 'FS-24-0009', '2024-06-09 09:00', '2024-06-09 09:10', '2024-06-09 09:40', NULL,
         'Dr. John Carter', 'Reported by telephone to the theatre at 09:40.', 'One', 'Breast lump, left, excision',
         'Palpable lump for two months.', 'Fibroadenoma.',
         'Well circumscribed grey-white nodule of 2 cm.', 'Frozen section: benign biphasic lesion.',
-        'Benign, consistent with fibroadenoma. Paraffin sections to follow.', NULL, NULL, NULL, 'D1'),
+        'Benign, consistent with fibroadenoma. Paraffin sections to follow.', NULL, NULL, NULL, 'D1', NULL),
        ('2100', '6', 'H01S1', 'HP-24-0120', '2024-06-20 10:00', '2024-06-20 11:00', '2024-06-22 16:00', 'City General Hospital',
         'Dr. John Carter', NULL, 'One', 'Skin, right forearm, punch biopsy',
         'Itchy plaque for six weeks.', 'Psoriasis.',
         'Skin core of 0.4 cm. Embedded whole.',
         'Regular acanthosis, parakeratosis with neutrophils and thin suprapapillary plates.',
-        'Psoriasiform dermatitis, consistent with psoriasis.', 'Comment', 'Correlate clinically.', NULL, 'D1');
+        'Psoriasiform dermatitis, consistent with psoriasis.', 'Comment', 'Correlate clinically.', NULL, 'D1', NULL);
 
 -- The RTF report of 2013 and the scanned ECG of 2014 (a PNG).
 INSERT INTO scan_result (bmc_slno, bmc_cnt, pd_code, src_htmldata, src_scandata, src_scanimage, src_impression, src_raddocode, src_nabl)

@@ -997,8 +997,9 @@ Partial Class LabResult_ResultPrintPreview
                         Continue For
                 End Select
 
-                ' Reached only by sections not skipped above, so skipped rows add no page.
-                aa.newPage(document)
+                ' Reached only by sections not skipped above, so skipped rows add no page. The first
+                ' section opens the document, so every section begins on a page of its own.
+                If document.IsOpen() Then aa.newPage(document) Else document.Open()
                 reportcount = 1
 
                 ' Templates point to images as "../Img/". These are rewritten to physical paths
@@ -1015,9 +1016,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' is cleared after each section and reloaded here.
                 Dim styles As ICssFile = iTextSharp.tool.xml.XMLWorkerHelper.GetCSS(New System.IO.FileStream(Server.MapPath("~") + "/LabResult/css/CommonStyles.css", FileMode.Open))
                 cssResolver.AddCss(styles)
-                ' Page size and metadata must be set before the first Open, which happens in the
-                ' first printed section.
-                document.Open()
                 Dim fontProvider As New XMLWorkerFontProvider()
                 Dim cssAppliers As New CssAppliersImpl(fontProvider)
                 Dim htmlContext As New HtmlPipelineContext(cssAppliers)

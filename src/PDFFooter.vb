@@ -251,7 +251,7 @@ Public Class PDFFooter
                     ' The Session value is the HMAC-SHA256 of the pdcode list and the bmcslno list
                     ' joined with no separator, for example "A,B" & "10,11" gives "A,B10,11".
                     ' Anything that recomputes it has to join them the same way.
-                    QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, "YOUR_QR_SESSION_KEY", True)
+                    QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, ConfigurationManager.AppSettings("QRHmacKey"), True)
 
                     Dim qrGenerator As New QRCodeGenerator()
                     Dim QRCodeAPI As QRCodeData = qrGenerator.CreateQrCode(QrCodeText, QRCodeGenerator.ECCLevel.L)
@@ -380,7 +380,7 @@ Public Class PDFFooter
                     End If
                     Dim genfunc As New GenFunction
                     QrCodeText = (HospitalIP & "/Labresult/ResultPrintPreview.aspx?Page=APIQRview&Pdcode=" & Pdsubcode & "&BmcSlno=" & bmslnoAPI & "&Mode=P&HoCode=" & HttpContext.Current.Session("HoCode") & "&uscode=" & HttpContext.Current.Session("usercode") & "&NABL=" & HttpContext.Current.Request("NABL"))
-                    QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, "YOUR_QR_SESSION_KEY", True)
+                    QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, ConfigurationManager.AppSettings("QRHmacKey"), True)
 
                     Dim qrGenerator As New QRCodeGenerator()
                     Dim QRCodeAPI As QRCodeData = qrGenerator.CreateQrCode(QrCodeText, QRCodeGenerator.ECCLevel.L)
@@ -519,7 +519,7 @@ Public Class PDFFooter
             End If
             Dim genfunc As New GenFunction
             QrCodeText = (HospitalIP & "/Labresult/ResultPrintPreview.aspx?Page=APIQRview&Pdcode=" & Pdsubcode & "&BmcSlno=" & bmslnoAPI & "&Mode=P&HoCode=" & HttpContext.Current.Session("HoCode") & "&uscode=" & HttpContext.Current.Session("usercode") & "&NABL=" & HttpContext.Current.Request("NABL"))
-            QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, "YOUR_QR_SESSION_KEY", True)
+            QrCodeText = QrCodeText & "&Session=" & genfunc.GetHMACSHA256(Pdsubcode & bmslnoAPI, ConfigurationManager.AppSettings("QRHmacKey"), True)
 
             Dim qrGenerator As New QRCodeGenerator()
             Dim QRCodeAPI As QRCodeData = qrGenerator.CreateQrCode(QrCodeText, QRCodeGenerator.ECCLevel.L)
@@ -654,7 +654,7 @@ Public Class PDFFooter
     ''' Fills [HospitalName] and [Address] from the first hospital row. An empty table makes Rows(0)
     ''' throw. The result is always True.
     ''' </summary>
-    Private Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
+    Public Shared Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
 
         Dim objOpBill As New OpConsultDto
         Dim objOpBLL As New OpConsultBLL

@@ -79,8 +79,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     End If
                     cssResolver.AddCss(cssFile)
 
-                    Pageevent.newPage(MyDocument)
-                    MyDocument.Open()
+                    If MyDocument.IsOpen() Then Pageevent.newPage(MyDocument) Else MyDocument.Open()
 
                     Dim htmlContext As New HtmlPipelineContext(Nothing)
                     htmlContext.SetTagFactory(Tags.GetHtmlTagProcessorFactory())

@@ -1242,8 +1242,8 @@ Partial Class LabResult_ResultPrintPreview
                         Continue For
                 End Select
                 ' Each group starts on a new page through the footer event before its HTML is
-                ' parsed.
-                FooterEvent.newPage(varmyDocument, True)
+                ' parsed; the first group opens the document.
+                If varmyDocument.IsOpen() Then FooterEvent.newPage(varmyDocument, True) Else varmyDocument.Open()
                 BmNloop = 1
                 ' Relative image paths become physical paths under LabResult/Img, e.g.
                 ' "../Img/x.png" becomes "<app root>/LabResult/Img/x.png", so the image tag
@@ -1262,9 +1262,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' pass.
                 Dim cssFile As ICssFile = XMLWorkerHelper.GetCSS(New FileStream(Server.MapPath("~") & "/LabResult/css/CommonStyles.css", FileMode.Open))
                 cssResolver1.AddCss(cssFile)
-                ' The document is opened inside the loop, after the page size and the footer event
-                ' are set; both have to be in place before the first page exists.
-                varmyDocument.Open()
                 Dim fontProvider As XMLWorkerFontProvider = New XMLWorkerFontProvider()
                 Dim cssAppliers As CssAppliersImpl = New CssAppliersImpl(fontProvider)
                 Dim htmlContext As HtmlPipelineContext = New HtmlPipelineContext(cssAppliers)

@@ -695,7 +695,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 End Select
 
 
-                FtrPDFEvnt.newPage(doc)
+                If doc.IsOpen() Then FtrPDFEvnt.newPage(doc) Else doc.Open()
                 FirstTestDone = 1
 
                 LabelPDF.Text = LabelPDF.Text.Replace("../Img/", HttpContext.Current.Server.MapPath("~") & "/LabResult/Img/")
@@ -711,7 +711,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim css As ICssFile = XMLWorkerHelper.GetCSS(New FileStream(Server.MapPath("~") & "/LabResult/css/CommonStyles.css", FileMode.Open))
 
                 cssResolver.AddCss(css)
-                doc.Open()
 
                 Dim htmlPipelineContext As iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext = New iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext(Nothing)
                 htmlPipelineContext.SetTagFactory(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory())

@@ -182,7 +182,7 @@ sCheckedUserMachineResult = "Y" Then
 
                     DrawSamplewithsubprocedures(DtData, _FileData, dtlabresult.Rows(i)("PG_CODE"))
                     div.Text = _FileData
-                    Watermark.newPage(pdfDoc)
+                    If pdfDoc.IsOpen() Then Watermark.newPage(pdfDoc) Else pdfDoc.Open()
                     ' Relative image paths become physical paths under the site root so images
                     ' load from disk while the PDF is built.
                     div.Text = div.Text.Replace("../Img/", System.Web.HttpContext.Current.Server.MapPath("~") & "/LabResult/Img/")
@@ -202,7 +202,6 @@ sCheckedUserMachineResult = "Y" Then
                     End If
 
                     cssResolver.AddCss(css)
-                    pdfDoc.Open()
                     Dim htmlContext As New HtmlPipelineContext(Nothing)
                     htmlContext.SetTagFactory(Tags.GetHtmlTagProcessorFactory())
                     Dim tagProcessors As DefaultTagProcessorFactory = CType(Tags.GetHtmlTagProcessorFactory(), DefaultTagProcessorFactory)

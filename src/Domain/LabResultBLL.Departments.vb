@@ -174,7 +174,7 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT tr.tsc_addendumentered, tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS testgroupname, " &
                             "tr.smc_slno, s.pdc_desc, h.hpd_collect, h.hpd_recvd, h.hpd_reporton, h.lab_no, h.hdc_hosp, h.hpc_doctor, h.hdc_additional, " &
                             "h.hpc_specimen, h.hpc_sitetaken, h.hpc_history, h.hpc_clinical, h.hpc_macroscopic, h.hpc_microscopic, h.hpc_diagnosis, " &
-                            "h.hdc_comment, h.hdc_commentdetl, h.hpc_addendum, h.hpc_fcheckdocode, doc.doc_name AS fcheckdoctor, doc.docqul AS doc_qual, " &
+                            "h.hdc_comment, h.hdc_commentdetl, h.hpc_addendum, h.hpd_addendumdate, h.hpc_fcheckdocode, doc.doc_name AS fcheckdoctor, doc.docqul AS doc_qual, " &
                             "doc.spc_desc AS dtc_desc, NULL::text AS aliasname " &
                             "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
                             "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
