@@ -8,7 +8,7 @@ cd "$(dirname "$0")"
 ROOT=$PWD
 PORT=${PORT:-8080}
 FCGI_PORT=${FCGI_PORT:-9123}
-RUN=$ROOT/.run
+RUN=$ROOT/.run/$PORT
 export MONO_IOMAP=all
 
 stop() {
@@ -18,13 +18,13 @@ stop() {
 }
 
 database() {
-    pg_ctlcluster 15 main start 2>/dev/null || true
+    pg_ctlcluster 15 main start > /dev/null 2>&1 || true
     su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='lab'\"" | grep -q 1 ||
         su postgres -c "psql -qc \"CREATE ROLE lab LOGIN PASSWORD 'lab'\""
     su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='labresult'\"" | grep -q 1 ||
         su postgres -c "psql -qc 'CREATE DATABASE labresult OWNER lab'"
     PGPASSWORD=lab psql -q -h 127.0.0.1 -U lab -d labresult -v ON_ERROR_STOP=1 \
-        -f db/schema.sql -f db/sample.sql -f db/departments.sql
+        -f db/schema.sql -f db/sample.sql
     PGPASSWORD=lab psql -q -h 127.0.0.1 -U lab -d labresult \
         -c "UPDATE hospital SET multistaticip = 'http://127.0.0.1:$PORT'" > /dev/null
 }

@@ -194,3 +194,368 @@ CREATE TABLE interpretation (
     interepretation text,
     PRIMARY KEY (bmc_slno, bmc_cnt, tsc_pdcodesub, itc_group)
 );
+
+-- Department results (every REPTYPE other than N/X/I). They are keyed by (bmc_slno, bmc_cnt, pd_code) with
+-- pd_code = the sub-test (test_result.tsc_pdcodesub); the microbiology tables hang off micro_result.mrc_slno. Status,
+-- sample and technician come from test_result.
+
+DROP TABLE IF EXISTS histo_setting, antibiotic, organism, result_approval, micro_result, micro_patient_antibiotic,
+    micro_organism, micro_sensitivity, histo_result, scan_result, blood_group_result, dc_result, gtt_result, stool_result,
+    urine_micro_result, freeform_result, cytology_result, semen_result CASCADE;
+
+-- Headings of the histopathology report, read by position: 1 specimens, 2 site, 3 history, 4 impression,
+-- 5 gross, 6 microscopy, 7 diagnosis, 8 comment. hpc_status 'Y' prints the section.
+CREATE TABLE histo_setting (
+    hpc_order int PRIMARY KEY,
+    hpc_dispname text NOT NULL,
+    hpc_status text NOT NULL DEFAULT 'Y'
+);
+
+-- anc_hidden 'Y': printed only for users with ALLOW_TO_VIEW_HIDDEN_ANTIBIOTICS. aoc_*: zone ranges (mm).
+CREATE TABLE antibiotic (
+    an_code text PRIMARY KEY,
+    anc_desc text NOT NULL,
+    anc_minimum text,                                   -- minimum zone
+    anc_hidden text NOT NULL DEFAULT 'N',
+    aoc_sensrange text,
+    aoc_moderange text,
+    aoc_resirange text
+);
+
+-- 'NGRO' = no growth.
+CREATE TABLE organism (
+    or_code text PRIMARY KEY,
+    orc_desc text NOT NULL
+);
+
+-- Approving doctor and first checker of a result line (microbiology, formatted form).
+CREATE TABLE result_approval (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    do_code text,
+    fchk_docode text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Serology (C), culture (L), microbiology (M) and microscopy (P) results.
+CREATE TABLE micro_result (
+    mrc_slno text PRIMARY KEY,
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    mic_desc text,                                      -- investigation
+    clinical_detl text,
+    mrc_diagnosis text,
+    mrc_site text,
+    mrc_preliminary text,
+    mrc_report text,
+    mrc_opinion text,
+    mrd_colldate timestamp,
+    mrd_reporttime timestamp,
+    mrc_smear text,
+    mrc_labno text,
+    mrc_fluidtype text,
+    mrc_remarks text,
+    mrc_culturereport text,
+    centralline text NOT NULL DEFAULT 'N',
+    nosocomial text NOT NULL DEFAULT 'N',
+    mrc_checkdocode text,                               -- verifying doctor
+    mrd_receipt timestamp,
+    stype text,
+    mrn_samplevol text,                                 -- ml
+    anotomicalsite text,
+    statusstr text,
+    mrd_resulttime text,                                -- date and time of positivity
+    microscopy text,
+    puscells text,
+    epithelialcells text,
+    gramstain text,
+    ziehlneelsen text,
+    grading text,
+    fluorescentstain text,
+    specialstain text,
+    UNIQUE (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Antibiotics the patient is on.
+CREATE TABLE micro_patient_antibiotic (
+    mrc_slno text NOT NULL,
+    mpa_order int NOT NULL,
+    an_code text NOT NULL,
+    doze text,
+    duration text,
+    PRIMARY KEY (mrc_slno, mpa_order)
+);
+
+-- Organisms isolated (slot 1..4) with growth and resistance details. growth may mark a superscript as 10^^5/^.
+CREATE TABLE micro_organism (
+    mrc_slno text NOT NULL,
+    mro_slot int NOT NULL,
+    or_code text NOT NULL,
+    growth text,
+    growth_remarks text,
+    betalactamase text,
+    esbl text,
+    probablecontaminant text,
+    vre text,
+    carbapenemase text,
+    ampc text,
+    methicillinresistance text,
+    metallobetalactamase text,
+    inducibleclindamycinresistance text,
+    PRIMARY KEY (mrc_slno, mro_slot)
+);
+
+-- Sensitivity of an organism slot to an antibiotic: S, MS, R or DD, MIC (ug/ml), zone (mm).
+CREATE TABLE micro_sensitivity (
+    mrc_slno text NOT NULL,
+    mro_slot int NOT NULL,
+    an_code text NOT NULL,
+    mrc_sen text NOT NULL,
+    mrc_mic text,
+    mrn_zone text,
+    PRIMARY KEY (mrc_slno, mro_slot, an_code)
+);
+
+-- Histopathology (H, J, K).
+CREATE TABLE histo_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    lab_no text,
+    hpd_collect timestamp,
+    hpd_recvd timestamp,
+    hpd_reporton timestamp,
+    hdc_hosp text,                                      -- referring hospital
+    hpc_doctor text,                                    -- referring doctor
+    hdc_additional text,
+    hpc_specimen text,
+    hpc_sitetaken text,
+    hpc_history text,
+    hpc_clinical text,
+    hpc_macroscopic text,
+    hpc_microscopic text,
+    hpc_diagnosis text,
+    hdc_comment text,
+    hdc_commentdetl text,
+    hpc_addendum text,
+    hpd_addendumdate timestamp,                         -- when the last addendum was entered
+    hpc_fcheckdocode text,                              -- verifying doctor
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Formatted form (R): the report as RTF (src_htmldata 'N') or HTML ('Y'), or a scanned page (PNG) instead.
+CREATE TABLE scan_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    src_htmldata text NOT NULL DEFAULT 'N',
+    src_scandata text,
+    src_scanimage bytea,
+    src_impression text,
+    src_raddocode text,                                 -- reporting doctor, NULL = approver of result_approval
+    src_nabl text NOT NULL DEFAULT 'N',
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Blood group (A, B) and Rh type (Y). bgc_rhtype 'P' positive, else negative.
+CREATE TABLE blood_group_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    bgc_grpname text,
+    bgc_rhtype text NOT NULL,
+    bgc_remarks text,
+    bgc_remarks_type text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Differential count (D), per cent.
+CREATE TABLE dc_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    dcc_neutro text,
+    dcc_lymph text,
+    dcc_eosin text,
+    dcc_baso text,
+    dcc_mono text,
+    dcc_blast text,
+    dcc_pmyelo text,
+    dcc_myelo text,
+    dcc_mmyelo text,
+    dcc_stab text,
+    dcc_others text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Glucose tolerance (G): one row per reading.
+CREATE TABLE gtt_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    gtn_order int NOT NULL,
+    gtc_desc text NOT NULL,
+    gtc_fast text,                                      -- blood glucose
+    gtc_unit text,
+    gtc_normal text,
+    gtc_urine text,                                     -- urine sugar
+    gtc_urunit text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code, gtn_order)
+);
+
+-- Stool (S).
+CREATE TABLE stool_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    src_pus text,
+    src_rbc text,
+    src_ova text,
+    src_cyst text,
+    src_trupo text,                                     -- trophozoites
+    src_others text,
+    src_occult text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Urine microscopy (U).
+CREATE TABLE urine_micro_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    urc_pus text,
+    urc_rbc text,
+    urc_epith text,
+    urc_crystal text,
+    urc_cast text,
+    urc_parasite text,
+    remarks text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Free form (F): HTML with <br /> line breaks.
+CREATE TABLE freeform_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    rpc_details1 text,
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Cytology, Pap smear (T): texts and 'Y'/'N' findings.
+CREATE TABLE cytology_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    cyc_clinical text,
+    cyc_specimen text,
+    cyc_recommend text,
+    cyc_spc_adequacy_sat text NOT NULL DEFAULT 'N',
+    cyc_spc_adequacy_unsat text NOT NULL DEFAULT 'N',
+    cyc_spc_adequacy_csmear text NOT NULL DEFAULT 'N',
+    cyc_spc_adequacy_lbsmear text NOT NULL DEFAULT 'N',
+    cyc_asc text NOT NULL DEFAULT 'N',
+    cyc_lsil text NOT NULL DEFAULT 'N',
+    cyc_hsil text NOT NULL DEFAULT 'N',
+    cyc_carcinoma text NOT NULL DEFAULT 'N',
+    cyc_asc_us text NOT NULL DEFAULT 'N',
+    cyc_asc_h text NOT NULL DEFAULT 'N',
+    cyc_lsil_cini text NOT NULL DEFAULT 'N',
+    cyc_hsil_encompass text NOT NULL DEFAULT 'N',
+    cyc_hsil_invasion text NOT NULL DEFAULT 'N',
+    cyc_nos text NOT NULL DEFAULT 'N',
+    cyc_neoplast text NOT NULL DEFAULT 'N',
+    cyc_ais text NOT NULL DEFAULT 'N',
+    cyc_adeno_carci text NOT NULL DEFAULT 'N',
+    cyc_neoplasm text NOT NULL DEFAULT 'N',
+    cyc_nos_endocervical text NOT NULL DEFAULT 'N',
+    cyc_nos_endometrial text NOT NULL DEFAULT 'N',
+    cyc_nos_glandular text NOT NULL DEFAULT 'N',
+    cyc_neoplast_cervical text NOT NULL DEFAULT 'N',
+    cyc_neoplast_glandular text NOT NULL DEFAULT 'N',
+    cyc_adeno_carci_cervical text NOT NULL DEFAULT 'N',
+    cyc_adeno_carci_metrial text NOT NULL DEFAULT 'N',
+    cyc_adeno_carci_other text NOT NULL DEFAULT 'N',
+    cyc_org_trichomonas text NOT NULL DEFAULT 'N',
+    cyc_org_candida text NOT NULL DEFAULT 'N',
+    cyc_org_actinomyces text NOT NULL DEFAULT 'N',
+    cyc_org_flora text NOT NULL DEFAULT 'N',
+    cyc_org_herpes text NOT NULL DEFAULT 'N',
+    cyc_inflamation text NOT NULL DEFAULT 'N',
+    cyc_radiation text NOT NULL DEFAULT 'N',
+    cyc_iucd text NOT NULL DEFAULT 'N',
+    cyc_atrophy text NOT NULL DEFAULT 'N',
+    cyc_hysterectomy text NOT NULL DEFAULT 'N',
+    cyc_cat_diagnosis text NOT NULL DEFAULT 'N',        -- negative for intraepithelial lesion or malignancy
+    cyc_cat_diagnosis_eca text NOT NULL DEFAULT 'N',    -- epithelial cell abnormality
+    cyc_cat_diagnosis_other text NOT NULL DEFAULT 'N',
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);
+
+-- Semen analysis (E). The texts are never NULL; motility values are per cent numbers.
+CREATE TABLE semen_result (
+    bmc_slno text NOT NULL,
+    bmc_cnt text NOT NULL,
+    pd_code text NOT NULL,
+    clinic_detls text NOT NULL DEFAULT '',
+    prov_diag text NOT NULL DEFAULT '',
+    smn_collctdt timestamp,
+    smn_examndt timestamp,
+    colour text NOT NULL DEFAULT '',
+    odour text NOT NULL DEFAULT '',
+    liquification text NOT NULL DEFAULT '',
+    volume text NOT NULL DEFAULT '',
+    viscosity text NOT NULL DEFAULT '',
+    reaction text NOT NULL DEFAULT '',
+    act_motle_first text NOT NULL DEFAULT '0',
+    act_motle_second text NOT NULL DEFAULT '0',
+    mod_motle_first text NOT NULL DEFAULT '0',
+    mod_motle_second text NOT NULL DEFAULT '0',
+    slug_motle_first text NOT NULL DEFAULT '0',
+    slug_motle_second text NOT NULL DEFAULT '0',
+    non_motle_first text NOT NULL DEFAULT '0',
+    non_motle_second text NOT NULL DEFAULT '0',
+    normal_forms text NOT NULL DEFAULT '',
+    normfrom_range text NOT NULL DEFAULT '',
+    sac_oval text NOT NULL DEFAULT '',
+    sac_ovalrange text NOT NULL DEFAULT '',
+    sac_round text NOT NULL DEFAULT '',
+    sac_roundrange text NOT NULL DEFAULT '',
+    abnormal_forms text NOT NULL DEFAULT '',
+    abnormfrom_range text NOT NULL DEFAULT '',
+    sac_double text NOT NULL DEFAULT '',
+    giant_head text NOT NULL DEFAULT '',
+    sac_tapering text NOT NULL DEFAULT '',
+    double_head text NOT NULL DEFAULT '',
+    sac_rudimentary text NOT NULL DEFAULT '',
+    micro_head text NOT NULL DEFAULT '',
+    long_neck text NOT NULL DEFAULT '',
+    long_bifid_tail text NOT NULL DEFAULT '',
+    pus_cells text NOT NULL DEFAULT '',
+    puc_cells_unit text NOT NULL DEFAULT '',
+    puc_cells_normal text NOT NULL DEFAULT '',
+    rbcs text NOT NULL DEFAULT '',
+    rbcs_unit text NOT NULL DEFAULT '',
+    rbcs_normal text NOT NULL DEFAULT '',
+    parasites text NOT NULL DEFAULT '',
+    parasites_unit text NOT NULL DEFAULT '',
+    parasites_normal text NOT NULL DEFAULT '',
+    epith_cells text NOT NULL DEFAULT '',
+    epith_cells_unit text NOT NULL DEFAULT '',
+    epith_cells_normal text NOT NULL DEFAULT '',
+    immature_cells text NOT NULL DEFAULT '',
+    approx_sperm text NOT NULL DEFAULT '',
+    aprx_sperm_unit text NOT NULL DEFAULT '',
+    aprx_sperm_normal text NOT NULL DEFAULT '',
+    abs_sperm_count text NOT NULL DEFAULT '',
+    abs_sperm_unit text NOT NULL DEFAULT '',
+    abs_sperm_normal text NOT NULL DEFAULT '',
+    fruct_estimation text NOT NULL DEFAULT '',         -- printed only when not blank
+    fruct_estimation_normal text NOT NULL DEFAULT '',
+    sac_spermaug text NOT NULL DEFAULT '',             -- printed only when not blank
+    sac_spermaugnormal text NOT NULL DEFAULT '',
+    smn_comments text NOT NULL DEFAULT '',
+    PRIMARY KEY (bmc_slno, bmc_cnt, pd_code)
+);

@@ -1,7 +1,7 @@
 Namespace Cylaza.Mediware.CAS.Domain
 
     ''' <summary>
-    ''' Result queries of the departments other than normal values (db/departments.sql). Each takes the bill, count and
+    ''' Result queries of the departments other than normal values (their tables are in db/schema.sql). Each takes the bill, count and
     ''' sub-test lists quoted ('1','2') or bare (1,2); the bill may be a list too. The mode arguments do not change the
     ''' rows: the result line queries all return SMC_SLNO, so the combined ("C") callers can split by sample.
     ''' </summary>
