@@ -497,9 +497,10 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification.ToString())
                 _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig.ToString())
-                ' This copy into _FileDataCombined is made only when rows exist. In the no-result
-                ' branch, the [Result] slot of the combined template is left as it is.
-                _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
+                ' This copy into _FileDataCombined, with its result tables, is made only when rows
+                ' exist. In the no-result branch, the [Result] slot of the combined template is left
+                ' as it is.
+                _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.Replace("[LabresultData]", stritem.ToString()))
 
             Else
                 ' With no rows, only [TestGroup] is blanked and [LabresultData] gets the "No
