@@ -55,14 +55,17 @@ http {
             fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
             fastcgi_pass 127.0.0.1:$FCGI_PORT;
         }
+        location /Labresult/ {
+            rewrite ^/Labresult/(.*)$ /LabResult/\$1 last;
+        }
     }
 }
 CONF
-    (cd src && setsid fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI_PORT \
+    (cd src && exec setsid fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI_PORT \
         > "$RUN/fcgi.log" 2>&1 & echo $! > "$RUN/fcgi.pid")
     setsid nginx -c "$RUN/nginx.conf" > "$RUN/nginx.log" 2>&1 &
     for i in $(seq 1 60); do
-        curl -s -o /dev/null "http://127.0.0.1:$PORT/LabResult/ResultPrintPreview.aspx?Page=Index&FromDate=2026-01-01&ToDate=2026-01-01&HoCode=H1&usercode=U1" && break
+        curl -sf -o /dev/null "http://127.0.0.1:$PORT/LabResult/ResultPrintPreview.aspx?Page=Index&FromDate=2026-01-01&ToDate=2026-01-01&HoCode=H1&usercode=U1" && break
         sleep 1
     done
     echo "http://127.0.0.1:$PORT/LabResult/ResultPrintPreview.aspx?BmcSlno=1001&HoCode=H1&usercode=U1"

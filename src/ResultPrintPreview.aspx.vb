@@ -164,7 +164,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                     LBLerror.Visible = True
                                     Response.Clear()
                                     Response.Write("PS")
-                                    Response.End()
                                     Exit Sub
                                 End If
                             End If

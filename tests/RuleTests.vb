@@ -1,0 +1,48 @@
+''' <summary>The rules the jobs rest on.</summary>
+Public Class RuleTests
+
+    <Theory>
+    <InlineData("BmcSlno=1002", "BmcSlno=1001", "PROVISIONAL RESULT")>
+    <InlineData("BmcSlno=1003", "BmcSlno=1001", "UNVERIFIED RESULT")>
+    <InlineData("BmcSlno=1004&PrintStat=D", "BmcSlno=1004", "DUPLICATE")>
+    Public Sub ReportHeadsItsResultsByTheirState(query As String, plainQuery As String, heading As String)
+        Assert.Contains("LABORATORY REPORT " & heading, PdfText(query))
+        Assert.DoesNotContain(heading, PdfText(plainQuery))
+    End Sub
+
+    <Fact>
+    Public Sub PanicResultNotViewedByADoctorIsHeldBack()
+        Dim report = AsText(Fetch("BmcSlno=1005"))
+        Assert.Contains("<span id=""LBLerror"">", report)
+        Assert.DoesNotContain("LBLerror", AsText(Fetch("BmcSlno=1001")))
+        Dim combined = Fetch("Page=Combined&BmcSlno=1005,2101")
+        Assert.Contains("<span id=""LBLerror"">", AsText(combined))
+        Dim combinedText = String.Join(" ", PageTexts(combined))
+        Assert.Contains("Repeat grouping agrees with B2100.", combinedText)
+        Assert.DoesNotContain("Blood Sugar (Fasting)", combinedText)
+        Assert.Equal("PS", AsText(Fetch("Page=Mail&BmcSlno=1005&ptno=PT0002")))
+    End Sub
+
+    <Fact>
+    Public Sub LandscapeModeTurnsThePages()
+        Using portrait = OpenPdf(Fetch("BmcSlno=2015")), landscape = OpenPdf(Fetch("BmcSlno=2015&Mode=L"))
+            Assert.Equal(0, portrait.GetPage(1).Rotation.Value)
+            Assert.All(landscape.GetPages(), Sub(page) Assert.Equal(90, page.Rotation.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageBreaksByPageGroupFollowTheGroupsOrder()
+        Dim pages = PdfPages("HoCode=H2&usercode=U1&BmcSlno=1001")
+        Dim groups = {"BIOCHEMISTRY", "HAEMATOLOGY", "IMMUNOLOGY"}
+        Assert.Equal(groups, pages.Select(Function(page) groups.Where(Function(group) page.Contains(group)).Single()))
+    End Sub
+
+    <Fact>
+    Public Sub BillWithNoResultsPrintsNothing()
+        Dim answer = AsText(Fetch("BmcSlno=1006"))
+        Assert.DoesNotContain("%PDF", answer)
+        Assert.Contains("<div id=""PrintAreaDiv""></div>", answer)
+    End Sub
+
+End Class
