@@ -608,8 +608,9 @@ Public Class PDFFooter
 
         cb.EndText()
         If Index = "T" Then
-            ' With Index "T" the current writer page number is written into the shared template on
-            ' each page.
+            ' With Index "T" the current writer page number replaces the content of the shared
+            ' template on each page, so at close it holds the last page number, the total.
+            template.Reset()
             template.BeginText()
             template.SetFontAndSize(bf, 9.5)
             template.SetTextMatrix(0, 0)

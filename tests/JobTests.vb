@@ -90,6 +90,7 @@ Public Class JobTests
         Assert.Contains("S1001B Haemoglobin", pages(0))
         Assert.Contains("B1002", pages(1))
         Assert.Contains("S1002A Blood Sugar (Fasting)", pages(1))
+        Assert.Contains("Page 2 of 2", pages(1))
     End Sub
 
     <Fact>
