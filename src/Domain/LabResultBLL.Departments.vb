@@ -7,6 +7,17 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' </summary>
     Partial Public Class LabResultBLL
 
+        ' A result line (tr) with its master procedure (m), its sub-test (s) and the master's page group (g).
+        Private Const LineFrom As String = "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
+                                           "LEFT JOIN proc_group g ON g.pg_code = m.pg_code "
+        ' The lines of the bills, counts and sub-tests in @p0, @p1 and @p2.
+        Private Const LineWhere As String = "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) "
+
+        ''' <summary>Joins a department table (keyed by bill, count and sub-test) to its result line.</summary>
+        Private Shared Function LineJoin(ByVal table As String, ByVal name As String) As String
+            Return "JOIN " & table & " " & name & " ON " & name & ".bmc_slno = tr.bmc_slno AND " & name & ".bmc_cnt = tr.bmc_cnt AND " & name & ".pd_code = tr.tsc_pdcodesub "
+        End Function
+
 #Region "Microbiology (M)"
 
         ''' <summary>
@@ -26,7 +37,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
                             "LEFT JOIN micro_result mr ON mr.bmc_slno = tr.bmc_slno AND mr.bmc_cnt = tr.bmc_cnt AND mr.pd_code = tr.tsc_pdcodesub " &
                             "LEFT JOIN micro_organism o ON o.mrc_slno = mr.mrc_slno AND o.mro_slot = 1 LEFT JOIN doctor doc ON doc.do_code = mr.mrc_checkdocode " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -106,15 +117,14 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "mr.clinical_detl, mr.mrc_diagnosis, sm.smc_desc, mr.mrc_smear, mr.mrc_labno, mr.mrd_colldate, mr.mrc_site, s.pdc_desc, " &
                             "mr.centralline, mr.nosocomial, org.organism1, org.organism2, org.organism3, org.organism4, " &
                             "org.growth1, org.growth2, org.growth3, org.growth4, mr.mrc_opinion " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
-                            "JOIN micro_result mr ON mr.bmc_slno = tr.bmc_slno AND mr.bmc_cnt = tr.bmc_cnt AND mr.pd_code = tr.tsc_pdcodesub " &
+                            LineFrom & "LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
+                            LineJoin("micro_result", "mr") &
                             "LEFT JOIN LATERAL (SELECT max(CASE WHEN o.mro_slot = 1 THEN n.orc_desc END) AS organism1, max(CASE WHEN o.mro_slot = 2 THEN n.orc_desc END) AS organism2, " &
                             "max(CASE WHEN o.mro_slot = 3 THEN n.orc_desc END) AS organism3, max(CASE WHEN o.mro_slot = 4 THEN n.orc_desc END) AS organism4, " &
                             "max(CASE WHEN o.mro_slot = 1 THEN o.growth END) AS growth1, max(CASE WHEN o.mro_slot = 2 THEN o.growth END) AS growth2, " &
                             "max(CASE WHEN o.mro_slot = 3 THEN o.growth END) AS growth3, max(CASE WHEN o.mro_slot = 4 THEN o.growth END) AS growth4 " &
                             "FROM micro_organism o JOIN organism n ON n.or_code = o.or_code WHERE o.mrc_slno = mr.mrc_slno) org ON true " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -133,10 +143,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetMicroscopyMaster(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal mode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS testgroupname, tr.smc_slno, " &
                             "mr.clinical_detl, mr.mrc_diagnosis, sm.smc_desc, mr.mrc_site, s.pdc_desc, mr.mrc_preliminary, mr.mrc_report, mr.mrc_opinion, mr.mrd_colldate " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
-                            "JOIN micro_result mr ON mr.bmc_slno = tr.bmc_slno AND mr.bmc_cnt = tr.bmc_cnt AND mr.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineFrom & "LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
+                            LineJoin("micro_result", "mr") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -156,9 +165,8 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS testgroupname, tr.smc_slno, " &
                             "mr.clinical_detl, sm.smc_desc, s.pdc_desc, mr.mrc_report, mr.mrc_opinion, mr.mrd_colldate, mr.mrd_reporttime AS timedate, " &
                             "mr.mrc_preliminary, mr.mrc_diagnosis, mr.mrc_site, a.anc_desc, x.doze, x.duration " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
-                            "JOIN micro_result mr ON mr.bmc_slno = tr.bmc_slno AND mr.bmc_cnt = tr.bmc_cnt AND mr.pd_code = tr.tsc_pdcodesub " &
+                            LineFrom & "LEFT JOIN sample sm ON sm.smc_slno = tr.smc_slno " &
+                            LineJoin("micro_result", "mr") &
                             "LEFT JOIN micro_patient_antibiotic x ON x.mrc_slno = mr.mrc_slno LEFT JOIN antibiotic a ON a.an_code = x.an_code " &
                             "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.pd_code = ANY(@p2) AND tr.tsc_pdcodesub = ANY(@p3) " &
                             "ORDER BY tr.bmc_slno, tr.bmc_cnt, x.mpa_order",
@@ -176,11 +184,10 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "h.hpc_specimen, h.hpc_sitetaken, h.hpc_history, h.hpc_clinical, h.hpc_macroscopic, h.hpc_microscopic, h.hpc_diagnosis, " &
                             "h.hdc_comment, h.hdc_commentdetl, h.hpc_addendum, h.hpd_addendumdate, h.hpc_fcheckdocode, doc.doc_name AS fcheckdoctor, doc.docqul AS doc_qual, " &
                             "doc.spc_desc AS dtc_desc, NULL::text AS aliasname " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN histo_result h ON h.bmc_slno = tr.bmc_slno AND h.bmc_cnt = tr.bmc_cnt AND h.pd_code = tr.tsc_pdcodesub " &
+                            LineFrom &
+                            LineJoin("histo_result", "h") &
                             "LEFT JOIN doctor doc ON doc.do_code = h.hpc_fcheckdocode " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -202,9 +209,8 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "tr.smc_slno, sr.src_nabl AS nabl, s.pdc_desc, sr.src_htmldata, " &
                             "COALESCE(sr.src_scandata, '{\rtf1{\pict\pngblip ' || encode(sr.src_scanimage, 'hex') || '}}') AS scandata, " &
                             "sr.src_impression AS impression, sr.src_raddocode, COALESCE(doc.doc_name, '') AS approvedoctor, doc.spc_desc AS dtc_desc " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN scan_result sr ON sr.bmc_slno = tr.bmc_slno AND sr.bmc_cnt = tr.bmc_cnt AND sr.pd_code = tr.tsc_pdcodesub " &
+                            LineFrom &
+                            LineJoin("scan_result", "sr") &
                             "LEFT JOIN doctor doc ON doc.do_code = sr.src_raddocode " &
                             "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.pd_code = ANY(@p2) AND tr.tsc_pdcodesub = ANY(@p3) " &
                             "ORDER BY tr.bmc_slno, tr.bmc_cnt",
@@ -232,10 +238,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetCytologyResultPrintingDetails(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS pgc_desc, COALESCE(g.pgc_desc, '') AS testgroupname, " &
                             "tr.smc_slno, s.pdc_desc, cy.* " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN cytology_result cy ON cy.bmc_slno = tr.bmc_slno AND cy.bmc_cnt = tr.bmc_cnt AND cy.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("cytology_result", "cy") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -243,10 +248,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetSemenAnalysisResultPrintingDetails(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS pgc_desc, COALESCE(g.pgc_desc, '') AS testgroupname, " &
                             "tr.smc_slno, s.pdc_desc, se.* " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN semen_result se ON se.bmc_slno = tr.bmc_slno AND se.bmc_cnt = tr.bmc_cnt AND se.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("semen_result", "se") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -254,10 +258,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetStoolResultForPrint(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal mode As String) As DataTable
             Return GetTable("SELECT COALESCE(g.pgc_desc, '') AS testgroupname, tr.tsc_checked, tr.tsc_printed, tr.lt_code, tr.smc_slno, s.pdc_desc, " &
                             "st.src_pus, st.src_rbc, st.src_ova, st.src_cyst, st.src_trupo, st.src_others, st.src_occult " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN stool_result st ON st.bmc_slno = tr.bmc_slno AND st.bmc_cnt = tr.bmc_cnt AND st.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("stool_result", "st") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -266,10 +269,9 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT tr.lt_code, CASE WHEN tr.tsc_checked = 'Y' THEN 1 ELSE 0 END AS verifystat, tr.tsc_checked, tr.tsc_printed, " &
                             "COALESCE(g.pgc_desc, '') AS testgroupname, tr.smc_slno, s.pdc_desc, " &
                             "gt.gtc_desc, gt.gtc_fast, gt.gtc_unit, gt.gtc_normal, gt.gtc_urine, gt.gtc_urunit " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN gtt_result gt ON gt.bmc_slno = tr.bmc_slno AND gt.bmc_cnt = tr.bmc_cnt AND gt.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) " &
+                            LineFrom &
+                            LineJoin("gtt_result", "gt") &
+                            LineWhere &
                             "ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt, gt.gtn_order",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
@@ -278,10 +280,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetBloodGrpDetermEntry(ByVal bmcslno As String, ByVal pdcode As String, ByVal bmccnt As String, ByVal mode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS testgroupname, tr.smc_slno, s.pdc_desc, " &
                             "bg.bgc_grpname AS grpname, bg.bgc_rhtype, bg.bgc_remarks " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN blood_group_result bg ON bg.bmc_slno = tr.bmc_slno AND bg.bmc_cnt = tr.bmc_cnt AND bg.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("blood_group_result", "bg") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -290,9 +291,8 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return GetTable("SELECT COALESCE(g.pgc_desc, '') AS resultgroup, tr.lt_code, CASE WHEN tr.tsc_checked = 'Y' THEN 1 ELSE 0 END AS verifystat, " &
                             "tr.tsc_checked, tr.tsc_printed, tr.smc_slno, s.pdc_desc, dc.dcc_neutro, dc.dcc_lymph, dc.dcc_eosin, dc.dcc_baso, dc.dcc_mono, " &
                             "dc.dcc_blast, dc.dcc_pmyelo, dc.dcc_myelo, dc.dcc_mmyelo, dc.dcc_stab, dc.dcc_others " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN dc_result dc ON dc.bmc_slno = tr.bmc_slno AND dc.bmc_cnt = tr.bmc_cnt AND dc.pd_code = tr.tsc_pdcodesub " &
+                            LineFrom &
+                            LineJoin("dc_result", "dc") &
                             "WHERE tr.bmc_slno = ANY(@p0) AND tr.tsc_pdcodesub = ANY(@p1) ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(pdcode))
         End Function
@@ -300,10 +300,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         ''' <summary>One row per free-form line: TESTGROUPNAME, status, RPC_DETAILS1 (HTML), PDC_DESC, LT_CODE.</summary>
         Public Function GetFreeFormResult(ByVal request As FreeFormDTO) As DataTable
             Return GetTable("SELECT COALESCE(g.pgc_desc, '') AS testgroupname, tr.tsc_checked, tr.tsc_printed, ff.rpc_details1, s.pdc_desc, tr.lt_code, tr.smc_slno " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN freeform_result ff ON ff.bmc_slno = tr.bmc_slno AND ff.bmc_cnt = tr.bmc_cnt AND ff.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("freeform_result", "ff") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(request.BMC_SLNO), CodeList(request.BMC_CNT), CodeList(request.PD_CODE))
         End Function
 
@@ -311,10 +310,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetUrineMicroscopyPrintingDetails(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS pgc_desc, tr.smc_slno, s.pdc_desc, " &
                             "ur.urc_pus, ur.urc_rbc, ur.urc_epith, ur.urc_crystal, ur.urc_cast, ur.urc_parasite, ur.remarks " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN urine_micro_result ur ON ur.bmc_slno = tr.bmc_slno AND ur.bmc_cnt = tr.bmc_cnt AND ur.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("urine_micro_result", "ur") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
@@ -322,10 +320,9 @@ Namespace Cylaza.Mediware.CAS.Domain
         Public Function GetRHTypeResultPrintingDetails(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal mode As String) As DataTable
             Return GetTable("SELECT tr.lt_code, tr.smc_slno, tr.tsc_checked, tr.tsc_printed, COALESCE(g.pgc_desc, '') AS pgc_desc, s.pdc_desc, " &
                             "CASE WHEN bg.bgc_rhtype = 'P' THEN 'Positive' ELSE 'Negative' END AS rhdesc, bg.bgc_remarks_type " &
-                            "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
-                            "JOIN blood_group_result bg ON bg.bmc_slno = tr.bmc_slno AND bg.bmc_cnt = tr.bmc_cnt AND bg.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.tsc_pdcodesub = ANY(@p2) ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
+                            LineFrom &
+                            LineJoin("blood_group_result", "bg") &
+                            LineWhere & "ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
 
