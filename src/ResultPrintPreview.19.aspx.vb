@@ -1,8 +1,3 @@
-Imports System.Data
-Imports System.Web
-Imports Cylaza.Mediware.CAS.Core
-Imports Cylaza.Mediware.CAS.Domain
-
 Partial Public Class LabResult_ResultPrintPreview
     Inherits System.Web.UI.Page
 
@@ -51,7 +46,7 @@ Partial Public Class LabResult_ResultPrintPreview
             End If
             _FileData = _FileData.Replace("[LabresultData]", LabResult)
             ' The first remark of the section's procedures, as the mail and combined prints fill it.
-            Dim Remarks As DataRow() = New DataView(New LabResultBLL().GetResult(bmcslno, bmccnt, pdcode, pdcodesub, "N")).ToTable(True, "PDC_RESULTREMARK").Select("PDC_RESULTREMARK <> ''", "PDC_RESULTREMARK ASC")
+            Dim Remarks As DataRow() = New DataView(New LabResultBLL().GetResult(bmcslno, bmccnt, pdcode, pdcodesub, "N")).ToTable(True, "PDC_RESULTREMARK").Select("", "PDC_RESULTREMARK ASC")
             _FileData = _FileData.Replace("[Remarks:]", If(Remarks.Count > 0, "Remarks:", "")).Replace("[ProcedureRemarks]", If(Remarks.Count > 0, Remarks(0)("PDC_RESULTREMARK").ToString, ""))
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")

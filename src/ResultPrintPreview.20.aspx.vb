@@ -1,8 +1,3 @@
-Imports System
-Imports System.Data
-Imports System.Web
-Imports System.Configuration
-
 Partial Public Class LabResult_ResultPrintPreview
     Inherits System.Web.UI.Page
 
