@@ -121,8 +121,9 @@ VALUES ('1001', '1', 'N01', 'N01', 'Y', 'Fasting blood sugar is within the norma
        ('1001', '3', 'N03', 'N03', 'Y', 'Haemoglobin is within the normal range.'),
        ('1001', '5', 'I01', 'I01S3', 'N', 'TSH is mildly raised; correlate clinically.');
 
--- Department results. Bills 2001-2019 (one department each) and 2100, 2101 (PT0002, several departments; 2019 and
--- 2100/2101 give PT0002 more than one bill). Every sub-test code is its master's code plus 'S1'.
+-- Department results. Bills 2001-2019 (one department each; 2005 has two free-form procedures) and 2100, 2101
+-- (PT0002, several departments; 2019 and 2100/2101 give PT0002 more than one bill). Every sub-test code is its
+-- master's code plus 'S1'.
 
 -- Masters ------------------------------------------------------------------------------------------------------------
 
@@ -182,6 +183,8 @@ VALUES ('A01', 'ABO Grouping', 'A', 'PG15', 1),
        ('E01S1', 'Semen Analysis (Routine)', 'E', 'PG16', 1),
        ('F01', 'Peripheral Smear', 'F', 'PG10', 1),
        ('F01S1', 'Peripheral Smear Study', 'F', 'PG10', 1),
+       ('F02', 'Malaria Parasite Smear', 'F', 'PG10', 1),
+       ('F02S1', 'Smear for Malaria Parasite', 'F', 'PG10', 1),
        ('G01', 'Glucose Tolerance Test', 'G', 'PG09', 1),
        ('G01S1', 'Oral Glucose Tolerance Test (75 g)', 'G', 'PG09', 1),
        ('H01', 'Histopathology - Small Biopsy', 'H', 'PG14', 1),
@@ -271,6 +274,7 @@ VALUES ('2001', '1', 'A01', 'A01S1', 'A01', 'S2001A', 'LT1', 'Y', 'N', 'N', 'U1'
        ('2003', '1', 'C01', 'C01S1', 'C01', 'S2003A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-06-03 12:00', '2024-06-03 12:30'),
        ('2004', '1', 'D01', 'D01S1', 'D01', 'S2004A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-06-04 10:00', '2024-06-04 10:30'),
        ('2005', '1', 'F01', 'F01S1', 'F01', 'S2005A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-06-05 10:00', '2024-06-05 10:30'),
+       ('2005', '2', 'F02', 'F02S1', 'F02', 'S2005A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-06-05 10:05', '2024-06-05 10:35'),
        ('2006', '1', 'G01', 'G01S1', 'G01', 'S2006A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-06-06 11:30', '2024-06-06 12:00'),
        ('2007', '1', 'H01', 'H01S1', 'H01', 'S2007A', 'LT1', 'Y', 'N', 'Y', 'U1', '2024-06-09 15:00', '2024-06-09 16:00'),
        ('2008', '1', 'J01', 'J01S1', 'J01', 'S2008A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-06-10 15:00', '2024-06-10 16:00'),
@@ -346,6 +350,7 @@ VALUES ('2016', '1', 'U01S1', '3-5 /hpf', '0-1 /hpf', '2-3 /hpf', 'Calcium oxala
 
 INSERT INTO freeform_result (bmc_slno, bmc_cnt, pd_code, rpc_details1)
 VALUES ('2005', '1', 'F01S1', 'RBC: Normocytic normochromic.<br />WBC: Normal in number and distribution, no immature cells.<br />Platelets: Adequate.<br /><b>Impression:</b> Normal peripheral smear.'),
+       ('2005', '2', 'F02S1', 'Thick and thin smears examined.<br /><b>Impression:</b> No malarial parasites seen.'),
        ('2100', '4', 'F01S1', 'RBC: Normocytic normochromic.<br />WBC: Neutrophilic leucocytosis with toxic granules.<br />Platelets: Adequate.<br /><b>Impression:</b> Suggestive of bacterial infection.');
 
 INSERT INTO histo_result (bmc_slno, bmc_cnt, pd_code, lab_no, hpd_collect, hpd_recvd, hpd_reporton, hdc_hosp, hpc_doctor,

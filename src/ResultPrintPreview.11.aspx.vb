@@ -62,8 +62,8 @@ Partial Class LabResult_ResultPrintPreview
             Pagebrk = New LabResultBLL().GetPageBreakParam(Session("HoCode"))
 
             ' Non-pathology rows are made distinct on BmcSlno, BmNo, REPTYPE, PDCODE and PTNO, so
-            ' one BMCSLNO with two PDCODE values gives two rows here. The R case relies on this
-            ' and filters by PDCODE. Sorting on REPTYPE DESC sets the order of these pages.
+            ' one BMCSLNO with two PDCODE values gives two rows here. The ungrouped cases rely on this
+            ' and filter by PDCODE. Sorting on REPTYPE DESC sets the order of these pages.
             Dim _Rows As DataRow() = DV.ToTable(True, "BmcSlno", "BmNo", "REPTYPE", "PDCODE", "PTNO").Select("[REPTYPE] NOT IN ('N','X','I')", " [REPTYPE] DESC")
 
             If _Rows.Count > 0 Then
@@ -399,8 +399,8 @@ Partial Class LabResult_ResultPrintPreview
                         Dim Sero As DataTable
                         strMISResult = ""
                         ' C, F, L, M, P, U, E and T are not grouped. Each row prints its own page
-                        ' from all rows of its BMCSLNO and type.
-                        Sero = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('C')").CopyToDataTable()
+                        ' from the rows of its BMCSLNO, type and PDCODE.
+                        Sero = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('C') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim SerfileInfo As New FileInfo(FolderName & "SerologyPrint.html")
                         Dim SerreadFile As StreamReader = SerfileInfo.OpenText()
@@ -507,7 +507,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "F"
                         Dim Freeform As DataTable
                         strMISResult = ""
-                        Freeform = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('F')").CopyToDataTable()
+                        Freeform = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('F') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim FreeformfileInfo As New FileInfo(FolderName & "FreeFormPrint.html")
                         Dim FreeformreadFile As StreamReader = FreeformfileInfo.OpenText()
@@ -613,7 +613,7 @@ Partial Class LabResult_ResultPrintPreview
                         Dim histoResult As DataTable
                         strMISResult = ""
 
-                        histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K')").CopyToDataTable()
+                        histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim steam As New FileInfo(FolderName & "HistopathologyPrint.html")
                         Dim Steamstreamreader As StreamReader = steam.OpenText()
@@ -698,7 +698,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "L"
                         Dim Culture As DataTable
 
-                        Culture = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('L')").CopyToDataTable()
+                        Culture = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('L') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
 
                         strMISResult = ""
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
@@ -748,7 +748,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "M"
                         Dim Microbiology As DataTable
                         strMISResult = ""
-                        Microbiology = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('M')").CopyToDataTable()
+                        Microbiology = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('M') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim microbiologyfileinfo As New FileInfo(FolderName & "MicrobiologyResultPrint.html")
                         Dim microbiologyreadFile As StreamReader = microbiologyfileinfo.OpenText()
@@ -797,7 +797,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "P"
                         Dim MicroScopy As DataTable
                         strMISResult = ""
-                        MicroScopy = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('P')").CopyToDataTable()
+                        MicroScopy = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('P') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim microscopyfileinfo As New FileInfo(FolderName & "MicroscopyResultPrint.html")
                         Dim microscopyreadFile As StreamReader = microscopyfileinfo.OpenText()
@@ -1036,7 +1036,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "U"
                         Dim Urine As DataTable
                         strMISResult = ""
-                        Urine = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('U')").CopyToDataTable()
+                        Urine = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('U') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim Urinemicrofileinfo As New FileInfo(FolderName & "urineMicroResult.htm")
                         Dim UrinemicroreadFile As StreamReader = Urinemicrofileinfo.OpenText()
@@ -1150,7 +1150,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "E"
                         Dim Semen As DataTable
                         strMISResult = ""
-                        Semen = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('E')").CopyToDataTable()
+                        Semen = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('E') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim semenfileinfo As New FileInfo(FolderName & "SemenAnalysisResultPrint.htm")
                         Dim semenreadFile As StreamReader = semenfileinfo.OpenText()
@@ -1195,7 +1195,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "T"
                         Dim Cytology As DataTable
                         strMISResult = ""
-                        Cytology = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('T')").CopyToDataTable()
+                        Cytology = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('T') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim cytologyfileinfo As New FileInfo(FolderName & "CytologyResultPrint.htm")
                         Dim cytologyreadFile As StreamReader = cytologyfileinfo.OpenText()

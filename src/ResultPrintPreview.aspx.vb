@@ -220,7 +220,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                     Case "A", "B"
 
-                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('A','B')").CopyToDataTable()
+                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('A','B') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "BloodBroupDeterminationPrint.html")
 
@@ -249,7 +249,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         LabelPDF.Text = FileHTML
 
                     Case "C"
-                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('C')").CopyToDataTable()
+                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('C') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "SerologyPrint.html")
 
@@ -279,9 +279,9 @@ Partial Public Class LabResult_ResultPrintPreview
                     Case "D"
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('D')AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('D')AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('D')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('D') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "DCResultPrint.html")
@@ -312,9 +312,9 @@ Partial Public Class LabResult_ResultPrintPreview
                     Case "F"
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('F')AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('F')AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('F')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('F') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "FreeFormPrint.html")
@@ -345,9 +345,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('G') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('G') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('G')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('G') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
 
@@ -377,7 +377,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                     Case "H", "J", "K"
 
-                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('H','J','K')").CopyToDataTable()
+                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('H','J','K') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "HistopathologyPrint.html")
                         FileReader = normalvaluefile.OpenText()
@@ -403,7 +403,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                     Case "L"
 
-                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('L')").CopyToDataTable()
+                        Dim DtGrp As DataTable = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('L') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "CultureAndSensitivityPrint.html")
                         FileReader = normalvaluefile.OpenText()
@@ -431,9 +431,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('M') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('M') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('M')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('M') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "MicrobiologyResultPrint.html")
@@ -465,9 +465,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('P') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('P') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('P')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('P') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "MicroscopyResultPrint.html")
@@ -549,9 +549,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('S') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('S') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('S')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('S') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "StoolResultPrint.html")
@@ -579,9 +579,9 @@ Partial Public Class LabResult_ResultPrintPreview
                     Case "U"
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('U') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('U') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('U')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('U') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "urineMicroResult.htm")
@@ -609,9 +609,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' AND [REPTYPE]IN ('Y') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " ").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' AND [REPTYPE]IN ('Y') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & "  and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' AND [REPTYPE]IN ('Y') " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " ").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' AND [REPTYPE]IN ('Y') " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & "  and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "TypeRHprint.htm")
@@ -638,9 +638,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('E') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('E') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('E')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('E') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "SemenAnalysisResultPrint.htm")
@@ -667,9 +667,9 @@ Partial Public Class LabResult_ResultPrintPreview
                     Case "T"
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('T') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('T') AND [PGCODE]='" & DtDistinct.Rows(i)("pgcode") & "' and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('T')").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('T') and [pdCode]='" & DtDistinct.Rows(i)("pdCode") & "'").CopyToDataTable()
                         End If
                         Dim filepath As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim normalvaluefile As New FileInfo(filepath & "CytologyResultPrint.htm")

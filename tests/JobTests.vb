@@ -50,11 +50,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub MailedReportIsAnEncryptedPdfInThePickupFolder()
-        Dim folder = Path.Combine(SiteFolder, "App_Data", "Mail")
-        Dim before = If(Directory.Exists(folder), Directory.GetFiles(folder, "*.eml"), {})
-        Assert.Equal("S", AsText(Fetch("Page=Mail&BmcSlno=1001&ptno=PT0001")))
-        Dim eml = Directory.GetFiles(folder, "*.eml").Except(before).Single(Function(f) File.ReadAllText(f).Contains("To: patient1@example.test"))
-        Dim pdf = MailAttachment(eml)
+        Dim pdf = MailedPdf("Page=Mail&BmcSlno=1001&ptno=PT0001", "patient1@example.test")
         Assert.Throws(Of UglyToad.PdfPig.Exceptions.PdfDocumentEncryptedException)(Sub() PageTexts(pdf))
         ' The password is the last five characters of the patient number.
         Assert.Contains("Blood Sugar (Fasting) 92", String.Join(" ", PageTexts(pdf, "T0001")))

@@ -24,6 +24,17 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub CombinedAndMailedReportsPrintEachProcedureOfATypeOnce()
+        Dim combined = PdfText("Page=Combined&BmcSlno=2005")
+        Dim mailed = String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2005&ptno=PT0001", "patient1@example.test"), "T0001"))
+        For Each report In {combined, mailed}
+            For Each result In {"Normal peripheral smear.", "No malarial parasites seen."}
+                Assert.Single(Text.RegularExpressions.Regex.Matches(report, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub LandscapeModeTurnsThePages()
         Using portrait = OpenPdf(Fetch("BmcSlno=2015")), landscape = OpenPdf(Fetch("BmcSlno=2015&Mode=L"))
             Assert.Equal(0, portrait.GetPage(1).Rotation.Value)

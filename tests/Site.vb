@@ -87,6 +87,14 @@ Public Module Site
         Return links
     End Function
 
+    ''' <summary>Asks the page to mail (query), which must answer S, and returns the PDF of the new mail to the address.</summary>
+    Public Function MailedPdf(query As String, address As String) As Byte()
+        Dim folder = Path.Combine(SiteFolder, "App_Data", "Mail")
+        Dim before = If(Directory.Exists(folder), Directory.GetFiles(folder, "*.eml"), {})
+        Assert.Equal("S", AsText(Fetch(query)))
+        Return MailAttachment(Directory.GetFiles(folder, "*.eml").Except(before).Single(Function(f) File.ReadAllText(f).Contains("To: " & address)))
+    End Function
+
     ''' <summary>The PDF attached to the .eml file.</summary>
     Public Function MailAttachment(eml As String) As Byte()
         Dim part = Regex.Match(File.ReadAllText(eml), "filename=Lab_Result\.pdf\r?\n\r?\n([A-Za-z0-9+/=\r\n]+)")
