@@ -261,7 +261,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' every sample of the bill are taken. CopyToDataTable throws if
                             ' nothing matches, which aborts the whole document through the Catch
                             ' block. The same holds for every report type below.
-                            DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') AND [PGCODE] ='" & DT1.Rows(Cnt)("PGCODE") & "'").CopyToDataTable()
+                            DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') AND [PGCODE] ='" & DT1.Rows(Cnt)("PGCODE") & "'").OrderBy(Function(r) Dt.Rows.IndexOf(r)).CopyToDataTable()
                             ' Each bill, sample and group prints once. Later DT1 rows with the
                             ' same key, such as copies from the sub-code expansion, are skipped
                             ' before any page is started.
@@ -276,7 +276,7 @@ Partial Class LabResult_ResultPrintPreview
                                 PrintPgncode.Add(DT1.Rows(Cnt)("PGCODE"))
                             End If
                         Else
-                            DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') ").CopyToDataTable()
+                            DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') ").OrderBy(Function(r) Dt.Rows.IndexOf(r)).CopyToDataTable()
                             ' Without page breaks the key is bill and sample only, so all
                             ' normal-value tests of that sample share one section.
                             If ShowbmcSno.Contains(DT1.Rows(Cnt)("BMCSLNO") & "|" & DT1.Rows(Cnt)("SMC_SLNO")) Then

@@ -115,9 +115,9 @@ Partial Public Class LabResult_ResultPrintPreview
                         Dim BmcSlnoChar As Char() = {","}
                         Dim DtGrp As DataTable
                         If Pagebrk = "Y" Then
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') AND [PGCODE] ='" & DtDistinct.Rows(i)("PGCODE") & "'").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') AND [PGCODE] ='" & DtDistinct.Rows(i)("PGCODE") & "'").OrderBy(Function(r) Dt.Rows.IndexOf(r)).CopyToDataTable()
                         Else
-                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') ").CopyToDataTable()
+                            DtGrp = Dt.Select("BMCSLNO='" & DtDistinct.Rows(i)("BMCSLNO") & "' " & IIf(IsDBNull(DtDistinct.Rows(i)("SMC_SLNO")), "", "AND SMC_SLNO='" & DtDistinct.Rows(i)("SMC_SLNO") & "'") & " AND [REPTYPE]IN ('N','X','I') ").OrderBy(Function(r) Dt.Rows.IndexOf(r)).CopyToDataTable()
                         End If
 
 

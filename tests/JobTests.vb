@@ -3,7 +3,7 @@ Public Class JobTests
 
     ''' <summary>Each department layout: a bill of the sample data and results that its report prints.</summary>
     Public Shared ReadOnly Departments As New TheoryData(Of String, String, String()) From {
-        {"normal values N, X and I with interpretations", "1001", {"Blood Sugar (Fasting) 92", "Serum Creatinine 0.94", "TSH 5.60", "A fasting value of 70-110 mg/dL is normal.", "TSH is mildly raised; correlate clinically."}},
+        {"normal values N, X and I with interpretations", "1001", {"Blood Sugar (Fasting) 92", "Serum Creatinine 0.94", "TSH 5.60", "A fasting value of 70-110 mg/dL is normal.", "TSH is mildly raised; correlate clinically.", "Fasting blood sugar is within the normal range."}},
         {"blood group A", "2001", {"ABO Group and Rh Type", "Forward and reverse grouping concordant."}},
         {"blood group B", "2002", {"Blood Group (Forward and Reverse)", "Weak D test negative."}},
         {"serology C", "2003", {"S. Typhi O 1:160, S. Typhi H 1:320", "Significant titres against S. Typhi."}},
