@@ -1,7 +1,8 @@
 -- Sample data of the core tables (see db/schema.sql). Load after schema.sql.
 -- Hospital H1, lab outlets L1 (PrintPageBreak 'N') and L2 (PrintPageBreak 'Y'), users U1 'admin' (with SIGNATURE)
 -- and U2 'labuser' (no SIGNATURE, profile LT2), technicians LT1/LT2 and doctor D1 with PNG signatures,
--- patients PT0001 (e-mail) and PT0002 (inpatient IP0001), bills 1001-1006.
+-- patients PT0001 (e-mail) and PT0002 (inpatient IP0001), bills 1001-1006. Hospital H8 (lab outlet L8) prints
+-- microbiology in layout 8.
 
 INSERT INTO hospital (ho_code, hospitalname, hospitaladdress1, hospitaladdress2, hospitaladdress3, hospitaladdress4,
     hospitalphone, hospitalemail, multistaticip, mhc_labrltshowpageno, mhc_resdeliveryremark, mhc_labresultfooter,
@@ -11,12 +12,15 @@ VALUES ('H1', 'City General Hospital', '12 Main Road', 'Central District', 'Spri
     'Reports are delivered between 4 PM and 8 PM.', 'This report is for the referring doctor; please correlate clinically.',
     'N', '0'),
     ('H2', 'City General Hospital (page break by group)', '12 Main Road', 'Central District', 'Springfield', NULL,
-    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'Y', '0');
+    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'Y', '0'),
+    ('H8', 'City General Hospital (microbiology layout 8)', '12 Main Road', 'Central District', 'Springfield', NULL,
+    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'N', '8');
 
 INSERT INTO lab_outlet (lb_code, ho_code, lbc_desc, enablesrvcenosearch, printpagebreak, panicresultafterdrview,
     showinterpretation, checkeduserformacineresultprint, receiveddateinsteadofentrydate)
 VALUES ('L1', 'H1', 'Main Laboratory', 'N', 'N', 'Y', 'Y', 'N', 'N'),
-       ('L2', 'H2', 'Main Laboratory (page break by group)', 'N', 'Y', 'Y', 'Y', 'N', 'N');
+       ('L2', 'H2', 'Main Laboratory (page break by group)', 'N', 'Y', 'Y', 'Y', 'N', 'N'),
+       ('L8', 'H8', 'Main Laboratory (microbiology layout 8)', 'N', 'N', 'Y', 'Y', 'N', 'N');
 
 INSERT INTO lab_technician (lt_code, ltc_desc, ltc_qualification, ltc_desg, ltc_regno, sig)
 VALUES ('LT1', 'Anna Fischer', 'DMLT', 'Lab Technician', 'REG-101', decode('89504e470d0a1a0a0000000d4948445200000050000000180802000000e278edfb000000b34944415478daed98511280200844f7101db6dbd7473fcda4a52bac38e1f8292c4f93041c3f1b48e004ee1cdbb65f53c6d0a5080fe1fbd4a0b62bc255db95995384eb47e5c74c2b427085cc993f1dbe2c802661183237baaa2d8346de8ab9cb49713164f226cc06c074045cf423c084e2d38404a6cf6aba21163d28da1cf1afe2e0fe1680f5c976627a4797df38bf535a11d31f4c6245344610ed496c560faf52f4183700e297b52e1d8fc88d8bec692570659c6b80991ca5d834450000000049454e44ae426082', 'hex')),

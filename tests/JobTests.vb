@@ -21,7 +21,7 @@ Public Class JobTests
         {"urine microscopy U", "2016", {"Calcium oxalate (+)", "Mild pyuria."}},
         {"Type/RH Y", "2017", {"Rh (D) positive by tube method."}},
         {"semen analysis E", "2018", {"Greyish white", "Normozoospermia."}},
-        {"cytology T", "2019", {"Satisfactory", "Treat the candida infection; repeat screening in three years."}}
+        {"cytology T", "2019", {"Routine screening,", "Conventional cervical", "Satisfactory", "II. Negative for intraephithelial lesion or malignancy", "1. Fungal organism morphologically consistent with Candida", "Treat the candida infection; repeat screening in three years."}}
     }
 
     <Theory>

@@ -39,6 +39,13 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub LessThanSignThatStartsNoTagPrintsAsText()
+        ' A one-sided normal range and the MIC values of microbiology layout 8 (hospital H8).
+        Assert.Contains("Total Cholesterol 182 Desirable <200 mg/dL", PdfText("BmcSlno=1001"))
+        Assert.Contains("Meropenem < 0.25 S 28 < 0.25 S 30 23", PdfText("HoCode=H8&usercode=U1&BmcSlno=2011"))
+    End Sub
+
+    <Fact>
     Public Sub BillWithNoResultsPrintsNothing()
         Dim answer = AsText(Fetch("BmcSlno=1006"))
         Assert.DoesNotContain("%PDF", answer)

@@ -38,6 +38,8 @@ Namespace iTextSharp.tool.xml.parser
             Next
             ' HtmlWorker would print the text of these.
             html = Regex.Replace(html, "<(style|script|title)\b[^>]*>.*?</\1\s*>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' A < that starts no tag, end tag, comment or declaration is text; HtmlWorker would take it for a tag.
+            html = Regex.Replace(html, "<(?!/?[A-Za-z]|!)", "&lt;")
             Dim htmlWorker As New PageHtmlWorker(sheets, htmlPipeline.Context)
             htmlWorker.Write(html, pdfPipeline.Document)
         End Sub
@@ -98,6 +100,8 @@ Namespace iTextSharp.tool.xml.parser
             Next
             style.Append(h("style"))
             If style.Length > 0 Then h("style") = style.ToString()
+            ' A cell's colspan is its own: HtmlWorker's IncCell reads it through the chain, from the cell around it if need be.
+            If (tag = "td" OrElse tag = "th") AndAlso h("colspan") Is Nothing Then h("colspan") = "1"
 
             If tag = "img" AndAlso h("src") IsNot Nothing Then
                 ' HtmlWorker sizes an image by the width and height attributes only.
