@@ -11,7 +11,9 @@ VALUES ('H1', 'City General Hospital', '12 Main Road', 'Central District', 'Spri
     'Reports are delivered between 4 PM and 8 PM.', 'This report is for the referring doctor; please correlate clinically.',
     'N', '0'),
     ('H2', 'City General Hospital (page break by group)', '12 Main Road', 'Central District', 'Springfield', NULL,
-    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'Y', '0');
+    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'Y', '0'),
+    ('H3', 'City General Hospital (microbiology layout 7)', '12 Main Road', 'Central District', 'Springfield', NULL,
+    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'N', '7');
 
 INSERT INTO lab_outlet (lb_code, ho_code, lbc_desc, enablesrvcenosearch, printpagebreak, panicresultafterdrview,
     showinterpretation, checkeduserformacineresultprint, receiveddateinsteadofentrydate)
@@ -37,7 +39,8 @@ VALUES ('LR_RESULTPRINT', 'Lab result print', 'LR', 'S'),
 INSERT INTO user_rights (ho_code, us_code, cmenu_uniqueid)
 VALUES ('H1', 'U1', 'LR_RESULTPRINT'),
        ('H1', 'U1', 'SIGNATURE'),
-       ('H1', 'U2', 'LR_RESULTPRINT');
+       ('H1', 'U2', 'LR_RESULTPRINT'),
+       ('H3', 'U1', 'LR_RESULTPRINT');
 
 INSERT INTO patient (pt_no, sac_alias, ptc_name, ptc_sex, ptd_dob, address, mobileno, ptc_email, ptc_desc, ptc_servno)
 VALUES ('PT0001', 'Mr', 'Peter Miller', 'M', '1980-05-14', '4 Lake Street, Springfield,', '9000000001',
@@ -406,7 +409,7 @@ VALUES ('2018', '1', 'E01S1', 'Infertility work-up, 3 days of abstinence.', 'Pri
         'Occasional', '48', 'million/ml', '>= 15', '134', 'million/ejaculate', '>= 39', 'Present', 'Present', '', '',
         'Normozoospermia.');
 
--- Microbiology: C 2003 and 2100, L 2010, M 2011 (two organisms, hidden colistin) and 2100 (no growth), P 2012.
+-- Microbiology: C 2003 and 2100, L 2010 (hidden colistin), M 2011 (two organisms, hidden colistin) and 2100 (no growth), P 2012.
 INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, clinical_detl, mrc_diagnosis, mrc_site,
     mrc_preliminary, mrc_report, mrc_opinion, mrd_colldate, mrd_reporttime, mrc_smear, mrc_labno, mrc_fluidtype, mrc_remarks,
     mrc_culturereport, centralline, nosocomial, mrc_checkdocode, mrd_receipt, stype, mrn_samplevol, anotomicalsite, statusstr,
@@ -458,6 +461,7 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2010', 1, 'CTX', 'MS', NULL, '24'),
        ('MR2010', 1, 'GEN', 'S', NULL, '18'),
        ('MR2010', 1, 'NIT', 'S', NULL, '21'),
+       ('MR2010', 1, 'COL', 'R', NULL, '8'),
        ('MR2011', 1, 'AMK', 'S', '4', '21'),
        ('MR2011', 1, 'CIP', 'R', '> 4', '10'),
        ('MR2011', 1, 'COL', 'S', '0.5', '14'),

@@ -39,7 +39,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         RemarksCaptn = 0
                     End If
                     If Not IsDBNull(_MasterData.Rows(0)("MRC_SMEAR")) Then
-                        _FileData = _FileData.Replace("[GramStain]", FormatLesserGreaterSymbols(_MasterData.Rows(0)("MRC_SMEAR")))
+                        _FileData = _FileData.Replace("[datasmear]", FormatLesserGreaterSymbols(_MasterData.Rows(0)("MRC_SMEAR")))
                         If RemarksCaptn = 1 Then
                             _FileData = _FileData.Replace("[tdsmear]", "Site of collection")
                         Else
@@ -47,7 +47,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         End If
                         _FileData = _FileData.Replace("[tdcolsmear]", ":")
                     Else
-                        _FileData = _FileData.Replace("[GramStain]", "")
+                        _FileData = _FileData.Replace("[datasmear]", "")
                         _FileData = _FileData.Replace("[tdsmear]", "")
                         _FileData = _FileData.Replace("[tdcolsmear]", "")
                     End If
@@ -83,6 +83,10 @@ Partial Public Class LabResult_ResultPrintPreview
                         _FileData = _FileData.Replace("[tdCulturereport]", "")
                         _FileData = _FileData.Replace("[tdcolCultureReport]", "")
                     End If
+                    ' The single report's layout 7 fields, legends and verified-by block: this print fills none of them.
+                    For Each token As String In {"RecpDate", "RecpDtcol", "ReceiptDate", "SensitivityDetail", "Sensitivity", "VerifiedDoctor", "VerifiedDocQual", "VerifiedDocDesig", "SpecimenType", "SampleVolume", "AnatomicalSite", "Status", "DtPositivity", "Microscopy", "PusCells", "EpithelialCells", "GramStain", "ZiehlNeelsen", "Grading", "ESBL", "BetaLactamase", "ProbableContaminant", "VRE", "Carbapenemase", "AMPC", "MethicillinResistance", "Metallobetalactamase", "InducibleClindamycinResistance", "FluorescentStain", "SpecialStain"}
+                        _FileData = _FileData.Replace("[" & token & "]", "").Replace("[tdcol" & token & "]", "").Replace("[data" & token & "]", "")
+                    Next
                     If _MasterData.Rows(0)("TSC_CHECKED") = "P" Then
                         _FileData = _FileData.Replace("[TestGroup]", _MasterData.Rows(0)("TESTGROUPNAME") & "(PROVISIONAL RESULT)")
                     ElseIf _MasterData.Rows(0)("TSC_CHECKED") = "N" Then

@@ -79,7 +79,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' instead of a caption with a stray colon.
                     If Not IsDBNull(dtMaster.Rows(0)("MRC_SMEAR")) Then
 
-                        _FileData = _FileData.Replace("[GramStain]", FormatLesserGreaterSymbols(dtMaster.Rows(0)("MRC_SMEAR")))
+                        _FileData = _FileData.Replace("[datasmear]", FormatLesserGreaterSymbols(dtMaster.Rows(0)("MRC_SMEAR")))
                         If ReamrksCaptnChangeFlag = 1 Then
                             _FileData = _FileData.Replace("[tdsmear]", "Site of collection")
                         Else
@@ -87,7 +87,7 @@ Partial Class LabResult_ResultPrintPreview
                         End If
                         _FileData = _FileData.Replace("[tdcolsmear]", ":")
                     Else
-                        _FileData = _FileData.Replace("[GramStain]", "")
+                        _FileData = _FileData.Replace("[datasmear]", "")
                         _FileData = _FileData.Replace("[tdsmear]", "")
                         _FileData = _FileData.Replace("[tdcolsmear]", "")
                     End If
@@ -412,6 +412,7 @@ Partial Class LabResult_ResultPrintPreview
 
                         _FileData = _FileData.Replace("[dataGramStain]", "")
                         _FileData = _FileData.Replace("[tdcolGramStain]", "")
+                        _FileData = _FileData.Replace("[GramStain]", "")
 
                         _FileData = _FileData.Replace("[dataZiehlNeelsen]", "")
                         _FileData = _FileData.Replace("[tdcolZiehlNeelsen]", "")
@@ -1640,7 +1641,6 @@ skiporg:
                                     OrderedOrgCntName = OrderedOrgCntName & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>MIC </b> </td> "
                                     OrderedOrgCntName = OrderedOrgCntName & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Intp. </b> </td>"
                                 Next
-                                OrderedOrgCntName = OrderedOrgCntName & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> </td>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</tr>"
                                 OrderedOrgCntName = OrderedOrgCntName & "<tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & "[MicrobiologyResult]"
@@ -1686,11 +1686,12 @@ skiporg:
                                 Next
                         End Select
                         ' Layouts 8 and 9 fill the [Sensitivity] token with a legend that also
-                        ' gives the Min. Zone unit. All other layouts fill [SensitivityDetail].
+                        ' gives the Min. Zone unit. All other layouts fill
+                        ' [SensitivityDetail]. Each blanks the other token.
                         If sMictype = "8" Or sMictype = "9" Then
-                            _FileData = _FileData.Replace("[Sensitivity]", "<br /><br /><sup>*</sup><i><b>Sensitivity Code :- </b></i><b>R</b>-Resistive,<b>S</b>-Sensitive,<b>I/MS</b>-IntermediateSensitive, Min.Zone in <b>mm</b>")
+                            _FileData = _FileData.Replace("[Sensitivity]", "<br /><br /><sup>*</sup><i><b>Sensitivity Code :- </b></i><b>R</b>-Resistive,<b>S</b>-Sensitive,<b>I/MS</b>-IntermediateSensitive, Min.Zone in <b>mm</b>").Replace("[SensitivityDetail]", "")
                         Else
-                            _FileData = _FileData.Replace("[SensitivityDetail]", "<sup>*</sup><i><b>Sensitivity Code :- </b></i><b>R</b>-Resistant,<b>S</b>-Sensitive,<b>MS</b>-Moderately Sensitive.")
+                            _FileData = _FileData.Replace("[SensitivityDetail]", "<sup>*</sup><i><b>Sensitivity Code :- </b></i><b>R</b>-Resistant,<b>S</b>-Sensitive,<b>MS</b>-Moderately Sensitive.").Replace("[Sensitivity]", "")
                         End If
                     Else
                         _FileData = _FileData.Replace("[AntibioticSensitivity]", "")

@@ -277,6 +277,8 @@ Partial Class LabResult_ResultPrintPreview
                     Next
                 End If
                 FileData = FileData.Replace("[AntibioticRanges]", AntibioticRanges)
+                ' The smear block and the sensitivity heading belong to the single report.
+                FileData = FileData.Replace("[Smear]", "").Replace("[AntiHead]", "")
 
                 Dim Comments As String
                 Comments = ""

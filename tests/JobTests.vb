@@ -34,6 +34,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub CultureReportsPrintTheirOwnFieldsAndNoHiddenAntibiotic()
+        Dim culture = PdfText("BmcSlno=2010")
+        Assert.Contains("Smear/Deposit : Pus cells 10-15 /hpf", culture)
+        Assert.DoesNotContain("Colistin", culture)
+        ' Hospital H3 prints microbiology in layout 7, with its extended fields.
+        Assert.Contains("Anatomical Site : Left antecubital vein", PdfText("HoCode=H3&usercode=U1&BmcSlno=2011"))
+    End Sub
+
+    <Fact>
     Public Sub FormattedFormReportCarriesItsOwnQrCode()
         ' One QR code is the page header's, the other the formatted form's.
         Assert.Equal(2, QrLinks(Fetch("BmcSlno=2013")).Where(Function(link) link.Contains("Page=APIQRview") AndAlso link.Contains("BmcSlno=2013")).Count)

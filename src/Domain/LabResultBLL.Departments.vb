@@ -134,7 +134,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "COALESCE(max(CASE WHEN x.mro_slot = 1 THEN x.mrc_sen END), '0') AS mrc_sen1, COALESCE(max(CASE WHEN x.mro_slot = 2 THEN x.mrc_sen END), '0') AS mrc_sen2, " &
                             "COALESCE(max(CASE WHEN x.mro_slot = 3 THEN x.mrc_sen END), '0') AS mrc_sen3, COALESCE(max(CASE WHEN x.mro_slot = 4 THEN x.mrc_sen END), '0') AS mrc_sen4, " &
                             "a.anc_minimum FROM micro_result mr JOIN micro_sensitivity x ON x.mrc_slno = mr.mrc_slno JOIN antibiotic a ON a.an_code = x.an_code " &
-                            "WHERE mr.bmc_slno = ANY(@p0) AND mr.bmc_cnt = ANY(@p1) AND mr.pd_code = ANY(@p2) " &
+                            "WHERE mr.bmc_slno = ANY(@p0) AND mr.bmc_cnt = ANY(@p1) AND mr.pd_code = ANY(@p2) AND a.anc_hidden = 'N' " &
                             "GROUP BY a.an_code, a.anc_desc, a.anc_minimum ORDER BY a.anc_desc",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode))
         End Function
