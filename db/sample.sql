@@ -1,8 +1,8 @@
 -- Sample data of the core tables (see db/schema.sql). Load after schema.sql.
 -- Hospital H1, lab outlets L1 (PrintPageBreak 'N') and L2 (PrintPageBreak 'Y'), users U1 'admin' (with SIGNATURE)
 -- and U2 'labuser' (no SIGNATURE, profile LT2), technicians LT1/LT2 and doctor D1 with PNG signatures,
--- patients PT0001 (e-mail) and PT0002 (inpatient IP0001), bills 1001-1006. Hospital H8 (lab outlet L8) prints
--- microbiology in layout 8.
+-- patients PT0001 (e-mail) and PT0002 (inpatient IP0001), bills 1001-1006. Hospitals H7 and H8 (lab
+-- outlet L8) print microbiology in layouts 7 and 8.
 
 INSERT INTO hospital (ho_code, hospitalname, hospitaladdress1, hospitaladdress2, hospitaladdress3, hospitaladdress4,
     hospitalphone, hospitalemail, multistaticip, mhc_labrltshowpageno, mhc_resdeliveryremark, mhc_labresultfooter,
@@ -13,6 +13,8 @@ VALUES ('H1', 'City General Hospital', '12 Main Road', 'Central District', 'Spri
     'N', '0'),
     ('H2', 'City General Hospital (page break by group)', '12 Main Road', 'Central District', 'Springfield', NULL,
     '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'Y', '0'),
+    ('H7', 'City General Hospital (microbiology layout 7)', '12 Main Road', 'Central District', 'Springfield', NULL,
+    '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'N', '7'),
     ('H8', 'City General Hospital (microbiology layout 8)', '12 Main Road', 'Central District', 'Springfield', NULL,
     '+1 555 0100', 'lab@citygeneral.example.test', 'http://127.0.0.1:8080', 'Y', NULL, NULL, 'N', '8');
 
@@ -41,7 +43,8 @@ VALUES ('LR_RESULTPRINT', 'Lab result print', 'LR', 'S'),
 INSERT INTO user_rights (ho_code, us_code, cmenu_uniqueid)
 VALUES ('H1', 'U1', 'LR_RESULTPRINT'),
        ('H1', 'U1', 'SIGNATURE'),
-       ('H1', 'U2', 'LR_RESULTPRINT');
+       ('H1', 'U2', 'LR_RESULTPRINT'),
+       ('H7', 'U1', 'LR_RESULTPRINT');
 
 INSERT INTO patient (pt_no, sac_alias, ptc_name, ptc_sex, ptd_dob, address, mobileno, ptc_email, ptc_desc, ptc_servno)
 VALUES ('PT0001', 'Mr', 'Peter Miller', 'M', '1980-05-14', '4 Lake Street, Springfield,', '9000000001',
@@ -415,7 +418,7 @@ VALUES ('2018', '1', 'E01S1', 'Infertility work-up, 3 days of abstinence.', 'Pri
         'Occasional', '48', 'million/ml', '>= 15', '134', 'million/ejaculate', '>= 39', 'Present', 'Present', '', '',
         'Normozoospermia.');
 
--- Microbiology: C 2003 and 2100, L 2010, M 2011 (two organisms, hidden colistin) and 2100 (no growth), P 2012.
+-- Microbiology: C 2003 and 2100, L 2010 (hidden colistin), M 2011 (two organisms, hidden colistin) and 2100 (no growth), P 2012.
 INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, clinical_detl, mrc_diagnosis, mrc_site,
     mrc_preliminary, mrc_report, mrc_opinion, mrd_colldate, mrd_reporttime, mrc_smear, mrc_labno, mrc_fluidtype, mrc_remarks,
     mrc_culturereport, centralline, nosocomial, mrc_checkdocode, mrd_receipt, stype, mrn_samplevol, anotomicalsite, statusstr,
@@ -467,6 +470,7 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2010', 1, 'CTX', 'MS', NULL, '24'),
        ('MR2010', 1, 'GEN', 'S', NULL, '18'),
        ('MR2010', 1, 'NIT', 'S', NULL, '21'),
+       ('MR2010', 1, 'COL', 'R', NULL, '8'),
        ('MR2011', 1, 'AMK', 'S', '4', '21'),
        ('MR2011', 1, 'CIP', 'R', '> 4', '10'),
        ('MR2011', 1, 'COL', 'S', '0.5', '14'),
