@@ -1149,6 +1149,8 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "<td style='border-right:1px solid #000;border-bottom:1px solid #000;white-space:nowrap;width:4%;'></td>"
                                 OrderedOrgCntName = OrderedOrgCntName & "<td style='border-right:1px solid #000;border-bottom:1px solid #000;width:10%;'></td>"
                                 OrderedOrgCntName = OrderedOrgCntName & "<td style='border-right:1px solid #000;border-bottom:1px solid #000;white-space:nowrap;width:4%;'></td>"
+                                OrderedOrgCntName = OrderedOrgCntName & "<td style='border-right:1px solid #000;border-bottom:1px solid #000;width:10%;'></td>"
+                                OrderedOrgCntName = OrderedOrgCntName & "<td style='border-right:1px solid #000;border-bottom:1px solid #000;white-space:nowrap;width:4%;'></td>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </tr>"
                                 OrderedOrgCntName = OrderedOrgCntName & "<tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & "[MicrobiologyResult]"

@@ -38,6 +38,8 @@ Partial Public Class LabResult_ResultPrintPreview
         Dim dt As New DataTable
         Dim dtResult As New DataTable
         Try
+            ' The template's captions: the single report shows each only beside a value, this print beside every value.
+            FileData = FileData.Replace("[Specimen:]", "Specimen:").Replace("[Site:]", "Site:").Replace("[EssentialClinicalDetails:]", "Essential Clinical Details:").Replace("[ProvisionalDiagnosis:]", "Provisional Diagnosis:").Replace("[Report1:]", "Report 1:").Replace("[Report2:]", "Report 2:").Replace("[Opinion:]", "Opinion:").Replace("[BasedOnAnti]", "")
             dt = lbBLL.GetMicroscopyMaster(BmcSlno.Trim, Bmccnt.Trim(), pd_Code.Trim(), "P")
             dtResult = lbBLL.GetAntibioticsForResult(BmcSlno, Bmccnt, pd_Code, "P")
             If dt.Rows.Count > 0 Then
