@@ -62,7 +62,11 @@ Public Class JobTests
         Dim pdf = MailedPdf("Page=Mail&BmcSlno=1001&ptno=PT0001", "patient1@example.test")
         Assert.Throws(Of UglyToad.PdfPig.Exceptions.PdfDocumentEncryptedException)(Sub() PageTexts(pdf))
         ' The password is the last five characters of the patient number.
-        Assert.Contains("Blood Sugar (Fasting) 92", String.Join(" ", PageTexts(pdf, "T0001")))
+        Dim mailed = String.Join(" ", PageTexts(pdf, "T0001"))
+        ' Each sample's section prints once, though the lines of samples A and B interleave.
+        For Each result In {"Blood Sugar (Fasting) 92", "Haemoglobin 14.2"}
+            Assert.Single(Text.RegularExpressions.Regex.Matches(mailed, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+        Next
     End Sub
 
     <Fact>

@@ -10,8 +10,8 @@ Namespace Cylaza.Mediware.CAS.Domain
 #Region "Print input"
 
         ''' <summary>
-        ''' One row per result line of the bills in bmcSlnos (one bill or a comma list): BmcSlno, BmNo, REPTYPE,
-        ''' SMC_SLNO, PDCODE, PdSubCode, BmcCnt, PGCODE, PTNO, InterPrint. All text.
+        ''' One row per result line of the bills in bmcSlnos (one bill or a comma list), a bill's lines grouped by sample:
+        ''' BmcSlno, BmNo, REPTYPE, SMC_SLNO, PDCODE, PdSubCode, BmcCnt, PGCODE, PTNO, InterPrint. All text.
         ''' </summary>
         Public Function GetPrintData(ByVal bmcSlnos As String) As DataTable
             Return GetTable("SELECT tr.bmc_slno AS ""BmcSlno"", b.bm_no AS ""BmNo"", m.reptype AS ""REPTYPE"", tr.smc_slno AS ""SMC_SLNO"", " &
@@ -19,7 +19,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "b.pt_no AS ""PTNO"", tr.interprint AS ""InterPrint"" " &
                             "FROM test_result tr JOIN bill b ON b.bmc_slno = tr.bmc_slno " &
                             "JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
-                            "WHERE tr.bmc_slno = ANY(@p0) ORDER BY tr.bmc_slno, tr.bmc_cnt, s.tgn_no, tr.tsc_pdcodesub", CObj(CodeList(bmcSlnos)))
+                            "WHERE tr.bmc_slno = ANY(@p0) ORDER BY tr.bmc_slno, tr.smc_slno, tr.bmc_cnt, s.tgn_no, tr.tsc_pdcodesub", CObj(CodeList(bmcSlnos)))
         End Function
 
         ''' <summary>
@@ -194,7 +194,7 @@ Namespace Cylaza.Mediware.CAS.Domain
 #Region "Results"
 
         ''' <summary>
-        ''' The normal-value / numeric / immunology lines (one row per line, in page-group and test order) with their
+        ''' The normal-value / numeric / immunology lines (one row per line, in page-group, test and bill order) with their
         ''' procedure, group and status columns. mode is "N" at every caller.
         ''' </summary>
         Public Function GetResult(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal pdcodesub As String, ByVal mode As String) As DataTable
@@ -207,7 +207,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                             "FROM test_result tr JOIN procedure m ON m.pd_code = tr.pd_code JOIN procedure s ON s.pd_code = tr.tsc_pdcodesub " &
                             "LEFT JOIN procedure ms ON ms.pd_code = tr.tsc_main_pdcodesub LEFT JOIN proc_group g ON g.pg_code = m.pg_code " &
                             "WHERE tr.bmc_slno = ANY(@p0) AND tr.bmc_cnt = ANY(@p1) AND tr.pd_code = ANY(@p2) AND tr.tsc_pdcodesub = ANY(@p3) " &
-                            "ORDER BY g.pgn_order, tr.bmc_cnt, s.tgn_no, tr.tsc_pdcodesub",
+                            "ORDER BY g.pgn_order, tr.bmc_cnt, s.tgn_no, tr.tsc_pdcodesub, tr.bmc_slno",
                             CodeList(bmcslno), CodeList(bmccnt), CodeList(pdcode), CodeList(pdcodesub))
         End Function
 
