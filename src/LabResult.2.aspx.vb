@@ -126,7 +126,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                             Dim img As New System.Web.UI.HtmlControls.HtmlImage()
                                             ' The signature is inlined as a base64 data URI, so
                                             ' the report needs no separate image request.
-                                            Dim imageurl1 As String = "data:image//png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
+                                            Dim imageurl1 As String = "data:image/png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
                                             SigText &= "<img src='" & imageurl1 & "'  height='50' /> <br/>"
                                         End If
                                     End If

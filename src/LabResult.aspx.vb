@@ -807,7 +807,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' The QR image is embedded in the page as base64, and nothing is
                             ' written to disk. Its img tag goes through the custom image processor
                             ' registered below.
-                            Dim imageUrl As String = "data:image//png;base64," & qrCodeImageAsBase64_APP
+                            Dim imageUrl As String = "data:image/png;base64," & qrCodeImageAsBase64_APP
                             k = k.Replace("[QRCODE]", "<img class='clsimgQrcode' src='" & imageUrl & "'/>")
 
 
@@ -1085,7 +1085,6 @@ Partial Class LabResult_ResultPrintPreview
             Response.ContentType = "application/pdf"
             Response.AddHeader("content-disposition", "inline;filename=" & filename)
             Response.Cache.SetCacheability(HttpCacheability.NoCache)
-            Response.Write(document)
             HttpContext.Current.ApplicationInstance.CompleteRequest()
 
             _genFun.RunScript(Me, "SetWidth();", True)

@@ -839,7 +839,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                                 ' base64 data URI, so the printed page needs no
                                                 ' separate image request. Height is fixed at 50 and
                                                 ' the width scales with it.
-                                                imageSrc = "data:image//png;" & "base64," & Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length)
+                                                imageSrc = "data:image/png;" & "base64," & Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length)
                                                 strLabTechnician = strLabTechnician & "<img src='" & imageSrc & "'  height='50' /> <br/>"
                                             End If
                                         End If

@@ -363,7 +363,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim bytes As Byte() = DirectCast(row1(0)("SIG"), Byte())
                                     Dim memstream As New MemoryStream(bytes)
                                     Dim img As New System.Web.UI.HtmlControls.HtmlImage
-                                    Dim imageString As String = "data:image//png;base64," + Convert.ToBase64String(memstream.ToArray(), 0, memstream.ToArray().Length)
+                                    Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(memstream.ToArray(), 0, memstream.ToArray().Length)
                                     techsign += "<img src='" & imageString & "'  height='50' /> <br/>"
                                 End If
                             End If

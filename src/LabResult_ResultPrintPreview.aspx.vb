@@ -217,7 +217,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                     Dim signatureImage As New HtmlImage()
                                     ' The signature bytes are embedded inline as base64, so the
                                     ' report carries the image without a separate request.
-                                    imageUrl = "data:image//png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
+                                    imageUrl = "data:image/png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
                                     LabTechSign = LabTechSign & "<img src='" & imageUrl & "' height='50' /> <br/>"
                                 End If
                             End If
@@ -353,7 +353,6 @@ Partial Public Class LabResult_ResultPrintPreview
             ' Inline asks the browser to show the PDF rather than save it.
             Response.AddHeader("content-disposition", "inline;filename=" + strFileName1)
             Response.Cache.SetCacheability(HttpCacheability.NoCache)
-            Response.Write(Doc)
             Response.End()
 
         Catch ex As Exception
@@ -469,7 +468,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 Dim imageBytes As Byte() = dt1(0)("SIG")
                                 Dim ms1 As New MemoryStream(imageBytes)
                                 Dim signatureImage As New HtmlImage()
-                                imageUrl = "data:image//png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
+                                imageUrl = "data:image/png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
                                 LabTechSign = LabTechSign & "<img src='" & imageUrl & "'  height='50' /> <br/>"
                             End If
                         End If

@@ -1739,7 +1739,7 @@ skiporg:
                                                 ' The bytes are embedded as a base64 data URI, so
                                                 ' the signature travels inside the HTML and needs no
                                                 ' separate image file.
-                                                imgsrc = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
+                                                imgsrc = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
                                                 LTBlock = LTBlock & "<img src='" & imgsrc & "'  height='50' /> <br/>"
                                             End If
                                         End If
@@ -1776,7 +1776,7 @@ skiporg:
                                     Dim ms As New MemoryStream(cb)
                                     Dim imgctrl1 As System.Web.UI.HtmlControls.HtmlImage = New Web.UI.HtmlControls.HtmlImage
                                     Dim imgsrc As String
-                                    imgsrc = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
+                                    imgsrc = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
                                     DocSignName = DocSignName & "<img src='" & imgsrc & "'  height='50' /> <br/>"
                                     DocSignName = DocSignName & "" & docname & ""
                                     ' The first doctor code that is not null consumes all three

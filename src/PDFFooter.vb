@@ -258,7 +258,7 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image//png;base64," & QrcodeImg
+                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     ' One file per client IP and UserCode, so each new header overwrites the
                     ' previous image for that pair.
@@ -387,7 +387,7 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image//png;base64," & QrcodeImg
+                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
@@ -526,7 +526,7 @@ Public Class PDFFooter
             Dim qrcode As New Base64QRCode(QRCodeAPI)
 
             Dim QrcodeImg As String = qrcode.GetGraphic(2)
-            Dim strImagesrc As String = "data:image//png;base64," & QrcodeImg
+            Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
             Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
             Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
             If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then

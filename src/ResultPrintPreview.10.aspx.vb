@@ -115,7 +115,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
             Response.AddHeader("content-disposition", "inline;filename=" & filename)
             Response.Cache.SetCacheability(HttpCacheability.NoCache)
-            Response.Write(MyDocument)
             ' Skips the remaining application events without the thread abort that Response.End
             ' raises.
             HttpContext.Current.ApplicationInstance.CompleteRequest()

@@ -921,7 +921,7 @@ Partial Class LabResult_ResultPrintPreview
                                 Dim qrCodeData As QRCodeData = qrGenerator.CreateQrCode(QrvalueApi, QRCodeGenerator.ECCLevel.L)
                                 Dim qrCode As New Base64QRCode(qrCodeData)
                                 Dim qrCodeGraphic As String = qrCode.GetGraphic(2)
-                                Dim imageURL As String = "data:image//png;base64," + qrCodeGraphic
+                                Dim imageURL As String = "data:image/png;base64," + qrCodeGraphic
                                 strMISResult = strMISResult.Replace("[QRCODE]", "<img class='clsimgQrcode' src='" + imageURL + "'/>")
                             Else
                                 strMISResult = strMISResult.Replace("[QRCODE]", "")
@@ -1343,7 +1343,6 @@ Partial Class LabResult_ResultPrintPreview
             ' No-cache stops the browser from reusing an earlier copy when the same print is
             ' opened again.
             Response.Cache.SetCacheability(HttpCacheability.NoCache)
-            Response.Write(varmyDocument)
             HttpContext.Current.ApplicationInstance.CompleteRequest()
             _genFun.RunScript(Me, "SetWidth();", True)
 

@@ -153,7 +153,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 ' The signature bytes go inline as base64, which grows them by
                                 ' about a third. For example, a 3,000 byte image becomes 4,000
                                 ' characters in the HTML.
-                                Dim imageURL As String = "data:image//png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
+                                Dim imageURL As String = "data:image/png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
                                 LabTechnician &= "<img src='" & imageURL & "' height='50' /> <br/>"
                             End If
                         End If
@@ -298,7 +298,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 Dim Image As Byte() = CType(drSign(0)("SIG"), Byte())
                                 Dim imagestream As New System.IO.MemoryStream(Image)
                                 Dim img As New System.Web.UI.HtmlControls.HtmlImage()
-                                Dim imageURL As String = "data:image//png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
+                                Dim imageURL As String = "data:image/png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
                                 LabTechnician &= "<img src='" & imageURL & "'  height='50' /> <br/>"
                             End If
                         End If

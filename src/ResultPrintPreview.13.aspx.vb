@@ -160,7 +160,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                                 ' The signature bytes go into a base64 data URI so
                                                 ' the image stays inside the HTML passed to the
                                                 ' report, scaled to 50 pixels high.
-                                                base64String = "data:image//png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
+                                                base64String = "data:image/png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
                                                 str = str & "<img src='" + base64String + "'  height='50' /> <br/>"
                                             End If
                                         End If
@@ -342,7 +342,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                             Dim strm As New MemoryStream(imagebyte)
 
                                             Dim dosignimg As New HtmlImage()
-                                            Dim base64String As String = "data:image//png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
+                                            Dim base64String As String = "data:image/png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
 
                                             sign = sign & "<img src='" + base64String + "'  height='50' /> <br/>"
                                         End If

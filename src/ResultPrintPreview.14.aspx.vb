@@ -342,7 +342,7 @@ Partial Class LabResult_ResultPrintPreview
                                                 ' The stored signature bytes are embedded as a
                                                 ' base64 data URI, so the image renders without a
                                                 ' separate request.
-                                                Dim imageAsString As String = "data:image//png;base64," + Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length)
+                                                Dim imageAsString As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray, 0, ms.ToArray.Length)
 
                                                 LabTechSig = LabTechSig + "<img src='" + imageAsString + "'  height='50' /> <br/>"
                                             End If

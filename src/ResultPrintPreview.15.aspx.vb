@@ -135,7 +135,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim SignImage As New System.Web.UI.HtmlControls.HtmlImage
                                     ' The image bytes are embedded inline, so the report needs no
                                     ' separate image request.
-                                    Dim imgBase64Data As String = "data:image//png;base64," & Convert.ToBase64String(SignDOC.ToArray(), 0, SignDOC.ToArray().Length)
+                                    Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignDOC.ToArray(), 0, SignDOC.ToArray().Length)
                                     TechSignature += "<img src='" & imgBase64Data & "'  height='50' /> <br/>"
                                 End If
                             End If

@@ -460,7 +460,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim bytes As Byte() = RowSng(0)("SIG")
                                     Dim ms As New MemoryStream(bytes)
                                     Dim userImage As New HtmlControls.HtmlImage()
-                                    Dim strBase64 As String = "data:image//png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                    Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     ' The fixed 50px height keeps every signature the same size
                                     ' whatever its stored resolution. The <br/> puts the name on
                                     ' the line below the image.

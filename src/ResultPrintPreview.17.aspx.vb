@@ -878,7 +878,7 @@ Partial Class LabResult_ResultPrintPreview
                                         Dim bytes As Byte() = DirectCast(_drLabTechnician(0).Item("SIG"), Byte())
                                         Dim ms As New MemoryStream(bytes)
                                         Dim imglogo As New System.Web.UI.HtmlControls.HtmlImage
-                                        Dim strBase64 As String = "data:image//png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                        Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                         ' The signature is inlined as a base64 data URI, so the
                                         ' page needs no separate image file. It is drawn 50 px
                                         ' high, with the name on the next line.

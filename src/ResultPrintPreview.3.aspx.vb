@@ -122,7 +122,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim imageControl As New HtmlImage()
                                     ' The signature bytes are embedded inline as base64, so the
                                     ' preview needs no separate image request.
-                                    Dim dataUrl As String = "data:image//png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
+                                    Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
                                     strImg += "<img src='" & dataUrl & "' height='50' /> <br/>"
                                 End If
                             End If
@@ -260,7 +260,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim data As Byte() = drs(0)("SIG")
                                     Dim imageStream As New MemoryStream(data)
                                     Dim imageControl As New HtmlImage()
-                                    Dim dataUrl As String = "data:image//png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
+                                    Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
                                     strImg += "<img src='" & dataUrl & "'  height='50' /> <br/>"
                                 End If
                             End If
@@ -408,7 +408,7 @@ Partial Class LabResult_ResultPrintPreview
                                         Dim data As Byte() = drs(0)("SIG")
                                         Dim imageStream As New MemoryStream(data)
                                         Dim imageControl As New HtmlImage()
-                                        Dim dataUrl As String = "data:image//png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
+                                        Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
                                         strImg += "<img src='" & dataUrl & "' height='50' /> <br/>"
                                     End If
                                 End If

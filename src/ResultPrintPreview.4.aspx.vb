@@ -213,7 +213,7 @@ Partial Class LabResult_ResultPrintPreview
                                                 Dim StrSig As Byte() = SignRow(0)("SIG")
                                                 Dim ms As New MemoryStream(StrSig)
                                                 Dim url As New HtmlImage
-                                                Dim imageString As String = "data:image//png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                                Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
 
                                                 strSign += "<img src='" + imageString + "' height='50' /> <br/>"
                                             End If

@@ -431,7 +431,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                                     ' The stored signature bytes are inlined as a base64 data URI,
                                     ' so the preview needs no separate image request.
-                                    base64String = "data:image//png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                    base64String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     NewDrSignature &= "<img src='" & base64String & "'  height='50' /> <br/>"
                                 End If
                             End If

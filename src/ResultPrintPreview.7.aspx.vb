@@ -427,7 +427,7 @@ Partial Class LabResult_ResultPrintPreview
                                                 Dim data As Byte() = foundRowss(0)("SIG")
                                                 Dim ms As MemoryStream = New MemoryStream(data)
                                                 Dim DocSign As HtmlImage = New HtmlImage
-                                                Dim Signature As String = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                                Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                                 doctext = doctext & "<img src='" & Signature & "'  height='50' /> <br/>"
                                             End If
                                         End If
@@ -460,7 +460,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Dim data As Byte() = foundRows(0)("SIG")
                                     Dim ms As MemoryStream = New MemoryStream(data)
                                     Dim DocSign As HtmlImage = New HtmlImage
-                                    Dim Signature As String = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                    Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     BoolFlagDoc = BoolFlagDoc & "<img src='" & Signature & "'  height='50' /> <br/>"
                                     BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & ""
                                     FileData = FileData.Replace("[VerifiedDoctor]", BoolFlagDoc.ToString)

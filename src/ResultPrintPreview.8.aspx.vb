@@ -442,7 +442,7 @@ Partial Class LabResult_ResultPrintPreview
                                                 ' the printable page needs no separate image
                                                 ' request. The image is fixed at a height of 50
                                                 ' pixels.
-                                                imageUrl = "data:image//png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray.Length)
+                                                imageUrl = "data:image/png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray.Length)
                                                 value = value + "<img src='" + imageUrl + "'  height='50' /> <br/>"
                                             End If
                                         End If

@@ -538,7 +538,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             Dim objQrcDat As QRCoder.QRCodeData = objQrc.CreateQrCode(QrCodeUrl, QRCoder.QRCodeGenerator.ECCLevel.L)
                             Dim qrCode = New QRCoder.Base64QRCode(objQrcDat)
                             Dim qrCodeImage As String = qrCode.GetGraphic(2)
-                            Dim uriSource As String = "data:image//png;base64," & qrCodeImage
+                            Dim uriSource As String = "data:image/png;base64," & qrCodeImage
                             FileHTML = FileHTML.Replace("[QRCODE]", "<img class='clsimgQrcode' src='" & uriSource & "'/>")
                         Else
                             FileHTML = FileHTML.Replace("[QRCODE]", "")

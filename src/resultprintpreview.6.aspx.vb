@@ -268,7 +268,7 @@ Partial Class LabResult_ResultPrintPreview
                             Dim ig As New HtmlControls.HtmlImage
                             ' The signature bytes are embedded in the page as a base64 data URI,
                             ' so no separate image file is needed.
-                            Dim ImageData As String = "data:image//png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
+                            Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                             ' The fixed height keeps signatures of any stored size at the same
                             ' printed size.
@@ -319,7 +319,7 @@ Partial Class LabResult_ResultPrintPreview
                                                 Dim btsig() As Byte = result1(0)("SIG")
                                                 Dim ms2 As New IO.MemoryStream(btsig)
                                                 Dim ig As New HtmlControls.HtmlImage
-                                                Dim ImageData As String = "data:image//png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
+                                                Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                                                 strSignLab = strSignLab & "<img src='" & ImageData & "'  height='50' /> <br/>"
                                             End If
@@ -422,7 +422,7 @@ Partial Class LabResult_ResultPrintPreview
                         If (IsValidImage(btsig)) Then
                             Dim ms2 As New IO.MemoryStream(btsig)
                             Dim ig As New HtmlControls.HtmlImage()
-                            Dim ImageData As String = "data:image//png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
+                            Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                             strStamp = "<img src='" & ImageData & "'  id='imgSignature' />"
                         End If
@@ -464,7 +464,7 @@ Partial Class LabResult_ResultPrintPreview
                         If (IsValidImage(btsig)) Then
                             Dim ms2 As New IO.MemoryStream(btsig)
                             Dim ig As New HtmlControls.HtmlImage()
-                            Dim ImageData As String = "data:image//png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
+                            Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                             strStamp = "<img src='" & ImageData & "'  id='imgSignature' />"
                         End If

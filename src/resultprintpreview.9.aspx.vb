@@ -91,7 +91,7 @@ sCheckedUserMachineResult = "Y" Then
                             If IsValidImage(_bytes) Then
                                 Dim ms As New MemoryStream(_bytes)
                                 Dim compSig As New Web.UI.HtmlControls.HtmlImage
-                                Dim base64String As String = "data:image//png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
+                                Dim base64String As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                 _Signature = _Signature + "<img src='" + base64String + "' width='90' /> <br/>"
                             End If
                         End If
@@ -239,7 +239,6 @@ sCheckedUserMachineResult = "Y" Then
                 ' file name changes every second.
                 Response.AddHeader("content-disposition", "inline;filename=" + sFile)
                 Response.Cache.SetCacheability(HttpCacheability.NoCache)
-                Response.Write(pdfDoc)
 
                 ' Ends the request without the thread abort that Response.End would raise.
                 HttpContext.Current.ApplicationInstance.CompleteRequest()
@@ -299,7 +298,6 @@ sCheckedUserMachineResult = "Y" Then
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" + sFile)
                 Response.Cache.SetCacheability(HttpCacheability.NoCache)
-                Response.Write(pdfDoc)
 
                 HttpContext.Current.ApplicationInstance.CompleteRequest()
             End If
