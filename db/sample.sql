@@ -483,3 +483,36 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'CTX', 'S', '1', '28'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
+
+-- 25001 (PT0001): stool, Rh typing and microbiology lines, each procedure by LT1 and by LT2.
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('25001', 'B25001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '41', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S25001A', '25001', '2024-07-01 08:40', 'Stool', '2024-07-01 09:00', 'N', 'U1'),
+       ('S25001B', '25001', '2024-07-01 08:41', 'Whole blood (EDTA)', '2024-07-01 09:00', 'N', 'U1'),
+       ('S25001C', '25001', '2024-07-01 08:42', 'Blood culture bottle', '2024-07-01 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('25001', '1', 'S01', 'S01S1', 'S01', 'S25001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('25001', '2', 'S01', 'S01S1', 'S01', 'S25001A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-01 10:05', '2024-07-01 10:35'),
+       ('25001', '3', 'Y01', 'Y01S1', 'Y01', 'S25001B', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('25001', '4', 'Y01', 'Y01S1', 'Y01', 'S25001B', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-01 10:05', '2024-07-01 10:35'),
+       ('25001', '5', 'M01', 'M01S1', 'M01', 'S25001C', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-03 10:00', '2024-07-03 10:30'),
+       ('25001', '6', 'M01', 'M01S1', 'M01', 'S25001C', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-03 10:05', '2024-07-03 10:35');
+
+INSERT INTO stool_result (bmc_slno, bmc_cnt, pd_code, src_pus, src_rbc, src_ova, src_cyst, src_trupo, src_others, src_occult)
+VALUES ('25001', '1', 'S01S1', '4-6 /hpf', 'Nil', 'Not seen', 'Not seen', 'Not seen', NULL, 'Negative'),
+       ('25001', '2', 'S01S1', '2-3 /hpf', 'Nil', 'Not seen', 'Not seen', 'Not seen', NULL, 'Negative');
+
+INSERT INTO blood_group_result (bmc_slno, bmc_cnt, pd_code, bgc_grpname, bgc_rhtype, bgc_remarks, bgc_remarks_type)
+VALUES ('25001', '3', 'Y01S1', NULL, 'P', NULL, 'Rh (D) positive by tube method.'),
+       ('25001', '4', 'Y01S1', NULL, 'P', NULL, 'Rh (D) positive by gel card.');
+
+INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, mrd_colldate, mrd_reporttime, mrc_labno,
+    mrc_culturereport, centralline, nosocomial)
+VALUES ('MR25001A', '25001', '5', 'M01S1', 'Aerobic blood culture (automated)', '2024-07-01 08:42', '2024-07-03 10:30',
+        'MB-24-2501', 'No growth after five days of incubation.', 'N', 'N'),
+       ('MR25001B', '25001', '6', 'M01S1', 'Aerobic blood culture (automated)', '2024-07-01 08:42', '2024-07-03 10:35',
+        'MB-24-2502', 'No growth after five days of incubation.', 'N', 'N');

@@ -103,76 +103,77 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             _FileData = _FileData.Replace("[ResultVerified]", "")
                         End If
+                        ' Each label's "[:]" is set once its label is: ":" after label text, "" after a
+                        ' blanked label.
+                        Dim labelledSeparator As New Regex("(?<=[^>\]\s]\s*)\[:\]"), blankSeparator As New Regex("(?<=>\s*)\[:\]")
                         If Not IsDBNull(_patTable.Rows(patcounts)("IP_NO")) Then
                             _FileData = _FileData.Replace("[IP #]", "IP #")
-                            ' Replace swaps every "[:]" in the template at once, so whichever
-                            ' branch runs first here sets the separator for every label. The later
-                            ' "[:]" replacements for bed, ward, type and department find none
-                            ' left.
-                            _FileData = _FileData.Replace("[:]", ":")
+                            ' The separator of this label only: the labels not yet handled keep
+                            ' their "[:]".
+                            _FileData = labelledSeparator.Replace(_FileData, ":")
                             _FileData = _FileData.Replace("[IpNo]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("IP_NO").ToString()))
                         Else
                             _FileData = _FileData.Replace("[IP #]", "")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                             _FileData = _FileData.Replace("[IpNo]", "")
                         End If
                         If Not IsDBNull(_patTable.Rows(patcounts)("IP_NO")) Then
                             _FileData = _FileData.Replace("[IP #]", "IP #")
-                            _FileData = _FileData.Replace("[:]", ":")
+                            _FileData = labelledSeparator.Replace(_FileData, ":")
                             _FileData = _FileData.Replace("[IpNo]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("IP_NO").ToString()))
                             ' IPD or OPD is chosen only by whether IP_NO is present.
                             _FileData = _FileData.Replace("[IPOPDIND]", "IPD")
                             If Not IsDBNull(_patTable.Rows(patcounts)("BDC_NO")) Then
                                 _FileData = _FileData.Replace("[Bed #]", "Bed #")
-                                _FileData = _FileData.Replace("[:]", ":")
+                                _FileData = labelledSeparator.Replace(_FileData, ":")
                                 _FileData = _FileData.Replace("[BedNo]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("BDC_NO").ToString()))
                             Else
                                 ' The bed label becomes a single space rather than an empty
                                 ' string.
                                 _FileData = _FileData.Replace("[Bed #]", " ")
-                                _FileData = _FileData.Replace("[:]", "")
+                                _FileData = blankSeparator.Replace(_FileData, "")
                                 _FileData = _FileData.Replace("[BedNo]", "")
                             End If
                             If Not IsDBNull(_patTable.Rows(patcounts)("NSC_DESC")) Then
                                 _FileData = _FileData.Replace("[Ward]", "Ward")
-                                _FileData = _FileData.Replace("[:]", ":")
+                                _FileData = labelledSeparator.Replace(_FileData, ":")
                                 _FileData = _FileData.Replace("[WardName]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("NSC_DESC").ToString()))
                             Else
                                 _FileData = _FileData.Replace("[Ward]", "")
-                                _FileData = _FileData.Replace("[:]", "")
+                                _FileData = blankSeparator.Replace(_FileData, "")
                                 _FileData = _FileData.Replace("[WardName]", "")
                             End If
                         Else
                             _FileData = _FileData.Replace("[IP #]", "")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                             _FileData = _FileData.Replace("[IpNo]", "")
                             _FileData = _FileData.Replace("[IPOPDIND]", "OPD")
                             _FileData = _FileData.Replace("[Bed #]", " ")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                             _FileData = _FileData.Replace("[BedNo]", "")
                             _FileData = _FileData.Replace("[Ward]", "")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                             _FileData = _FileData.Replace("[WardName]", "")
                         End If
                         ' The patient type label depends on PT_NO, while its value comes from
                         ' PTC_DESC.
                         If Not IsDBNull(_patTable.Rows(patcounts)("PT_NO")) Then
                             _FileData = _FileData.Replace("[PatType]", "Patient Type")
-                            _FileData = _FileData.Replace("[:]", ":")
+                            _FileData = labelledSeparator.Replace(_FileData, ":")
                             _FileData = _FileData.Replace("[PatientType]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("PTC_DESC") & ""))
                         Else
                             _FileData = _FileData.Replace("[PatientType]", "")
                             _FileData = _FileData.Replace("[PatType]", "")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                         End If
                         If Not IsDBNull(_patTable.Rows(patcounts)("DPC_DESC")) Then
                             _FileData = _FileData.Replace("[Dept./Unit]", "Dept./Unit")
-                            _FileData = _FileData.Replace("[:]", ":")
+                            _FileData = labelledSeparator.Replace(_FileData, ":")
                             _FileData = _FileData.Replace("[Dept]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("DPC_DESC").ToString()))
                         Else
                             _FileData = _FileData.Replace("[Dept]", "")
                             _FileData = _FileData.Replace("[Dept./Unit]", "")
-                            _FileData = _FileData.Replace("[:]", "")
+                            _FileData = blankSeparator.Replace(_FileData, "")
                         End If
                         If Not IsDBNull(_patTable.Rows(patcounts)("SMC_SLNO")) Then
                             _FileData = _FileData.Replace("[SampleNo]", HttpUtility.HtmlEncode(_patTable.Rows(patcounts)("SMC_SLNO").ToString()))
@@ -217,9 +218,12 @@ Partial Class LabResult_ResultPrintPreview
                             _FileData = _FileData.Replace("[Insured]", "")
                         End If
                     Else
-                        ' Placeholders not replaced here, such as [AcceptDate], [RefBy] and
-                        ' [RequestedDate], stay in the output as written in the template.
                         _FileData = _FileData.Replace("[SampleDate]", "")
+                        _FileData = _FileData.Replace("[AcceptDate]", "")
+                        _FileData = _FileData.Replace("[AcceptDate:]", "")
+                        _FileData = _FileData.Replace("[RefBy]", "")
+                        _FileData = _FileData.Replace("[RequestedDate]", "")
+                        _FileData = _FileData.Replace("[RequestedDateHead]", "")
                         _FileData = _FileData.Replace("[ResultReady]", "")
                         _FileData = _FileData.Replace("[ResultVerified]", "")
                         _FileData = _FileData.Replace("[IP #]", "")
@@ -390,7 +394,9 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(tech_DESIG.ToString()))
             Else
                 _FileData = _FileData.Replace("[TestGroup]", "")
-                ' When there are no result rows, the technician placeholders are left untouched.
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 resultvalue = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             _FileData = _FileData.Replace("[LabresultData]", resultvalue.ToString().Trim())
@@ -399,7 +405,8 @@ Partial Class LabResult_ResultPrintPreview
             _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
             Return resultvalue
         Catch ex As Exception
-            ' Any failure returns "Error !" without logging. _FileData may be left partly filled.
+            ' Any failure is logged and returns "Error !". _FileData may be left partly filled.
+            _genFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return "Error !"
         End Try
     End Function

@@ -92,19 +92,21 @@ Partial Class LabResult_ResultPrintPreview
                 End If
             End If
 
-            ' This runs even when there are no rows, so the placeholder becomes empty instead of
+            ' This runs even when there are no rows, so the placeholders become empty instead of
             ' staying in the output.
             _FileData = _FileData.Replace("[StoolResult]", StoolResults.ToString)
+            _FileData = _FileData.Replace("[TestGroup]", "")
             Dim dtSign As DataTable
             dtSign = New LabResultBLL().GetLabTechnicianSignatures("L")
             Dim dtLabTech As DataTable
             dtLabTech = New LabResultBLL().GetLabTechnician("", "")
             Dim LabTechNameDetailNew As String
-            Dim LabTechNameDetail, LabTechQualification, LabTechDesig As String
+            Dim LabTechNameDetail, LabTechQualification, LabTechDesig, LabTechNames As String
             LabTechNameDetailNew = ""
             LabTechQualification = ""
             LabTechNameDetail = ""
             LabTechDesig = ""
+            LabTechNames = ""
             Dim LabTechRows() As DataRow, SignRows() As DataRow
             ' With no stool rows, _dtTestName stays empty and the technician placeholders are
             ' replaced with empty strings.
@@ -116,8 +118,9 @@ Partial Class LabResult_ResultPrintPreview
                             ' Name, qualification and designation are overwritten for each
                             ' technician, so they hold the last match. LabTechNameDetailNew
                             ' meanwhile gets every matched technician's signature and name
-                            ' appended.
+                            ' appended, and LabTechNames every name.
                             LabTechNameDetail = LabTechRows(0)("LTC_DESC")
+                            LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNameDetail
                             LabTechQualification = If(IsDBNull(LabTechRows(0)("LTC_QUALIFICATION")), "", LabTechRows(0)("LTC_QUALIFICATION").ToString)
                             LabTechDesig = If(IsDBNull(LabTechRows(0)("LTC_DESG")), "", LabTechRows(0)("LTC_DESG").ToString)
 
@@ -153,18 +156,18 @@ Partial Class LabResult_ResultPrintPreview
                 If dt.Rows.Count > 0 Then
 
                     ' Signatures stay only when the user's menu data holds a SIGNATURE entry.
-                    ' Without one, or when the menu table is Nothing, only the last technician's
-                    ' plain name is printed. An empty but non-null menu table keeps the signature
+                    ' Without one, or when the menu table is Nothing, the technicians' plain
+                    ' names are printed. An empty but non-null menu table keeps the signature
                     ' block.
                     Dim rows As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                     If rows > 0 Then
                     Else
-                        LabTechNameDetailNew = LabTechNameDetail
+                        LabTechNameDetailNew = LabTechNames
                     End If
 
                 End If
             Else
-                LabTechNameDetailNew = LabTechNameDetail
+                LabTechNameDetailNew = LabTechNames
             End If
 
 
@@ -267,11 +270,12 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dtLabTech1 As DataTable
                 dtLabTech1 = New LabResultBLL().GetLabTechnician("", "")
                 Dim LabTechNameDetailNew As String
-                Dim LabTechNameDetail, LabTechQualification, LabTechDesig As String
+                Dim LabTechNameDetail, LabTechQualification, LabTechDesig, LabTechNames As String
                 LabTechNameDetailNew = ""
                 LabTechQualification = ""
                 LabTechNameDetail = ""
                 LabTechDesig = ""
+                LabTechNames = ""
 
                 Dim LabTechRows() As DataRow, SignRows() As DataRow
                 ' One pass per distinct LT_CODE in the results. The same overwrite and append rule
@@ -282,6 +286,7 @@ Partial Class LabResult_ResultPrintPreview
                         If IsNothing(LabTechRows) = False Then
                             If LabTechRows.Count > 0 Then
                                 LabTechNameDetail = LabTechRows(0)("LTC_DESC")
+                                LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNameDetail
                                 LabTechQualification = If(IsDBNull(LabTechRows(0)("LTC_QUALIFICATION")), "", LabTechRows(0)("LTC_QUALIFICATION").ToString)
                                 LabTechDesig = If(IsDBNull(LabTechRows(0)("LTC_DESG")), "", LabTechRows(0)("LTC_DESG").ToString)
 
@@ -317,12 +322,12 @@ Partial Class LabResult_ResultPrintPreview
                         Dim rows As Integer = dt1.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If rows > 0 Then
                         Else
-                            LabTechNameDetailNew = LabTechNameDetail
+                            LabTechNameDetailNew = LabTechNames
                         End If
 
                     End If
                 Else
-                    LabTechNameDetailNew = LabTechNameDetail
+                    LabTechNameDetailNew = LabTechNames
                 End If
 
 
@@ -333,9 +338,13 @@ Partial Class LabResult_ResultPrintPreview
 
             Else
 
-                ' With no rows, the heading is blanked and a "No Result Found" table replaces the
-                ' results.
+                ' With no rows, the heading, test name and technician are blanked and a "No Result
+                ' Found" table replaces the results.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 LabResult = "<table><tr><td>No Result Found</td></tr></table>"
             End If
 

@@ -38,7 +38,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim Lno As String = FileData
 
                 Dim DR As DataView = New DataView(DT_HPR)
-                Dim Dt_Fcheck As DataTable = DR.ToTable(True, "HPC_FCHECKDOCODE")
+                Dim Dt_Fcheck As DataTable = DR.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
 
                 Dim LabNo As String = "", TestGroupName As String = ""
                 If DT_HPR.Rows(0).Item("TSC_CHECKED") = "P" Then
@@ -155,7 +155,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim dtIntr As DataTable
                 Dim ttlRow As Integer
-                Dim Techname As String = "", LabTechName As String = "", LabTechQualification As String = "", LabTechDesig As String = ""
+                Dim Techname As String = "", LabTechName As String = "", LabTechQualification As String = "", LabTechDesig As String = "", TechNames As String = ""
                 For ttlRow = 0 To DT_LABT.Rows.Count - 1
 
                     If Not IsNothing(dtLabTech) Then
@@ -164,6 +164,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             If row.Count > 0 Then
 
                                 Techname = HttpUtility.HtmlEncode(CStr(row(0)("LTC_DESC")))
+                                TechNames &= If(TechNames.Length > 0, " <br/>", "") & Techname
                                 LabTechQualification = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", HttpUtility.HtmlEncode(row(0)("LTC_QUALIFICATION").ToString))
                                 LabTechDesig = If(IsDBNull(row(0)("LTC_DESG")), "", HttpUtility.HtmlEncode(row(0)("LTC_DESG").ToString))
 
@@ -193,7 +194,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     For i As Integer = 0 To Dt_Fcheck.Rows.Count - 1
                         If Not IsDBNull(Dt_Fcheck.Rows(i)("HPC_FCHECKDOCODE")) Then
                             Dim DrSign As DataTable = New Cylaza.Mediware.CAS.Domain.DoctorBLL().GetDoctorSignature(Dt_Fcheck.Rows(i)("HPC_FCHECKDOCODE").ToString)
-                            fcheck = HttpUtility.HtmlEncode(DT_HPR.Rows(0).Item("FCHECKDOCTOR").ToString)
+                            fcheck = HttpUtility.HtmlEncode(Dt_Fcheck.Rows(i).Item("FCHECKDOCTOR").ToString)
+                            If Signature.Length > 0 Then Signature &= " <br/>"
                             If Not DrSign Is Nothing AndAlso DrSign.Rows.Count > 0 Then
                                 Dim Bytes As Byte() = CType(DrSign.Rows(0)("SIG"), Byte())
                                 Dim ms As New MemoryStream(Bytes)
@@ -201,19 +203,14 @@ Partial Public Class LabResult_ResultPrintPreview
                                 Dim imageBase64Data As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                 Signature &= "<img src='" & imageBase64Data & "'  height='50' /> <br/>"
                                 Signature &= "" & fcheck & ""
-
-                                FileData = FileData.Replace("[VerifiedDoctor]", Signature.ToString())
                             Else
                                 Signature &= "" & fcheck & ""
-                                FileData = FileData.Replace("[VerifiedDoctor]", Signature.ToString())
-
                             End If
                         End If
 
                     Next
-                    If Signature.Length = 0 Then
-                        FileData = FileData.Replace("[VerifiedDoctor]", "")
-                    End If
+                    ' Every checking doctor's signature and name, or "" when no code is set.
+                    FileData = FileData.Replace("[VerifiedDoctor]", Signature.ToString())
                 Else
                     FileData = FileData.Replace("[VerifiedDoctor]", "")
                 End If
@@ -223,11 +220,11 @@ Partial Public Class LabResult_ResultPrintPreview
                     If dt.Rows.Count > 0 Then
                         Dim chk As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If chk <= 0 Then
-                            LabTechName = Techname
+                            LabTechName = TechNames
                         End If
                     End If
                 Else
-                    LabTechName = Techname
+                    LabTechName = TechNames
                 End If
 
 

@@ -124,7 +124,9 @@ Partial Public Class LabResult_ResultPrintPreview
 
                     If masterData = 1 Then
                         Dim NoGrowth As DataTable
-                        NoGrowth = New DataView(_ggdt).ToTable(True, "ORGCODE", "GROWTH").Select("[ORGCODE] IS NOT NULL", "").CopyToDataTable()
+                        Dim GrowthRows As DataRow() = New DataView(_ggdt).ToTable(True, "ORGCODE", "GROWTH").Select("[ORGCODE] IS NOT NULL", "")
+                        ' Rows that all lack an organism code leave no row here, and take the list form below.
+                        NoGrowth = If(GrowthRows.Any, GrowthRows.CopyToDataTable(), New DataTable)
                         If NoGrowth.Rows.Count = 1 Then
 
                             If NoGrowth.Rows(0)("ORGCODE") = "NGRO" Then
@@ -887,9 +889,10 @@ Antibiotics:
                 Dim _adtLabTech As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L"c)
                 Dim _LabTechT As DataTable = New LabResultBLL().GetLabTechnician("", "")
 
-                Dim Labtech, LabTechQual, LabTechNew, LabTechDesig As String
+                Dim Labtech, LabTechQual, LabTechNew, LabTechDesig, LabTechNames As String
                 Dim _arrLabTech, _drLabTech As DataRow()
                 Labtech = ""
+                LabTechNames = ""
                 LabTechQual = ""
                 LabTechNew = ""
                 LabTechDesig = ""
@@ -901,6 +904,7 @@ Antibiotics:
                         _drLabTech = _LabTechT.Select("[LT_CODE]='" & MasterTable.Rows(i1)("LT_CODE").ToString() & "'")
                         If Not IsNothing(_drLabTech) AndAlso _drLabTech.Count > 0 Then
                             LabTechNew = _drLabTech(0)("LTC_DESC")
+                            LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNew
                             LabTechQual = If(IsDBNull(_drLabTech(0)("LTC_QUALIFICATION")), "", _drLabTech(0)("LTC_QUALIFICATION").ToString())
                             LabTechDesig = If(IsDBNull(_drLabTech(0)("LTC_DESG")), "", _drLabTech(0)("LTC_DESG").ToString())
                             If Not IsNothing(_adtLabTech) AndAlso _adtLabTech.Rows.Count > 0 Then
@@ -926,11 +930,11 @@ Antibiotics:
                         Dim _drs As Integer = _dtPres.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If _drs > 0 Then
                         Else
-                            Labtech = LabTechNew
+                            Labtech = LabTechNames
                         End If
                     End If
                 Else
-                    Labtech = LabTechNew
+                    Labtech = LabTechNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", Labtech.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", LabTechQual.ToString())

@@ -57,6 +57,21 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub CombinedHeaderSetsEachLabelsSeparatorAndLeavesNoPlaceholderInTreeView()
+        ' An outpatient: no IP, bed or ward labels, but a patient type and a department.
+        Assert.Contains("Patient Type : General Dept./Unit : General Medicine", PdfText("Page=Combined&BmcSlno=2001"))
+        Assert.DoesNotContain("[", PdfText("Page=Combined&BmcSlno=2001&TreeView=Y"))
+    End Sub
+
+    <Fact>
+    Public Sub CombinedSectionsNameEveryTechnicianForAUserWithoutSignatures()
+        ' Bill 25001 has stool, Rh typing and microbiology sections, each by LT1 and LT2; user U2 has no SIGNATURE right.
+        Dim pages = PdfPages("HoCode=H1&usercode=U2&Page=Combined&BmcSlno=25001")
+        Assert.Equal(3, pages.Count)
+        Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
+    End Sub
+
+    <Fact>
     Public Sub BillWithNoResultsPrintsNothing()
         Dim answer = AsText(Fetch("BmcSlno=1006"))
         Assert.DoesNotContain("%PDF", answer)
