@@ -483,3 +483,23 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'CTX', 'S', '1', '28'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
+
+-- User U22 'guest' holds no menu rights at all (an empty rights table). Bill 22001 (PT0002): a cytology result whose
+-- only finding is its categorical diagnosis, negative for intraepithelial lesion (no organism, no reactive change).
+INSERT INTO app_user (us_code, usc_name, ho_code, lt_code)
+VALUES ('U22', 'guest', 'H1', NULL);
+
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('22001', 'B22001', 'PT0002', 'H1', '2024-07-22 08:30', 'D1', 'IP0001', 'Gynaecology', 'N', 'Y', NULL, NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S22001A', '22001', '2024-07-22 09:00', 'Cervical smear', '2024-07-22 09:30', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('22001', '1', 'T01', 'T01S1', 'T01', 'S22001A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-23 10:00', '2024-07-23 10:30');
+
+INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
+    cyc_spc_adequacy_csmear, cyc_cat_diagnosis)
+VALUES ('22001', '1', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y',
+        'Y', 'Y');

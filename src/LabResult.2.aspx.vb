@@ -148,6 +148,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' Without the SIGNATURE menu entry, the name of the last matched technician
                     ' alone replaces all the accumulated images and names.
                     If ISLabSignature <= 0 Then SigText = HttpUtility.HtmlEncode(TechnicianName)
+                Else
+                    SigText = HttpUtility.HtmlEncode(TechnicianName)
                 End If
             Else
                 SigText = HttpUtility.HtmlEncode(TechnicianName)

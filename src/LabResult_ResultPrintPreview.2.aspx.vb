@@ -706,10 +706,26 @@ Partial Public Class LabResult_ResultPrintPreview
                                 strResult = strResult & "</tr>"
                             End If
                         End If
-                        ' Categorical Diagnosis sits inside the section II block opened above. It
-                        ' prints only when an organism or reactive-change flag is also set. Rows
-                        ' where only the CYC_CAT_DIAGNOSIS flags are "Y" show no diagnosis at all.
-                        If ifgotnegativetodiagnosis = True Then
+                    End If
+                    ' Categorical Diagnosis stands apart from section II, so a row whose only
+                    ' findings are the CYC_CAT_DIAGNOSIS flags still prints its diagnosis.
+                    If ifgotnegativetodiagnosis = True Then
+                        strResult = strResult & "<tr> "
+                        strResult = strResult & "       <td style='height:10px;'></td>"
+                        strResult = strResult & "       <td style='height:10px;'></td>"
+                        strResult = strResult & "       <td style='height:10px;'></td>"
+                        strResult = strResult & "       <td style='height:10px;'></td>"
+                        strResult = strResult & "</tr>"
+                        strResult = strResult & "<tr> "
+                        strResult = strResult & "       <td nowrap width='2px'></td>"
+                        strResult = strResult & "       <td   style='height:20px;font-weight:bold;Vertical-align:middle;text-align:left;'><span style='border-bottom:1px solid #000;'>Categorical Diagnosis</span></td>"
+                        strResult = strResult & "       <td style=''></td>"
+                        strResult = strResult & "       <td style=''></td>"
+                        strResult = strResult & "</tr>"
+                        ' Reset so the diagnosis list starts at 1.
+                        cntl = 0
+                        If newline("CYC_CAT_DIAGNOSIS").ToString.Trim().ToUpper() = "Y" Then
+                            cntl = cntl + 1
                             strResult = strResult & "<tr> "
                             strResult = strResult & "       <td style='height:10px;'></td>"
                             strResult = strResult & "       <td style='height:10px;'></td>"
@@ -718,59 +734,41 @@ Partial Public Class LabResult_ResultPrintPreview
                             strResult = strResult & "</tr>"
                             strResult = strResult & "<tr> "
                             strResult = strResult & "       <td nowrap width='2px'></td>"
-                            strResult = strResult & "       <td   style='height:20px;font-weight:bold;Vertical-align:middle;text-align:left;'><span style='border-bottom:1px solid #000;'>Categorical Diagnosis</span></td>"
-                            strResult = strResult & "       <td style=''></td>"
+                            strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Negative for intraepithelial Lesion or Malignancy</td>"
+                            strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
                             strResult = strResult & "       <td style=''></td>"
                             strResult = strResult & "</tr>"
-                            ' Reset so the diagnosis list starts at 1.
-                            cntl = 0
-                            If newline("CYC_CAT_DIAGNOSIS").ToString.Trim().ToUpper() = "Y" Then
-                                cntl = cntl + 1
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "</tr>"
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td nowrap width='2px'></td>"
-                                strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Negative for intraepithelial Lesion or Malignancy</td>"
-                                strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
-                                strResult = strResult & "       <td style=''></td>"
-                                strResult = strResult & "</tr>"
-                            End If
-                            If newline("CYC_CAT_DIAGNOSIS_ECA").ToString.Trim().ToUpper() = "Y" Then
-                                cntl = cntl + 1
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "</tr>"
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td nowrap width='2px'></td>"
-                                strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Epithelial Cell Abnormality</td>"
-                                strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
-                                strResult = strResult & "       <td style=''></td>"
-                                strResult = strResult & "</tr>"
-                            End If
-                            If newline("CYC_CAT_DIAGNOSIS_OTHER").ToString.Trim().ToUpper() = "Y" Then
-                                cntl = cntl + 1
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "       <td style='height:10px;'></td>"
-                                strResult = strResult & "</tr>"
-                                strResult = strResult & "<tr> "
-                                strResult = strResult & "       <td nowrap width='2px'></td>"
-                                strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Other</td>"
-                                strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
-                                strResult = strResult & "       <td style=''></td>"
-                                strResult = strResult & "</tr>"
-                            End If
                         End If
-
+                        If newline("CYC_CAT_DIAGNOSIS_ECA").ToString.Trim().ToUpper() = "Y" Then
+                            cntl = cntl + 1
+                            strResult = strResult & "<tr> "
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "</tr>"
+                            strResult = strResult & "<tr> "
+                            strResult = strResult & "       <td nowrap width='2px'></td>"
+                            strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Epithelial Cell Abnormality</td>"
+                            strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
+                            strResult = strResult & "       <td style=''></td>"
+                            strResult = strResult & "</tr>"
+                        End If
+                        If newline("CYC_CAT_DIAGNOSIS_OTHER").ToString.Trim().ToUpper() = "Y" Then
+                            cntl = cntl + 1
+                            strResult = strResult & "<tr> "
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "       <td style='height:10px;'></td>"
+                            strResult = strResult & "</tr>"
+                            strResult = strResult & "<tr> "
+                            strResult = strResult & "       <td nowrap width='2px'></td>"
+                            strResult = strResult & "       <td style=''>&nbsp;&nbsp;&nbsp;" & cntl.ToString & ".&nbsp;Other</td>"
+                            strResult = strResult & "       <td   style='height:20px;Vertical-align:middle;text-align:left;'></td>"
+                            strResult = strResult & "       <td style=''></td>"
+                            strResult = strResult & "</tr>"
+                        End If
                     End If
                     strResult = strResult & "</table> "
                     strResult = strResult & "</td> "
@@ -858,8 +856,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 ' Signature images stay in the technician text only when the user's menu data for
                 ' "LR"/"S" holds an entry with CMENU_UNIQUEID 'SIGNATURE'. If the table is
-                ' Nothing, or has rows but no such entry, the images are dropped. An empty table
-                ' with no rows falls through both checks, so the images built above stay in place.
+                ' Nothing, has no rows, or has rows but no such entry, the images are dropped.
                 dtAuthenticationInMenuSecurity = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtAuthenticationInMenuSecurity) Then
                     If dtAuthenticationInMenuSecurity.Rows.Count > 0 Then
@@ -874,9 +871,11 @@ Partial Public Class LabResult_ResultPrintPreview
                             ' that one name is printed and none of the signatures.
                             strLabTechnician = strLab
                         End If
+                    Else
+                        strLabTechnician = strLab
                     End If
                 Else
-                    ' Same outcome as the branch above when the menu lookup returns Nothing.
+                    ' Same outcome as the branches above when the menu lookup returns Nothing.
                     strLabTechnician = strLab
                 End If
                 ' The technician placeholders are replaced only when result rows exist. See the

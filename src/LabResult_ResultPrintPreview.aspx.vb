@@ -226,9 +226,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     End If
                 Next
                 ' Signature images appear only when the current user's menu data holds a SIGNATURE
-                ' entry. Without it, or when no menu table comes back, only the last technician's
-                ' name is printed and all images and other names are dropped. A table with zero
-                ' rows keeps the full signature block.
+                ' entry. Without it, or when the menu table is missing or empty, only the last
+                ' technician's name is printed and all images and other names are dropped.
                 dtUserMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtUserMenu) Then
                     If dtUserMenu.Rows.Count > 0 Then
@@ -238,6 +237,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         Else
                             LabTechSign = LabTechnician
                         End If
+                    Else
+                        LabTechSign = LabTechnician
                     End If
                 Else
                     LabTechSign = LabTechnician
@@ -486,6 +487,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         Else
                             LabTechSign = LabTechnician
                         End If
+                    Else
+                        LabTechSign = LabTechnician
                     End If
                 Else
                     LabTechSign = LabTechnician

@@ -1540,6 +1540,9 @@ skiporg:
 
                             Case "8"
                                 Dim iCNT As Integer = 0
+                                ' MIC and interpretation values such as "<0.25" are stored text and
+                                ' are escaped once here, as the other layouts escape their MIC cells.
+                                HtmlEncodeTextColumns(dtSensitivity, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
                                 ' Layouts 8 and 9 have no heading line, and each table row holds
                                 ' one antibiotic instead of two.
                                 OrderedOrgCntName = OrderedOrgCntName & "<div align='left'>"
@@ -1626,6 +1629,7 @@ skiporg:
                                 Next
                             Case "9"
                                 Dim iCNT As Integer = 0
+                                HtmlEncodeTextColumns(dtSensitivity, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
                                 OrderedOrgCntName = OrderedOrgCntName & "<div align='left'>"
                                 OrderedOrgCntName = OrderedOrgCntName & "<table width='100%'  cellpadding='2' cellspacing='0' >"
                                 OrderedOrgCntName = OrderedOrgCntName & "<tr>"
@@ -1813,13 +1817,14 @@ skiporg:
                 If Not IsNothing(dtmenurights) Then
                     If dtmenurights.Rows.Count > 0 Then
                         Dim iCheck As Integer = dtmenurights.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        ' Without the SIGNATURE right, or when the rights table is Nothing,
-                        ' LTBlock becomes the last technician's plain name. All signature images
-                        ' and the names of earlier technicians are dropped. An empty rights table
-                        ' that is not Nothing keeps the full block.
+                        ' Without the SIGNATURE right, or when the rights table is Nothing or
+                        ' empty, LTBlock becomes the last technician's plain name. All signature
+                        ' images and the names of earlier technicians are dropped.
                         If iCheck <= 0 Then
                             LTBlock = LTName
                         End If
+                    Else
+                        LTBlock = LTName
                     End If
                 Else
                     LTBlock = LTName

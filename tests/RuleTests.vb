@@ -63,4 +63,28 @@ Public Class RuleTests
         Assert.Contains("<div id=""PrintAreaDiv""></div>", answer)
     End Sub
 
+    <Fact>
+    Public Sub CytologyCategoricalDiagnosisPrintsWithoutOtherFindings()
+        ' Bill 22001 has a categorical diagnosis alone. The narrow cells break its words across lines.
+        Dim report = PdfText("BmcSlno=22001").Replace(" ", "")
+        Assert.Contains("CategoricalDiagnosis", report)
+        Assert.Contains("intraepithelialLesionorMalignancy", report)
+    End Sub
+
+    <Theory>
+    <InlineData("2004")>
+    <InlineData("2005")>
+    <InlineData("2011")>
+    <InlineData("2012")>
+    <InlineData("2019")>
+    Public Sub UserWithNoMenuRightsGetsNoTechnicianSignature(bill As String)
+        ' U2 has menu rights but not SIGNATURE; U22 has no menu rights at all. Signatures are the 8-bit images.
+        Dim signatures = Function(user As String)
+                             Using doc = OpenPdf(Fetch("HoCode=H1&usercode=" & user & "&BmcSlno=" & bill))
+                                 Return doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8))
+                             End Using
+                         End Function
+        Assert.Equal(signatures("U2"), signatures("U22"))
+    End Sub
+
 End Class
