@@ -483,3 +483,28 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'CTX', 'S', '1', '28'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
+
+-- 23001: a culture line whose entry is not made yet (no micro_result row). 23002: histopathology whose additional
+-- comment and plain-text addendum hold addresses in angle brackets.
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('23001', 'B23001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '41', NULL),
+       ('23002', 'B23002', 'PT0001', 'H1', '2024-07-02 08:30', 'D1', NULL, 'Gastroenterology', 'N', 'N', '42', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S23001A', '23001', '2024-07-01 08:40', 'Midstream urine', '2024-07-01 09:00', 'N', 'U1'),
+       ('S23002A', '23002', '2024-07-02 09:00', 'Tissue in formalin', '2024-07-02 11:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('23001', '1', 'L01', 'L01S1', 'L01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23002', '1', 'H01', 'H01S1', 'H01', 'S23002A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-04 15:00', '2024-07-04 16:00');
+
+INSERT INTO histo_result (bmc_slno, bmc_cnt, pd_code, lab_no, hpd_collect, hpd_recvd, hpd_reporton, hdc_hosp, hpc_doctor,
+    hdc_additional, hpc_specimen, hpc_sitetaken, hpc_history, hpc_clinical, hpc_macroscopic, hpc_microscopic, hpc_diagnosis,
+    hdc_comment, hdc_commentdetl, hpc_addendum, hpc_fcheckdocode, hpd_addendumdate)
+VALUES ('23002', '1', 'H01S1', 'HP-24-23002', '2024-07-02 09:00', '2024-07-02 11:00', '2024-07-04 16:00', 'City General Hospital',
+        'Dr. John Carter', 'Slides were sent to Dr. Sara Mehta <s.mehta@example.test> for review.', 'One',
+        'Duodenum, endoscopic biopsy', 'Chronic diarrhoea.', 'Coeliac disease.',
+        'Four grey-white tissue bits, the largest 0.2 cm. All embedded.',
+        'Duodenal mucosa with normal villous architecture.', 'No pathological change.', NULL, NULL,
+        'Result phoned to Dr. John Carter <j.carter@example.test> on 05/07/2024.', 'D1', NULL);

@@ -65,7 +65,7 @@ Partial Class LabResult_ResultPrintPreview
                 ' ToTable(True, ...) keeps one row per distinct combination of the listed columns,
                 ' in order of first appearance in results, so groups print in the order GetResult
                 ' returns them. A group whose rows differ in TSC_CHECKED or TSC_PRINTED appears
-                ' once for each combination.
+                ' once for each combination, and only the first of its rows draws its tests.
                 Dim dtlResultGroup As DataTable = (New DataView(results)).ToTable(True, "PGC_DESC", "TSC_CHECKED", "TSC_PRINTED", "PG_CODE")
                 ' One row per distinct subgroup. TSC_MAIN_PDCODESUB is the parent code that
                 ' sub-tests are listed under, and PG_CODE and PD_CODE tie each subgroup back to
@@ -74,7 +74,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim dtlGroupResults As DataTable = (New DataView(results)).ToTable(True, "TESTGROUPRESULT", "PG_CODE", "PD_CODE")
                 Dim dtlSub As DataTable = (New DataView(results)).ToTable(True, "TSC_PDCODESUB")
+                Dim drawnGroups As String = ""
                 For Each row As DataRow In dtlResultGroup.Select
+                    If drawnGroups.Contains("'" & row("PG_CODE") & "'") Then Continue For
+                    drawnGroups &= "'" & row("PG_CODE") & "'"
                     ' Pagebrk selects the layout. With "N", each group gets its own centred
                     ' heading row spanning four columns, and the title carries only the status.
                     ' Any other value puts the group description and the status into the title,
@@ -85,14 +88,14 @@ Partial Class LabResult_ResultPrintPreview
                         ' DBNull with a string throws and the Catch would then return an empty
                         ' report. Null and "N" both read as unverified and "P" as provisional. Any
                         ' other TSC_CHECKED value counts as checked and falls through to the
-                        ' printed flag.
+                        ' printed flag, which is read as text so that a null reads as not printed.
                         If IsDBNull(row("TSC_CHECKED")) Then
                             strTblLbbc.Replace("[ResultGroup]", " UNVERIFIED RESULT ")
                         ElseIf row("TSC_CHECKED") = "P" Then
                             strTblLbbc.Replace("[ResultGroup]", " PROVISIONAL RESULT ")
                         ElseIf row("TSC_CHECKED") = "N" Then
                             strTblLbbc.Replace("[ResultGroup]", " UNVERIFIED RESULT ")
-                        ElseIf row("TSC_PRINTED") = "Y" Then
+                        ElseIf row("TSC_PRINTED").ToString = "Y" Then
                             If PrintStat = "D" Then
                                 strTblLbbc.Replace("[ResultGroup]", "DUPLICATE")
                             Else
@@ -137,11 +140,11 @@ Partial Class LabResult_ResultPrintPreview
                                 For Each rows As DataRow In results.Select("[TSC_MAIN_PDCODESUB]='" & rwtestsub("TSC_MAIN_PDCODESUB") & "' AND [PD_CODE]='" & rwtest("PD_CODE") & "'", "[TGN_NO] ASC")
                                     ' When a result row is the subgroup's parent test itself, its
                                     ' bold label is removed so the test is not named twice. The
-                                    ' search text has a space after "<b>", which is the form used
-                                    ' for group header rows. Replace clears every matching
-                                    ' occurrence already in the builder, not only the latest one.
+                                    ' search text is the form the subgroup heading above is written
+                                    ' in. Replace clears every matching occurrence already in the
+                                    ' builder, not only the latest one.
                                     If rows("TSC_PDCODESUB") = rwtestsub("TSC_MAIN_PDCODESUB") Then
-                                        Dim testgroup = "<b> " & rwtestsub("TESTSUBGROUPRESULT") & " </b>"
+                                        Dim testgroup = "<b>" & rwtestsub("TESTSUBGROUPRESULT") & " </b>"
                                         strTblLbbc.Replace(testgroup, "")
                                     End If
 
@@ -759,9 +762,8 @@ Partial Class LabResult_ResultPrintPreview
                         Dim predsub As String = ""
                         Dim subtests As String = ""
                         Dim ctr As Integer = 0
-                        ' Every distinct subgroup is visited here, across all groups, with no
-                        ' PG_CODE filter.
-                        For Each rwtestsub As DataRow In dtlTestSubGroupResults.Select()
+                        ' Every distinct subgroup of the current group is visited here.
+                        For Each rwtestsub As DataRow In dtlTestSubGroupResults.Select("[PG_CODE]='" & row("PG_CODE") & "'")
 
                             ' The subgroup heading is written unless its parent code equals the
                             ' first test group's PD_CODE. And evaluates both operands, and <>

@@ -127,9 +127,8 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                         End If
-                        ' In this method the names are appended with no separator between
-                        ' technicians.
-                        strImg = strImg + "" + LTechnician + ""
+                        ' Each name ends with a line break, so technicians do not run together.
+                        strImg = strImg + "" + LTechnician + " <br/>"
                     End If
                 End If
 
@@ -265,7 +264,7 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                         End If
-                        strImg = strImg + "" + LTechnician + ""
+                        strImg = strImg + "" + LTechnician + " <br/>"
                     End If
                 End If
 

@@ -222,7 +222,7 @@ Partial Class LabResult_ResultPrintPreview
 
                                 End If
 
-                                strSign += "" & ltcDesc & ""
+                                strSign += "" & ltcDesc & " <br/>"
 
                             End If
                         End If
@@ -281,7 +281,7 @@ Partial Class LabResult_ResultPrintPreview
             ' The error is logged and shown to the user, and the value placeholders are then
             ' blanked so raw tokens do not reach the printout.
             gFun.AddToLogFile("ResultPrintPreview.aspx > DrawSerologyTest()", ex, "", "")
-            gFun.RunScript(Me, "ShowError('Error','Error ! " + ex.Message.ToString + "');", True)
+            gFun.RunScript(Me, "ShowError('Error','Error ! " + HttpUtility.JavaScriptStringEncode(ex.Message.ToString) + "');", True)
             FileData = FileData.Replace("[TestGroup]", "")
             FileData = FileData.Replace("[EsCliDetails]", "")
             FileData = FileData.Replace("[ProDiagnosis]", "")

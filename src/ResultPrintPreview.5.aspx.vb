@@ -407,8 +407,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim findrow2() As DataRow
 
                 ' For each distinct technician code, the signature image (if one is stored) goes
-                ' first, then the name. Names follow one another with no separator. The
-                ' qualification and designation come from the last matched technician.
+                ' first, then the name and a line break. The qualification and designation come
+                ' from the last matched technician.
                 For i As Integer = 0 To (UniqueLTCcode.Rows.Count - 1)
                     If Not (IsNothing(LabTechList)) Then
                         findrow = LabTechList.Select("[LT_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
@@ -435,7 +435,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                     NewDrSignature &= "<img src='" & base64String & "'  height='50' /> <br/>"
                                 End If
                             End If
-                            NewDrSignature &= "" & LabTech & ""
+                            NewDrSignature &= "" & LabTech & " <br/>"
                         End If
                     End If
                 Next
@@ -492,6 +492,11 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Growth4]", "")
                 FileData = FileData.Replace("[AntibioticRanges]", "")
                 FileData = FileData.Replace("[Comments]", "")
+                FileData = FileData.Replace("[Smear]", "")
+                FileData = FileData.Replace("[AntiHead]", "")
+                FileData = FileData.Replace("[LabTechnician]", "")
+                FileData = FileData.Replace("[LabTechQualification]", "")
+                FileData = FileData.Replace("[LabTechDesig]", "")
             End If
 
         Catch ex As Exception

@@ -86,12 +86,12 @@ Partial Class LabResult_ResultPrintPreview
                     FileData = FileData.Replace("[TestName]", "")
 
                 Else
-                    FileData = FileData.Replace("[TestName]", ds.Rows(0)("pdc_desc"))
+                    FileData = FileData.Replace("[TestName]", Server.HtmlEncode(ds.Rows(0)("pdc_desc").ToString()))
                 End If
                 If IsDBNull(ds.Rows(0)("LAB_NO")) Then
                     FileData = FileData.Replace("[LabNo]", "")
                 Else
-                    FileData = FileData.Replace("[LabNo]", ds.Rows(0)("LAB_NO"))
+                    FileData = FileData.Replace("[LabNo]", Server.HtmlEncode(ds.Rows(0)("LAB_NO").ToString()))
                 End If
                 If IsDBNull(ds.Rows(0)("HDC_HOSP")) Then
                     FileData = FileData.Replace("[RefHospital]", "")
@@ -106,7 +106,7 @@ Partial Class LabResult_ResultPrintPreview
                 If IsDBNull(ds.Rows(0)("HDC_ADDITIONAL")) Then
                     FileData = FileData.Replace("[AddComment]", "")
                 Else
-                    FileData = FileData.Replace("[AddComment]", ds.Rows(0)("HDC_ADDITIONAL"))
+                    FileData = FileData.Replace("[AddComment]", Server.HtmlEncode(ds.Rows(0)("HDC_ADDITIONAL").ToString()))
                 End If
 
                 'NoOfSpecimen
@@ -352,7 +352,7 @@ Partial Class LabResult_ResultPrintPreview
                         If IsDBNull(ds.Rows(0)("HDC_COMMENT")) Then
                             FileData = FileData.Replace("[Comment]", "<b>Comment&nbsp;&nbsp;&nbsp;</b>")
                         Else
-                            FileData = FileData.Replace("[Comment]", "<b>" & ds.Rows(0)("HDC_COMMENT") & "</b>")
+                            FileData = FileData.Replace("[Comment]", "<b>" & Server.HtmlEncode(ds.Rows(0)("HDC_COMMENT").ToString()) & "</b>")
                         End If
 
 
@@ -388,6 +388,10 @@ Partial Class LabResult_ResultPrintPreview
                 Else
                     Dim input3 As String = ""
                     input3 = "" + ds.Rows(0)("HPC_ADDENDUM").ToString.Replace("&", " & ").Replace("& amp;", "&amp;").Replace("& lt;", "&lt;").Replace("& gt;", "&gt;").Replace("& nbsp;", "&nbsp;").Replace("& quot;", " &quot; ").Replace("& ndash;", " &ndash; ").Replace("& mdash;", " &mdash; ").Replace("& #39;", " &#39; ").Replace("<br />", " <span><br /></span> ")
+                    ' As in the fields above, text without markup is encoded and keeps its line breaks.
+                    If Regex.Matches(input3, p3, options3).Count = 0 Then
+                        input3 = ds.Rows(0)("HPC_ADDENDUM").ToString().Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />")
+                    End If
                     FileData = FileData.Replace("[Addendum]", input3)
                     FileData = FileData.Replace("[Addendumcol]", ":")
                     FileData = FileData.Replace("[AddendumHead]", "Addendum")
@@ -433,7 +437,7 @@ Partial Class LabResult_ResultPrintPreview
                                         End If
                                     End If
                                 End If
-                                doctext = doctext & "" & stechname & ""
+                                doctext = doctext & "" & stechname & " <br/>"
                             End If
                         End If
                     End If
@@ -441,36 +445,35 @@ Partial Class LabResult_ResultPrintPreview
                 Next
                 Dim BoolFlagDoc As String = ""
                 Dim strVerCnt As String = ""
+                Dim VeriQuali As String = ""
+                Dim VeriDesg As String = ""
                 If Not dtDoccode Is Nothing Then
 
 
                     If dtDoccode.Rows.Count > 0 Then
 
 
+                        ' Each verifying doctor adds a signature and the name from a line of that
+                        ' doctor's; the qualification and designation are the last doctor's.
                         For Doc As Integer = 0 To dtDoccode.Rows.Count - 1
                             If Not IsDBNull(dtDoccode.Rows(Doc)("HPC_FCHECKDOCODE")) Then
                                 Dim dtSinVer As DataTable = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnicianSignatures("D")
                                 Dim foundRows As DataRow()
                                 foundRows = dtSinVer.Select("[DO_CODE]='" & dtDoccode.Rows(Doc)("HPC_FCHECKDOCODE").ToString & "'")
-                                Dim VerifiedBy As String = Server.HtmlEncode(ds.Rows(0)("FCHECKDOCTOR").ToString)
-                                Dim VeriQuali As String = Server.HtmlEncode(ds.Rows(0)("DOC_QUAL").ToString)
-                                Dim VeriDesg As String = Server.HtmlEncode(ds.Rows(0)("DTC_DESC").ToString)
-                                Dim VeriGoPhone As String = ds.Rows(0)("ALIASNAME").ToString
+                                Dim docRow As DataRow = ds.Select("[HPC_FCHECKDOCODE]='" & dtDoccode.Rows(Doc)("HPC_FCHECKDOCODE").ToString & "'")(0)
+                                Dim VerifiedBy As String = Server.HtmlEncode(docRow("FCHECKDOCTOR").ToString)
+                                VeriQuali = Server.HtmlEncode(docRow("DOC_QUAL").ToString)
+                                VeriDesg = Server.HtmlEncode(docRow("DTC_DESC").ToString)
+                                Dim VeriGoPhone As String = docRow("ALIASNAME").ToString
                                 If Not IsNothing(foundRows) AndAlso foundRows.Count > 0 Then
                                     Dim data As Byte() = foundRows(0)("SIG")
                                     Dim ms As MemoryStream = New MemoryStream(data)
                                     Dim DocSign As HtmlImage = New HtmlImage
                                     Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     BoolFlagDoc = BoolFlagDoc & "<img src='" & Signature & "'  height='50' /> <br/>"
-                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & ""
-                                    FileData = FileData.Replace("[VerifiedDoctor]", BoolFlagDoc.ToString)
-                                    FileData = FileData.Replace("[VerifiedDocQual]", VeriQuali)
-                                    FileData = FileData.Replace("[VerifiedDocDesig]", VeriDesg)
+                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & " <br/>"
                                 Else
-                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & ""
-                                    FileData = FileData.Replace("[VerifiedDoctor]", BoolFlagDoc.ToString)
-                                    FileData = FileData.Replace("[VerifiedDocQual]", VeriQuali)
-                                    FileData = FileData.Replace("[VerifiedDocDesig]", VeriDesg)
+                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & " <br/>"
                                 End If
                             End If
                         Next
@@ -479,6 +482,10 @@ Partial Class LabResult_ResultPrintPreview
                             FileData = FileData.Replace("[VerifiedDocQual]", "")
                             FileData = FileData.Replace("[VerifiedDocDesig]", "")
 
+                        Else
+                            FileData = FileData.Replace("[VerifiedDoctor]", BoolFlagDoc.ToString)
+                            FileData = FileData.Replace("[VerifiedDocQual]", VeriQuali)
+                            FileData = FileData.Replace("[VerifiedDocDesig]", VeriDesg)
                         End If
                     Else
                         FileData = FileData.Replace("[VerifiedDoctor]", "")
@@ -556,7 +563,7 @@ Partial Class LabResult_ResultPrintPreview
             End If
         Catch ex As Exception
             objGenFun.AddToLogFile("ResultPrintPreview.aspx > DrawHistopathologyresult()", ex, "", "")
-            objGenFun.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString & "');", True)
+            objGenFun.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString) & "');", True)
         End Try
     End Sub
 #End Region

@@ -409,8 +409,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' This walks each distinct LT_CODE on the result. For each one that matches a
                 ' technician, its signature image (if any) is followed by the name, and both are
-                ' appended to value. The name is appended with no separator. name, qualification
-                ' and designation are overwritten on each match, so the last matched technician's
+                ' appended to value. The name ends with a line break. name, qualification and
+                ' designation are overwritten on each match, so the last matched technician's
                 ' values are the ones placed in the template.
                 For i = 0 To dtult.Rows.Count - 1
                     If IsNothing(USERDETAILS) = False Then
@@ -448,7 +448,7 @@ Partial Class LabResult_ResultPrintPreview
                                         End If
                                     End If
                                 End If
-                                value = value + "" + name + ""
+                                value = value + "" + name + " <br/>"
 
                             End If
 
@@ -499,7 +499,7 @@ Partial Class LabResult_ResultPrintPreview
             ' whatever replacements were made before the failure, so the template may be partly
             ' filled.
             generalFunctions.AddToLogFile("ResultPrintPreview.aspx > DrawSemenAnalysisTest()", ex, "", "")
-            generalFunctions.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString & "');", True)
+            generalFunctions.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString) & "');", True)
         End Try
     End Sub
 

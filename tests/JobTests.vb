@@ -43,6 +43,16 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ReportPrintsStoredTextAsTypedAndNoPlaceholderOfALineWithoutEntry()
+        ' A culture line whose entry is not made yet.
+        Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("BmcSlno=23001"))
+        ' The histopathology additional comment and a plain-text addendum.
+        Dim histopathology = PdfText("BmcSlno=23002")
+        Assert.Contains("<s.mehta@example.test>", histopathology)
+        Assert.Contains("j.carter@example.test", histopathology)
+    End Sub
+
+    <Fact>
     Public Sub FormattedFormReportCarriesItsOwnQrCode()
         ' One QR code is the page header's, the other the formatted form's.
         Assert.Equal(2, QrLinks(Fetch("BmcSlno=2013")).Where(Function(link) link.Contains("Page=APIQRview") AndAlso link.Contains("BmcSlno=2013")).Count)
