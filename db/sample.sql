@@ -484,8 +484,8 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
 
--- 23001: a culture line whose entry is not made yet (no micro_result row). 23002: histopathology whose additional
--- comment and plain-text addendum hold addresses in angle brackets.
+-- 23001: culture, serology, histopathology, semen, stool, GTT and blood group lines whose entries are not made yet.
+-- 23002: histopathology whose additional comment and plain-text addendum hold addresses in angle brackets.
 INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
 VALUES ('23001', 'B23001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '41', NULL),
        ('23002', 'B23002', 'PT0001', 'H1', '2024-07-02 08:30', 'D1', NULL, 'Gastroenterology', 'N', 'N', '42', NULL);
@@ -497,6 +497,12 @@ VALUES ('S23001A', '23001', '2024-07-01 08:40', 'Midstream urine', '2024-07-01 0
 INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
     tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
 VALUES ('23001', '1', 'L01', 'L01S1', 'L01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '2', 'C01', 'C01S1', 'C01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '3', 'H01', 'H01S1', 'H01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '4', 'E01', 'E01S1', 'E01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '5', 'S01', 'S01S1', 'S01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '6', 'G01', 'G01S1', 'G01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('23001', '7', 'A01', 'A01S1', 'A01', 'S23001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-01 10:00', '2024-07-01 10:30'),
        ('23002', '1', 'H01', 'H01S1', 'H01', 'S23002A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-04 15:00', '2024-07-04 16:00');
 
 INSERT INTO histo_result (bmc_slno, bmc_cnt, pd_code, lab_no, hpd_collect, hpd_recvd, hpd_reporton, hdc_hosp, hpc_doctor,

@@ -87,9 +87,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 End If
             End If
-            ' This runs even when no rows came back, so the placeholder becomes empty text instead
+            ' This runs even when no rows came back, so the placeholders become empty text instead
             ' of appearing literally on the report.
             _FileData = _FileData.Replace("[StoolResult]", returntable.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
 
             ' Both lookup tables are loaded once per call and then filtered in memory for each
             ' technician.
@@ -230,9 +231,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 End If
             End If
-            ' As with the stool table, this runs even when the result is empty, so the placeholder
-            ' never reaches the printed page.
+            ' As with the stool table, this runs even when the result is empty, so the placeholders
+            ' never reach the printed page.
             _FileData = _FileData.Replace("[GttResult]", returntable.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
 
             Dim dtAllTechSigns As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L")
             Dim dtAllTech As DataTable = New LabResultBLL().GetLabTechnician("", "")
@@ -439,9 +441,12 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechQualification]", LTechQualification.ToString())
                 _FileData = _FileData.Replace("[LabTechDesig]", LTechDesig.ToString())
             Else
-                ' With no rows, the heading is blanked and a "No Result Found" table is inserted.
-                ' The technician placeholders are not touched on this path.
+                ' With no rows, the heading and technician placeholders are blanked and a "No
+                ' Result Found" table is inserted.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 allData = "<table><tr><td>No Result Found</td></tr></table>"
             End If
 

@@ -262,8 +262,7 @@ Partial Class LabResult_ResultPrintPreview
 
 
             Else
-                ' Only the value placeholders are cleared here. The label placeholders such as
-                ' [Specimen:] and the technician placeholders are left as they are.
+                ' The value, label and technician placeholders are cleared here.
                 FileData = FileData.Replace("[TestGroup]", "")
                 FileData = FileData.Replace("[EsCliDetails]", "")
                 FileData = FileData.Replace("[ProDiagnosis]", "")
@@ -275,6 +274,17 @@ Partial Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Report1]", "")
                 FileData = FileData.Replace("[Report2]", "")
                 FileData = FileData.Replace("[Opinion]", "")
+                FileData = FileData.Replace("[EssentialClinicalDetails:]", "")
+                FileData = FileData.Replace("[ProvisionalDiagnosis:]", "")
+                FileData = FileData.Replace("[BasedOnAnti]", "")
+                FileData = FileData.Replace("[Specimen:]", "")
+                FileData = FileData.Replace("[Site:]", "")
+                FileData = FileData.Replace("[Report1:]", "")
+                FileData = FileData.Replace("[Report2:]", "")
+                FileData = FileData.Replace("[Opinion:]", "")
+                FileData = FileData.Replace("[LabTechnician]", "")
+                FileData = FileData.Replace("[LabTechQualification]", "")
+                FileData = FileData.Replace("[LabTechDesig]", "")
 
             End If
         Catch ex As Exception

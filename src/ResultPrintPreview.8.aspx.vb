@@ -485,10 +485,17 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechQualification]", qualification.ToString)
                 _FileData = _FileData.Replace("[LabTechDesig]", designation.ToString)
             Else
-                ' With no result rows, only [TestGroup] and [LabresultData] are replaced. The
-                ' other placeholders, such as [TestName], [CollectedTime] and [LabTechnician],
-                ' stay in the template as they are.
+                ' With no result rows, the placeholders are blanked and [LabresultData] gets the
+                ' "No Result Found" message.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "")
+                _FileData = _FileData.Replace("[ClinicalDetails]", "")
+                _FileData = _FileData.Replace("[ProvDiag]", "")
+                _FileData = _FileData.Replace("[CollectedTime]", "")
+                _FileData = _FileData.Replace("[ExaminedTime]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 innerHTML = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs in both branches, so the result area always gets either the tables or the

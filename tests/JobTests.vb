@@ -44,7 +44,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub ReportPrintsStoredTextAsTypedAndNoPlaceholderOfALineWithoutEntry()
-        ' A culture line whose entry is not made yet.
+        ' Lines of seven departments whose entries are not made yet.
         Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("BmcSlno=23001"))
         ' The histopathology additional comment and a plain-text addendum.
         Dim histopathology = PdfText("BmcSlno=23002")
