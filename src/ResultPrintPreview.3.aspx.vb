@@ -87,9 +87,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 End If
             End If
-            ' This runs even when no rows came back, so the placeholder becomes empty text instead
+            ' This runs even when no rows came back, so the placeholders become empty text instead
             ' of appearing literally on the report.
             _FileData = _FileData.Replace("[StoolResult]", returntable.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
 
             ' Both lookup tables are loaded once per call and then filtered in memory for each
             ' technician.
@@ -127,9 +128,8 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                         End If
-                        ' In this method the names are appended with no separator between
-                        ' technicians.
-                        strImg = strImg + "" + LTechnician + ""
+                        ' Each name ends with a line break, so technicians do not run together.
+                        strImg = strImg + "" + LTechnician + " <br/>"
                     End If
                 End If
 
@@ -231,9 +231,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 End If
             End If
-            ' As with the stool table, this runs even when the result is empty, so the placeholder
-            ' never reaches the printed page.
+            ' As with the stool table, this runs even when the result is empty, so the placeholders
+            ' never reach the printed page.
             _FileData = _FileData.Replace("[GttResult]", returntable.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
 
             Dim dtAllTechSigns As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L")
             Dim dtAllTech As DataTable = New LabResultBLL().GetLabTechnician("", "")
@@ -265,7 +266,7 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                         End If
-                        strImg = strImg + "" + LTechnician + ""
+                        strImg = strImg + "" + LTechnician + " <br/>"
                     End If
                 End If
 
@@ -440,9 +441,12 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechQualification]", LTechQualification.ToString())
                 _FileData = _FileData.Replace("[LabTechDesig]", LTechDesig.ToString())
             Else
-                ' With no rows, the heading is blanked and a "No Result Found" table is inserted.
-                ' The technician placeholders are not touched on this path.
+                ' With no rows, the heading and technician placeholders are blanked and a "No
+                ' Result Found" table is inserted.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 allData = "<table><tr><td>No Result Found</td></tr></table>"
             End If
 

@@ -222,7 +222,7 @@ Partial Class LabResult_ResultPrintPreview
 
                                 End If
 
-                                strSign += "" & ltcDesc & ""
+                                strSign += "" & ltcDesc & " <br/>"
 
                             End If
                         End If
@@ -262,8 +262,7 @@ Partial Class LabResult_ResultPrintPreview
 
 
             Else
-                ' Only the value placeholders are cleared here. The label placeholders such as
-                ' [Specimen:] and the technician placeholders are left as they are.
+                ' The value, label and technician placeholders are cleared here.
                 FileData = FileData.Replace("[TestGroup]", "")
                 FileData = FileData.Replace("[EsCliDetails]", "")
                 FileData = FileData.Replace("[ProDiagnosis]", "")
@@ -275,13 +274,24 @@ Partial Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Report1]", "")
                 FileData = FileData.Replace("[Report2]", "")
                 FileData = FileData.Replace("[Opinion]", "")
+                FileData = FileData.Replace("[EssentialClinicalDetails:]", "")
+                FileData = FileData.Replace("[ProvisionalDiagnosis:]", "")
+                FileData = FileData.Replace("[BasedOnAnti]", "")
+                FileData = FileData.Replace("[Specimen:]", "")
+                FileData = FileData.Replace("[Site:]", "")
+                FileData = FileData.Replace("[Report1:]", "")
+                FileData = FileData.Replace("[Report2:]", "")
+                FileData = FileData.Replace("[Opinion:]", "")
+                FileData = FileData.Replace("[LabTechnician]", "")
+                FileData = FileData.Replace("[LabTechQualification]", "")
+                FileData = FileData.Replace("[LabTechDesig]", "")
 
             End If
         Catch ex As Exception
             ' The error is logged and shown to the user, and the value placeholders are then
             ' blanked so raw tokens do not reach the printout.
             gFun.AddToLogFile("ResultPrintPreview.aspx > DrawSerologyTest()", ex, "", "")
-            gFun.RunScript(Me, "ShowError('Error','Error ! " + ex.Message.ToString + "');", True)
+            gFun.RunScript(Me, "ShowError('Error','Error ! " + HttpUtility.JavaScriptStringEncode(ex.Message.ToString) + "');", True)
             FileData = FileData.Replace("[TestGroup]", "")
             FileData = FileData.Replace("[EsCliDetails]", "")
             FileData = FileData.Replace("[ProDiagnosis]", "")

@@ -409,8 +409,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' This walks each distinct LT_CODE on the result. For each one that matches a
                 ' technician, its signature image (if any) is followed by the name, and both are
-                ' appended to value. The name is appended with no separator. name, qualification
-                ' and designation are overwritten on each match, so the last matched technician's
+                ' appended to value. The name ends with a line break. name, qualification and
+                ' designation are overwritten on each match, so the last matched technician's
                 ' values are the ones placed in the template.
                 For i = 0 To dtult.Rows.Count - 1
                     If IsNothing(USERDETAILS) = False Then
@@ -448,7 +448,7 @@ Partial Class LabResult_ResultPrintPreview
                                         End If
                                     End If
                                 End If
-                                value = value + "" + name + ""
+                                value = value + "" + name + " <br/>"
 
                             End If
 
@@ -485,10 +485,17 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechQualification]", qualification.ToString)
                 _FileData = _FileData.Replace("[LabTechDesig]", designation.ToString)
             Else
-                ' With no result rows, only [TestGroup] and [LabresultData] are replaced. The
-                ' other placeholders, such as [TestName], [CollectedTime] and [LabTechnician],
-                ' stay in the template as they are.
+                ' With no result rows, the placeholders are blanked and [LabresultData] gets the
+                ' "No Result Found" message.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "")
+                _FileData = _FileData.Replace("[ClinicalDetails]", "")
+                _FileData = _FileData.Replace("[ProvDiag]", "")
+                _FileData = _FileData.Replace("[CollectedTime]", "")
+                _FileData = _FileData.Replace("[ExaminedTime]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "")
+                _FileData = _FileData.Replace("[LabTechDesig]", "")
                 innerHTML = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs in both branches, so the result area always gets either the tables or the
@@ -499,7 +506,7 @@ Partial Class LabResult_ResultPrintPreview
             ' whatever replacements were made before the failure, so the template may be partly
             ' filled.
             generalFunctions.AddToLogFile("ResultPrintPreview.aspx > DrawSemenAnalysisTest()", ex, "", "")
-            generalFunctions.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString & "');", True)
+            generalFunctions.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString) & "');", True)
         End Try
     End Sub
 
