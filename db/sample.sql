@@ -483,3 +483,21 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'CTX', 'S', '1', '28'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
+
+-- Sample slip of a test that is no group: bill 24001 (PT0001) has Serum Electrolytes (N24, not a group test) with
+-- two sub-tests, both in page group PG09 on sample S24001A.
+INSERT INTO procedure (pd_code, pdc_desc, reptype, pg_code, pdc_isgrp, tgn_no)
+VALUES ('N24', 'Serum Electrolytes', 'N', 'PG09', 'N', 1),
+       ('N24S1', 'Serum Sodium', 'N', 'PG09', 'N', 1),
+       ('N24S2', 'Serum Potassium', 'N', 'PG09', 'N', 2);
+
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('24001', 'B24001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '41', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S24001A', '24001', '2024-07-01 08:40', 'Serum', '2024-07-01 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsn_result, tsc_units, tsd_entrydate, tsd_checkdate)
+VALUES ('24001', '1', 'N24', 'N24S1', 'N24', 'S24001A', 'LT1', 'Y', 139, 'mmol/L', '2024-07-01 10:00', '2024-07-01 10:30'),
+       ('24001', '1', 'N24', 'N24S2', 'N24', 'S24001A', 'LT1', 'Y', 4.1, 'mmol/L', '2024-07-01 10:00', '2024-07-01 10:30');

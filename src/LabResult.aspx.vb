@@ -321,7 +321,7 @@ Partial Class LabResult_ResultPrintPreview
                         _genFun.RunScript(Me, "$('.ui-dialog-titlebar', window.parent.document).css('display','block');", True)
                         ' Only the first returned row is checked. A panic result that is checked
                         ' but not yet viewed by a doctor has its print status updated with "N" and
-                        ' the error label shown. The section is still printed afterwards.
+                        ' the error label shown, and its section is held back: no page is added.
                         If LabwisePara.PanicResultAfterDRview.ToString().Contains("Y") Then
                             Dim dt_Req As New DataTable
                             dt_Req = New LabResultBLL().ConfirmPanicResultDoctorViewed(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
@@ -350,7 +350,7 @@ Partial Class LabResult_ResultPrintPreview
                                             PanicRes = New LabResultBLL().UpdatePrintStatus(Bmcdt, "N")
 
                                             Me.LBLerror.Visible = True
-
+                                            Continue For
                                         End If
                                     End If
                                 End If

@@ -116,7 +116,11 @@ Partial Class LabResult_ResultPrintPreview
                 Else
                     ' Rows are matched on both PD_CODE and department, so sub-tests from other
                     ' departments never appear here. In this branch the "outside" flag is taken
-                    ' from the parent row, not the sub-test row.
+                    ' from the parent row, not the sub-test row. All sub-test rows of the test are
+                    ' written at the first row of each consecutive run of its PD_CODE, so each
+                    ' prints once.
+                    If tmppdcodewith = drParent("PD_CODE").ToString Then Continue For
+                    tmppdcodewith = drParent("PD_CODE")
                     For Each drGrpChild In dtbl.Select("[PD_CODE]='" & drParent("PD_CODE") & "' AND [PG_CODE]='" & PgCode & "'")
                         If tmpgrpname.Equals(drGrpChild("GROUPNAME")) = False Then
                             strbuild.AppendLine("<tr>")
@@ -140,7 +144,7 @@ Partial Class LabResult_ResultPrintPreview
         _FileData = _FileData.Replace("[SampleData]", strbuild.ToString())
         ' ReceivedBy comes from the first row only. When no rows came back, the "[ReceivedBy]"
         ' placeholder is left in the output as it is.
-        If dtbl.Rows.Count > 0 Then
+        If IsNothing(dtbl) = False AndAlso dtbl.Rows.Count > 0 Then
             If Not IsDBNull(dtbl.Rows(0).Item("usname")) Then
                 _FileData = _FileData.Replace("[ReceivedBy]", HttpUtility.HtmlEncode(CStr(dtbl.Rows(0).Item("usname"))))
             Else
@@ -191,7 +195,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' first row's values.
                     For p As Integer = 0 To ptno.Rows.Count - 1
                         _FileData = _FileData.Replace("[PatientNo]", HttpUtility.HtmlEncode(ptno.Rows(p)("PT_NO").ToString()))
-                        _FileData = _FileData.Replace("[InvoiceNo]", HttpUtility.HtmlEncode(CStr(ptno.Rows(p)("BM_NO"))))
+                        _FileData = _FileData.Replace("[InvoiceNo]", HttpUtility.HtmlEncode(ptno.Rows(p)("BM_NO").ToString()))
                         ' Trailing dots are stripped from the alias before one dot is added, so
                         ' "Mr." and "Mr" both give "Mr.X" for a name "X". An empty alias gives
                         ' ".X".
@@ -226,7 +230,7 @@ Partial Class LabResult_ResultPrintPreview
                         _FileData = _FileData.Replace("[contactno]", HttpUtility.HtmlEncode(ptno.Rows(p)("BMC_MOBILENO").ToString()))
                         _FileData = _FileData.Replace("[GenderAge]", HttpUtility.HtmlEncode(gender & " / " & strage))
                         _FileData = _FileData.Replace("[SampleDate]", _genFun.GetDateString(ptno.Rows(p)("SAMPLEDT"), "dd/MM/yyyy hh:mm:ss tt"))
-                        _FileData = _FileData.Replace("[RefBy]", HttpUtility.HtmlEncode(CStr(ptno.Rows(p)("DOC_NAME"))))
+                        _FileData = _FileData.Replace("[RefBy]", HttpUtility.HtmlEncode(ptno.Rows(p)("DOC_NAME").ToString()))
                         If Not IsDBNull(ptno.Rows(p)("RSLTEDT")) Then
                             _FileData = _FileData.Replace("[ResultReady]", _genFun.GetDateString(ptno.Rows(p)("RSLTEDT"), "dd/MM/yyyy hh:mm:ss tt"))
                         Else

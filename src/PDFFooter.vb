@@ -800,9 +800,8 @@ Public Class PDFFooter
         End If
 
         If Not IsNothing(HttpContext.Current.Session("PreviousBmcSlno")) Then
-            ' Contains is a substring test, so a bill number such as "12" also matches a stored
-            ' "112".
-            If HttpContext.Current.Session("PreviousBmcSlno").ToString.Contains(bmcslno) Then
+            ' The cached patient rows are used only for the very bill they were stored for.
+            If HttpContext.Current.Session("PreviousBmcSlno").ToString = bmcslno Then
                 If Not IsNothing(HttpContext.Current.Session("PreviousData")) Then
                     dtpatinfo = CType(HttpContext.Current.Session("PreviousData"), DataTable)
                 Else
@@ -1032,9 +1031,8 @@ Public Class PDFFooter
                         Else
                             _FileData = _FileData.Replace("[MLC]", "")
                         End If
-                        ' A DBNull here makes the comparison throw. The Catch below then leaves
-                        ' every remaining placeholder unreplaced.
-                        If Reader("insured") = "Y" Then
+                        ' A DBNull flag reads as "" and prints no insured tag.
+                        If Reader("insured").ToString = "Y" Then
                             If mlchere Then
                                 ' When MLC is shown the two tags read "MLC - Insured".
                                 _FileData = _FileData.Replace("[Insured]", "<span><b>- Insured</b></span>")

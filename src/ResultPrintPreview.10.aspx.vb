@@ -222,7 +222,7 @@ Partial Public Class LabResult_ResultPrintPreview
         _Samplehtml.AppendLine("</table>")
         _FileData = _FileData.Replace("[SampleData]", _Samplehtml.ToString())
         ' When the result has no rows, [ReceivedBy] stays in the slip as literal text.
-        If tableresult.Rows.Count > 0 Then
+        If Not IsNothing(tableresult) AndAlso tableresult.Rows.Count > 0 Then
             ' The receiver name is taken from the first row only.
             If Not IsDBNull(tableresult.Rows(0)("usname")) Then
                 _FileData = _FileData.Replace("[ReceivedBy]", tableresult.Rows(0)("usname"))

@@ -53,7 +53,7 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim mPdfWriter As PdfWriter = PdfWriter.GetInstance(doc, mstream)
 
 
-            Dim Pat As String = Request("ptno").Trim
+            Dim Pat As String = (Request("ptno") & "").Trim
             Dim PatDob As String = ""
             If ((Not IsNothing(Pat)) AndAlso (Pat.Trim.Length > 0)) Then
                 PatDob = Right(Pat, 5)

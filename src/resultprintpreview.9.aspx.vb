@@ -412,7 +412,7 @@ sCheckedUserMachineResult = "Y" Then
 
         ' The receiver comes from the first row. With no rows, the [ReceivedBy] token is left in
         ' the output.
-        If _Dt.Rows.Count > 0 Then
+        If Not IsNothing(_Dt) AndAlso _Dt.Rows.Count > 0 Then
             If Not IsDBNull(_Dt.Rows(0)("usname")) Then
                 _FileData = _FileData.Replace("[ReceivedBy]", _Dt.Rows(0)("usname"))
             Else

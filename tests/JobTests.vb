@@ -83,6 +83,11 @@ Public Class JobTests
                 Dim latest = PdfText("Page=Sample&BillNo=1001")
                 Assert.Contains("S1001B Haemoglobin", latest)
                 Assert.DoesNotContain("S1001A", latest)
+                ' A test that is no group lists each of its sub-tests once.
+                Dim subTests = PdfText("Page=Sample&BillNo=24001")
+                For Each subTest In {"S24001A Serum Sodium", "S24001A Serum Potassium"}
+                    Assert.Single(Text.RegularExpressions.Regex.Matches(subTests, Text.RegularExpressions.Regex.Escape(subTest)).Cast(Of Object))
+                Next
             End Sub)
         Eventually(
             Sub()

@@ -15,11 +15,14 @@ Public Class RuleTests
         Dim report = AsText(Fetch("BmcSlno=1005"))
         Assert.Contains("<span id=""LBLerror"">", report)
         Assert.DoesNotContain("LBLerror", AsText(Fetch("BmcSlno=1001")))
-        Dim combined = Fetch("Page=Combined&BmcSlno=1005,2101")
-        Assert.Contains("<span id=""LBLerror"">", AsText(combined))
-        Dim combinedText = String.Join(" ", PageTexts(combined))
-        Assert.Contains("Repeat grouping agrees with B2100.", combinedText)
-        Assert.DoesNotContain("Blood Sugar (Fasting)", combinedText)
+        ' The held section is left out of the printed and the combined report; the other bill prints.
+        For Each query In {"BmcSlno=1005,2101", "Page=Combined&BmcSlno=1005,2101"}
+            Dim printed = Fetch(query)
+            Assert.Contains("<span id=""LBLerror"">", AsText(printed))
+            Dim printedText = String.Join(" ", PageTexts(printed))
+            Assert.Contains("Repeat grouping agrees with B2100.", printedText)
+            Assert.DoesNotContain("Blood Sugar (Fasting)", printedText)
+        Next
         Assert.Equal("PS", AsText(Fetch("Page=Mail&BmcSlno=1005&ptno=PT0002")))
     End Sub
 
