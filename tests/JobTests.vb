@@ -67,6 +67,9 @@ Public Class JobTests
         For Each result In {"Blood Sugar (Fasting) 92", "Haemoglobin 14.2"}
             Assert.Single(Text.RegularExpressions.Regex.Matches(mailed, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
         Next
+        ' Histopathology J and K are mailed as H is.
+        Assert.Contains("HP-24-0108", String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2008&ptno=PT0001", "patient1@example.test"), "T0001")))
+        Assert.Contains("FS-24-0009", String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2009&ptno=PT0001", "patient1@example.test"), "T0001")))
     End Sub
 
     <Fact>
