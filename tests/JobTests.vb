@@ -77,6 +77,9 @@ Public Class JobTests
         For Each result In {"Blood Sugar (Fasting) 92", "Haemoglobin 14.2"}
             Assert.Single(Text.RegularExpressions.Regex.Matches(mailed, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
         Next
+        ' Histopathology J and K are mailed as H is.
+        Assert.Contains("HP-24-0108", String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2008&ptno=PT0001", "patient1@example.test"), "T0001")))
+        Assert.Contains("FS-24-0009", String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2009&ptno=PT0001", "patient1@example.test"), "T0001")))
     End Sub
 
     <Fact>
@@ -93,6 +96,11 @@ Public Class JobTests
                 Dim latest = PdfText("Page=Sample&BillNo=1001")
                 Assert.Contains("S1001B Haemoglobin", latest)
                 Assert.DoesNotContain("S1001A", latest)
+                ' A test that is no group lists each of its sub-tests once.
+                Dim subTests = PdfText("Page=Sample&BillNo=24001")
+                For Each subTest In {"S24001A Serum Sodium", "S24001A Serum Potassium"}
+                    Assert.Single(Text.RegularExpressions.Regex.Matches(subTests, Text.RegularExpressions.Regex.Escape(subTest)).Cast(Of Object))
+                Next
             End Sub)
         Eventually(
             Sub()
