@@ -483,3 +483,18 @@ VALUES ('MR2010', 1, 'AMK', 'S', NULL, '20'),
        ('MR2011', 2, 'CTX', 'S', '1', '28'),
        ('MR2011', 2, 'GEN', 'S', '1', '19'),
        ('MR2011', 2, 'MEM', 'S', '< 0.25', '30');
+
+-- Bill 26001 (PT0001): a Pap smear that has only the categorical diagnosis flag set.
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('26001', 'B26001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'Gynaecology', 'N', 'N', '61', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S26001A', '26001', '2024-07-01 09:00', 'Cervical smear', '2024-07-01 09:30', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('26001', '1', 'T01', 'T01S1', 'T01', 'S26001A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-02 10:00', '2024-07-02 10:30');
+
+INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
+    cyc_cat_diagnosis)
+VALUES ('26001', '1', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y');

@@ -673,15 +673,18 @@ Partial Class LabResult_ResultPrintPreview
                             strMISResult = strMISResult.Replace("[HeaderEnd]", "")
 
                             PatientInformationCombined(DTProcedure.Rows(i).Item("bmcslno"), Headinginfo)
-
-                            Dim seperator As Char() = New Char(0) {","c}
-                            subCodes = subCodes.TrimEnd(seperator)
-                            pbcNos = pbcNos.TrimEnd(seperator)
-                            pdCodes = pdCodes.TrimEnd(seperator)
-
-
-                            DrawAuthorizedData(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes, strMISResult)
                         Next
+
+                        ' The lists now hold every test, comma-joined. The authorised data of all
+                        ' the tests fills what the per-test calls left in the sections, so the
+                        ' reloaded template of a next test gets no earlier test's data.
+                        Dim seperator As Char() = New Char(0) {","c}
+                        subCodes = subCodes.TrimEnd(seperator)
+                        pbcNos = pbcNos.TrimEnd(seperator)
+                        pdCodes = pdCodes.TrimEnd(seperator)
+
+
+                        DrawAuthorizedData(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes, subHeadinginfo)
 
                         ' All per-test sections go into the one [Result] slot of the combined
                         ' page, in row order.

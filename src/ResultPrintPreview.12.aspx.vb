@@ -70,9 +70,11 @@ Partial Public Class LabResult_ResultPrintPreview
                 For Each drow In dtsample.Rows
                     Dim drRow() As Data.DataRow = gdtdcData.Select("[SMC_SLNO]='" & drow("SMC_SLNO") & "'")
 
-                    ' The "Sample#" header row is written inside this loop, so a sample with two
-                    ' result rows gets two headers. The GTT method writes its header once per
-                    ' sample instead.
+                    ' As in the GTT method, one "Sample#" header row per sample, followed by all of
+                    ' that sample's result rows.
+                    DCResult.AppendLine("<tr>")
+                    DCResult.AppendLine("<td align='left' colspan='10' style='text-align:left;'><b>Sample#</b> " & drow("SMC_SLNO") & "</td>")
+                    DCResult.AppendLine("</tr>")
                     For Each data As DataRow In drRow
                         If (data("TSC_CHECKED")) = "P" Then
                             ' String.Replace swaps every [TestGroup] at once, so only the first
@@ -101,9 +103,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup"), String))
                         End If
                         DCResult.AppendLine("<tr>")
-                        DCResult.AppendLine("<td align='left' colspan='10' style='text-align:left;'><b>Sample#</b> " & drow("SMC_SLNO") & "</td>")
-                        DCResult.AppendLine("</tr>")
-                        DCResult.AppendLine("<tr>")
                         DCResult.AppendLine(" <td align='center' style='width: 10%;'>" & data("DCC_NEUTRO") & "</td>")
                         DCResult.AppendLine("<td align='center' style='width: 10%;'>" & data("DCC_LYMPH") & "</td>")
                         DCResult.AppendLine("<td align='center' style='width: 10%;'>" & data("DCC_EOSIN") & "</td>")
@@ -131,10 +130,11 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim LabTechnician As String = ""
             Dim LabTechQualification As String = ""
             Dim LabTech As String = ""
+            Dim LabTechs As String = ""
             Dim LabTechDesg As String = ""
-            ' LabTechnician gathers each technician's signature and name in turn. Qualification
-            ' and designation are overwritten, so they end up holding the last matched
-            ' technician's values.
+            ' LabTechnician gathers each technician's signature and name in turn, LabTechs the
+            ' names alone. Qualification and designation are overwritten, so they end up holding
+            ' the last matched technician's values.
             For i = 0 To dtgroup.Rows.Count - 1
                 If Not IsNothing(dtLabTech) Then
                     Dim drowLabTech As DataRow() = dtLabTech.Select("[LT_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
@@ -144,6 +144,10 @@ Partial Public Class LabResult_ResultPrintPreview
                         ' placeholder is cleared instead of showing a null.
                         LabTechQualification = If(IsDBNull(drowLabTech(0)("LTC_QUALIFICATION")), "", drowLabTech(0)("LTC_QUALIFICATION").ToString())
                         LabTechDesg = If(IsDBNull(drowLabTech(0)("LTC_DESG")), "", drowLabTech(0)("LTC_DESG").ToString())
+                        If LabTechs <> "" Then
+                            LabTechnician &= " <br/>"
+                            LabTechs &= " <br/>"
+                        End If
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
@@ -157,9 +161,10 @@ Partial Public Class LabResult_ResultPrintPreview
                                 LabTechnician &= "<img src='" & imageURL & "' height='50' /> <br/>"
                             End If
                         End If
-                        ' Names are joined with no separator; a line break only follows a
-                        ' signature image.
+                        ' A line break parts each technician from the one before, and one
+                        ' follows a signature image.
                         LabTechnician &= "" & LabTech & ""
+                        LabTechs &= LabTech
                     End If
                 End If
             Next i
@@ -178,15 +183,14 @@ Partial Public Class LabResult_ResultPrintPreview
                     If result_ > 0 Then
                         'do display
                     Else
-                        ' Without that entry, the images and all earlier names are dropped and
-                        ' only the last matched technician's name is kept. If no technician
-                        ' matched, this is empty.
-                        LabTechnician = LabTech
+                        ' Without that entry, the images are dropped and every matched
+                        ' technician's name is kept. If no technician matched, this is empty.
+                        LabTechnician = LabTechs
                     End If
 
                 End If
             Else
-                LabTechnician = LabTech
+                LabTechnician = LabTechs
             End If
 
             _FileData = _FileData.Replace("[LabTechnician]", LabTechnician.ToString())
@@ -212,13 +216,13 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawGTTTestCombined(ByVal bmcslno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String, ByRef _FileDataCombined As String)
         Dim gttResult As String = ""
         Dim gtttstData As DataTable = New LabResultBLL().GetGttResultForPrint(bmcslno, bmccnt, pdcode, "C")
-        Dim view As DataView = New DataView(gtttstData)
-        ' The view and dtgroup are built before the Try, so a failure here is not logged by the
-        ' Catch below.
-        Dim dtgroup As DataTable = view.ToTable(True, "LT_CODE")
+        ' As in the DC method, dtgroup stays empty when no table comes back.
+        Dim dtgroup As DataTable = New DataTable
 
         Try
             If Not IsNothing(gtttstData) Then
+                Dim view As DataView = New DataView(gtttstData)
+                dtgroup = view.ToTable(True, "LT_CODE")
 
                 Dim counts As Object = gtttstData.Compute("SUM(VerifyStat)", "")
 
@@ -283,6 +287,7 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim LabTechnician As String = ""
             Dim LabTechQualification As String = ""
             Dim LabTech As String = ""
+            Dim LabTechs As String = ""
             Dim LabTechDesg As String = ""
             Dim i As Int32
             For i = 0 To dtgroup.Rows.Count - 1
@@ -292,6 +297,10 @@ Partial Public Class LabResult_ResultPrintPreview
                         LabTech = drowLabTech(0)("LTC_DESC")
                         LabTechQualification = If(IsDBNull(drowLabTech(0)("LTC_QUALIFICATION")), "", drowLabTech(0)("LTC_QUALIFICATION").ToString())
                         LabTechDesg = If(IsDBNull(drowLabTech(0)("LTC_DESG")), "", drowLabTech(0)("LTC_DESG").ToString())
+                        If LabTechs <> "" Then
+                            LabTechnician &= " <br/>"
+                            LabTechs &= " <br/>"
+                        End If
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
@@ -303,6 +312,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             End If
                         End If
                         LabTechnician &= "" & LabTech & ""
+                        LabTechs &= LabTech
                     End If
                 End If
             Next i
@@ -317,12 +327,12 @@ Partial Public Class LabResult_ResultPrintPreview
                     If result_ > 0 Then
                         'do display
                     Else
-                        LabTechnician = LabTech
+                        LabTechnician = LabTechs
                     End If
 
                 End If
             Else
-                LabTechnician = LabTech
+                LabTechnician = LabTechs
             End If
 
             _FileData = _FileData.Replace("[LabTechnician]", LabTechnician.ToString())

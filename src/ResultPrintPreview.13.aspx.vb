@@ -49,6 +49,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim sigdt As DataTable
                 Dim TestGroup As String = ""
                 Dim ltname As String = ""
+                Dim ltnames As String = ""
                 Dim ltquali As String = ""
                 Dim ltdesg As String = ""
                 Dim i As Integer
@@ -145,6 +146,11 @@ Partial Public Class LabResult_ResultPrintPreview
                                 ltquali = IIf(IsDBNull(ltdtrows(0)("LTC_QUALIFICATION")) = True, "", ltdtrows(0)("LTC_QUALIFICATION").ToString())
 
                                 ltdesg = IIf(IsDBNull(ltdtrows(0)("LTC_DESG")) = True, "", ltdtrows(0)("LTC_DESG").ToString())
+                                ' A line break parts each technician from the one before.
+                                If ltnames <> "" Then
+                                    str = str & " <br/>"
+                                    ltnames = ltnames & " <br/>"
+                                End If
                                 If IsNothing(sigdt) = False Then
                                     If sigdt.Rows.Count > 0 Then
                                         sigrows = sigdt.Select("[DO_CODE]='" + ltdt.Rows(i)("LT_CODE").ToString() + "'")
@@ -169,6 +175,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 End If
                                 ' The name is added whether or not a signature image was found.
                                 str = str & "" & ltname & ""
+                                ltnames = ltnames & ltname
                             End If
                         End If
                     End If
@@ -177,7 +184,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
                 ' A SIGNATURE entry in the user's LR menu keeps the signature images built above.
-                ' Without that entry, or when no menu table comes back, only the plain name is
+                ' Without that entry, or when no menu table comes back, only the plain names are
                 ' printed. An empty menu table leaves the images in place.
                 smsdt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
 
@@ -189,14 +196,13 @@ Partial Public Class LabResult_ResultPrintPreview
                         Dim hsStr = rows.Count()
                         If hsStr > 0 Then
                         Else
-                            ' This also drops every earlier technician's name, leaving only the
-                            ' last one matched in the loop.
-                            str = ltname
+                            ' The images are dropped; every technician's name is kept.
+                            str = ltnames
                         End If
                     End If
 
                 Else
-                    str = ltname
+                    str = ltnames
                 End If
                 '----------------------End Lab technologist signature
                 FileData = FileData.Replace("[LabTechnician]", str.ToString())
@@ -225,7 +231,7 @@ Partial Public Class LabResult_ResultPrintPreview
             Genfun.AddToLogFile("ResultPrintPreview.aspx > DrawSerologyTest()", ex, "", "")
             ' The exception message is shown to the user, and the data placeholders are blanked so
             ' they do not print as raw tags.
-            Genfun.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString() & "');", True)
+            Genfun.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString()) & "');", True)
             FileData = FileData.Replace("[TestGroup]", "")
             FileData = FileData.Replace("[EsCliDetails]", "")
             FileData = FileData.Replace("[ProDiagnosis]", "")
@@ -259,8 +265,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim sigdt As DataTable
                 Dim TestGroup As String = ""
 
-                ' The printed heading is built in cmprovisional using the same provisional and
-                ' duplicate rules as the microscopy template.
+                ' The printed heading is built in cmprovisional from the null-safe TestGroup, using
+                ' the same provisional and duplicate rules as the microscopy template.
                 Dim cmprovisional As String
                 If IsDBNull(dt.Rows(0)("TESTGROUPNAME")) = True Then
                     TestGroup = ""
@@ -269,7 +275,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 cmprovisional = ""
                 If dt.Rows(0)("TSC_CHECKED") = "P" Then
-                    cmprovisional = dt.Rows(0)("TESTGROUPNAME") & "(PROVISIONAL RESULT)"
+                    cmprovisional = TestGroup & "(PROVISIONAL RESULT)"
                 Else
                     If dt.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
@@ -279,15 +285,15 @@ Partial Public Class LabResult_ResultPrintPreview
                                 ShowDuplicate = 0
                             End If
                             If ShowDuplicate = 1 Then
-                                cmprovisional = dt.Rows(0)("TESTGROUPNAME") & "(DUPLICATE)"
+                                cmprovisional = TestGroup & "(DUPLICATE)"
                             Else
-                                cmprovisional = dt.Rows(0)("TESTGROUPNAME")
+                                cmprovisional = TestGroup
                             End If
                         Else
-                            cmprovisional = dt.Rows(0)("TESTGROUPNAME")
+                            cmprovisional = TestGroup
                         End If
                     Else
-                        cmprovisional = dt.Rows(0)("TESTGROUPNAME")
+                        cmprovisional = TestGroup
                     End If
 
                 End If

@@ -299,6 +299,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim LabTechName As String
                 LabTechName = ""
+                Dim LabTechNames As String
+                LabTechNames = ""
                 Dim LabTechQualification As String
                 LabTechQualification = ""
 
@@ -327,6 +329,11 @@ Partial Class LabResult_ResultPrintPreview
                                 Else
                                     LabTechDesig = StaffSeldect(0)("LTC_DESG").ToString
                                 End If
+                                ' A line break parts each technician from the one before.
+                                If LabTechNames <> "" Then
+                                    LabTechSig = LabTechSig & " <br/>"
+                                    LabTechNames = LabTechNames & " <br/>"
+                                End If
 
                                 If Not IsNothing(SignData) Then
                                     If SignData.Rows.Count > 0 Then
@@ -353,6 +360,7 @@ Partial Class LabResult_ResultPrintPreview
                                 ' The name follows the technician's signature image. It is
                                 ' appended even when no signature was found.
                                 LabTechSig = LabTechSig & "" & HttpUtility.HtmlEncode(LabTechName) & ""
+                                LabTechNames = LabTechNames & HttpUtility.HtmlEncode(LabTechName)
 
                             End If
                         End If
@@ -363,7 +371,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dt As DataTable
                 ' Signature images stay only if the user's menu rights include the SIGNATURE
                 ' entry. Without that entry, or when no menu table comes back, LabTechSig is
-                ' replaced with the last matched technician's name alone. A returned table with no
+                ' replaced with the matched technicians' names alone. A returned table with no
                 ' rows leaves the signatures in place.
                 dt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dt) Then
@@ -374,13 +382,11 @@ Partial Class LabResult_ResultPrintPreview
                         If Report > 0 Then
 
                         Else
-                            ' LabTechName holds only the last matched name, so names from earlier
-                            ' technicians are dropped here.
-                            LabTechSig = HttpUtility.HtmlEncode(LabTechName)
+                            LabTechSig = LabTechNames
                         End If
                     End If
                 Else
-                    LabTechSig = HttpUtility.HtmlEncode(LabTechName)
+                    LabTechSig = LabTechNames
                 End If
 #End Region
                 ' LabTechSig already holds encoded names and image markup, so it is inserted
@@ -394,9 +400,9 @@ Partial Class LabResult_ResultPrintPreview
                 FileDataCombined = FileDataCombined.Replace("[Result]", FileData.ToString)
 
             Else
-                ' With no general culture data, the result placeholders listed here are blanked.
-                ' The section is still put into the combined report, so the rest of the report
-                ' renders.
+                ' With no general culture data, the result and technician placeholders listed here
+                ' are blanked. The section is still put into the combined report, so the rest of the
+                ' report renders.
                 FileData = FileData.Replace("[TestGroup]", "")
                 FileData = FileData.Replace("[EsCliDetails]", "")
                 FileData = FileData.Replace("[ProDiagnosis]", "")
@@ -419,6 +425,10 @@ Partial Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Growth4]", "")
                 FileData = FileData.Replace("[AntibioticRanges]", "")
                 FileData = FileData.Replace("[Comments]", "")
+                FileData = FileData.Replace("[LabTechnician]", "")
+                FileData = FileData.Replace("[LabTechQualification]", "")
+                FileData = FileData.Replace("[LabTechDesig]", "")
+                FileData = FileData.Replace("[Smear]", "").Replace("[AntiHead]", "")
                 FileDataCombined = FileDataCombined.Replace("[Result]", FileData.ToString)
             End If
 

@@ -115,6 +115,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim TechSignature As String = ""
                 Dim LabTech As String = ""
                 Dim LabTechName As String = ""
+                Dim LabTechNames As String = ""
                 Dim LabTechQualification As String = ""
                 Dim LabTechDesig As String = ""
                 For i As Integer = 0 To distinctLabLT.Rows.Count - 1
@@ -127,6 +128,11 @@ Partial Class LabResult_ResultPrintPreview
                             LabTech = radata(0)("LTC_DESC")
                             LabTechQualification = If(IsDBNull(radata(0)("LTC_QUALIFICATION")), "", radata(0)("LTC_QUALIFICATION").ToString())
                             LabTechDesig = If(IsDBNull(radata(0)("LTC_DESG")), "", radata(0)("LTC_DESG").ToString())
+                            ' A line break parts each technician from the one before.
+                            If LabTechNames <> "" Then
+                                TechSignature += " <br/>"
+                                LabTechNames += " <br/>"
+                            End If
                             If Not IsNothing(Sign) AndAlso Sign.Rows.Count > 0 Then
                                 Dim drdosign As DataRow() = Sign.Select("[DO_CODE]='" & distinctLabLT.Rows(i)("LT_CODE").ToString() & "'")
                                 If Not IsNothing(drdosign) AndAlso drdosign.Count > 0 Then
@@ -142,6 +148,7 @@ Partial Class LabResult_ResultPrintPreview
 
                             ' The name follows its signature image, and the name is HTML-encoded.
                             TechSignature += "" & HttpUtility.HtmlEncode(LabTech) & ""
+                            LabTechNames += HttpUtility.HtmlEncode(LabTech)
                         End If
                     End If
                 Next
@@ -157,15 +164,15 @@ Partial Class LabResult_ResultPrintPreview
                         ' With a SIGNATURE entry, the images and all names built above are kept.
                         If ifexist > 0 Then
                         Else
-                            ' Without the right, everything is replaced by the last technician's
-                            ' name only.
-                            TechSignature = HttpUtility.HtmlEncode(LabTech)
+                            ' Without the right, the images are dropped and every technician's
+                            ' name is kept.
+                            TechSignature = LabTechNames
                         End If
                     End If
                 Else
                     ' No menu data at all is treated the same as no right. An empty table keeps
                     ' the images.
-                    TechSignature = HttpUtility.HtmlEncode(LabTech)
+                    TechSignature = LabTechNames
                 End If
                 ' Not encoded here, because TechSignature holds img markup and its names are
                 ' already encoded.
@@ -190,7 +197,7 @@ Partial Class LabResult_ResultPrintPreview
             ' On error both strings may be left partly replaced. The message is logged and shown
             ' in the browser.
             objGen.AddToLogFile("ResultPrintPreview.aspx > DrawUrineMicroResult()", ex, "", "")
-            objGen.RunScript(Me, "ShowError('Error','Error ! " + ex.Message.ToString() + "');", True)
+            objGen.RunScript(Me, "ShowError('Error','Error ! " + HttpUtility.JavaScriptStringEncode(ex.Message.ToString()) + "');", True)
         End Try
     End Sub
 End Class

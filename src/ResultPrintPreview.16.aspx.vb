@@ -434,11 +434,12 @@ Partial Class LabResult_ResultPrintPreview
                 Dim strLabTechnician As String = ""
                 Dim strLabTechQualification As String = ""
                 Dim strLabTechName As String = ""
+                Dim strLabTechNames As String = ""
                 Dim RowSng() As DataRow
                 Dim strLabTechDesig As String = ""
                 ' dt holds one row per distinct LT_CODE, so each technician is processed once.
                 ' Signature images and names are appended to strLabTechnician for every match,
-                ' with no separator between one technician's name and the next. Qualification and
+                ' with a line break between one technician and the next. Qualification and
                 ' designation are overwritten on each match, so only the last matched technician's
                 ' values reach the template.
                 For i As Integer = 0 To dt.Rows.Count - 1
@@ -451,6 +452,10 @@ Partial Class LabResult_ResultPrintPreview
                             strLabTechName = RowSng(0)("LTC_DESC")
                             strLabTechQualification = If(IsDBNull(RowSng(0)("LTC_QUALIFICATION")), "", RowSng(0)("LTC_QUALIFICATION").ToString())
                             strLabTechDesig = If(IsDBNull(RowSng(0)("LTC_DESG")), "", RowSng(0)("LTC_DESG").ToString())
+                            If strLabTechNames <> "" Then
+                                strLabTechnician = strLabTechnician + " <br/>"
+                                strLabTechNames = strLabTechNames + " <br/>"
+                            End If
                             If Not IsNothing(dsLabtechSignature) AndAlso dsLabtechSignature.Rows.Count > 0 Then
                                 ' Signatures are keyed by DO_CODE but are looked up with the
                                 ' technician's LT_CODE. The codes must share one value space for
@@ -468,6 +473,7 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                             strLabTechnician = strLabTechnician + "" + strLabTechName + ""
+                            strLabTechNames = strLabTechNames + strLabTechName
                         End If
 
                     End If
@@ -477,19 +483,19 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dsMenu As DataTable
                 dsMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 ' A user whose menu data has no 'SIGNATURE' entry, or whose menu table is Nothing,
-                ' gets plain text instead of the signature markup. The text is strLabTechName,
-                ' which holds only the last technician matched in the loop above. If the menu
+                ' gets plain text instead of the signature markup. The text is strLabTechNames,
+                ' the names of every technician matched in the loop above. If the menu
                 ' table exists but has zero rows, neither branch runs, so the images and the
-                ' concatenated names are printed.
+                ' names are printed.
                 If Not IsNothing(dsMenu) Then
                     If dsMenu.Rows.Count > 0 Then
                         Dim Rws As Integer = dsMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
                         If Rws <= 0 Then
-                            strLabTechnician = strLabTechName
+                            strLabTechnician = strLabTechNames
                         End If
                     End If
                 Else
-                    strLabTechnician = strLabTechName
+                    strLabTechnician = strLabTechNames
                 End If
 
 
@@ -516,7 +522,7 @@ Partial Class LabResult_ResultPrintPreview
             ' does not rethrow, so the caller continues with whatever state the templates were
             ' left in.
             GnFun.AddToLogFile("ResultPrintPreview.aspx > DrawSemenAnalysisTest()", ex, "", "")
-            GnFun.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString() & "');", True)
+            GnFun.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString()) & "');", True)
         End Try
     End Sub
 #End Region

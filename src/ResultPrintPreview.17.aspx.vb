@@ -748,11 +748,10 @@ Partial Class LabResult_ResultPrintPreview
                             End If
 
                         End If
+                    End If
 
-                        ' This block sits inside the section II condition above. Categorical
-                        ' Diagnosis therefore prints only when at least one organism or
-                        ' non-neoplastic flag is also set. A row with only the CYC_CAT_* flags set
-                        ' shows nothing in this column.
+                        ' Categorical Diagnosis prints whenever a CYC_CAT_* flag is set, with or without
+                        ' the section II findings above.
                         If _CAT = True Then
                             _TestResult += "<tr> "
                             _TestResult += "       <td style='height:10px;'></td>"
@@ -819,7 +818,6 @@ Partial Class LabResult_ResultPrintPreview
                             End If
 
                         End If
-                    End If
 
                     _TestResult += "</table> "
                     _TestResult += "</td> "
@@ -851,7 +849,7 @@ Partial Class LabResult_ResultPrintPreview
                 _LabTechnicianResult = _LabResultBLL.GetLabTechnician("", "")
 
                 Dim _csign As String = "", _ClabTechQualification As String = "", _ClabTechDesig As String = ""
-                Dim _ClabTech As String = "", i As Integer = 0
+                Dim _ClabTech As String = "", _ClabTechNames As String = "", i As Integer = 0
 
                 ' Technicians whose code has no match in _LabTechnicianResult add nothing to the
                 ' signature block.
@@ -867,6 +865,11 @@ Partial Class LabResult_ResultPrintPreview
                             ' below receive empty text.
                             _ClabTechQualification = If(IsDBNull(_drResult(0)("LTC_QUALIFICATION")), "", _drResult(0)("LTC_QUALIFICATION").ToString)
                             _ClabTechDesig = If(IsDBNull(_drResult(0)("LTC_DESG")), "", _drResult(0)("LTC_DESG").ToString)
+                            ' A line break parts each technician from the one before.
+                            If _ClabTechNames <> "" Then
+                                _csign += " <br/>"
+                                _ClabTechNames += " <br/>"
+                            End If
 
                             If (Not IsNothing(_LabTechnician)) Then
                                 If (_LabTechnician.Rows.Count > 0) Then
@@ -889,6 +892,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' Each name is encoded here because _csign also carries img tags and
                             ' is inserted below without encoding.
                             _csign += "" & System.Web.HttpUtility.HtmlEncode(_ClabTech) & ""
+                            _ClabTechNames += System.Web.HttpUtility.HtmlEncode(_ClabTech)
                         End If
                     End If
 
@@ -897,7 +901,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _MenuBLL As New MenuBLL
                 ' The signature images are kept only when the user's menu data for "LR" / "S"
                 ' contains a SIGNATURE entry. A Nothing result, or a table without that entry,
-                ' falls back to the plain name. An empty table leaves _csign as built, images
+                ' falls back to the plain names. An empty table leaves _csign as built, images
                 ' included.
                 Dim _LabtechsignResult As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_LabtechsignResult) Then
@@ -907,14 +911,13 @@ Partial Class LabResult_ResultPrintPreview
                         If _Test > 0 Then
 
                         Else
-                            ' _ClabTech holds only the name of the last technician matched in the
-                            ' loop, or "" if none matched. This fallback therefore shows one name
-                            ' even when several technicians are on the result.
-                            _csign = System.Web.HttpUtility.HtmlEncode(_ClabTech)
+                            ' _ClabTechNames holds the names of every technician matched in the
+                            ' loop, without their images, or "" if none matched.
+                            _csign = _ClabTechNames
                         End If
                     End If
                 Else
-                    _csign = System.Web.HttpUtility.HtmlEncode(_ClabTech)
+                    _csign = _ClabTechNames
                 End If
 
                 ' Not encoded again, since the string already holds img tags and encoded names.
@@ -943,7 +946,7 @@ Partial Class LabResult_ResultPrintPreview
             ' The exception is logged and its message shown to the user. Nothing is rethrown, so
             ' the caller continues with the partly filled strings.
             _GenFun.AddToLogFile("ResultPrintPreview.aspx > DrawCytologyTest()", ex, "", "")
-            _GenFun.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString & "');", True)
+            _GenFun.RunScript(Me, "ShowError('Error','Error ! " & System.Web.HttpUtility.JavaScriptStringEncode(ex.Message.ToString) & "');", True)
         End Try
     End Sub
 

@@ -55,6 +55,10 @@ Public Class JobTests
         For Each result In Departments.SelectMany(Function(row) CType(row(2), String()))
             Assert.Contains(result, String.Join(" ", pages))
         Next
+        ' A Pap smear with only the categorical diagnosis set prints that diagnosis (its narrow cells break words).
+        Dim papSmear = PdfText("Page=Combined&BmcSlno=26001").Replace(" ", "")
+        Assert.Contains("CategoricalDiagnosis1.Negati", papSmear)
+        Assert.Contains("intraepithelialLesionorMalignancy", papSmear)
     End Sub
 
     <Fact>
