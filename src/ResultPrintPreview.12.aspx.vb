@@ -123,8 +123,9 @@ Partial Public Class LabResult_ResultPrintPreview
                 Next
             End If
             ' With no data, this clears [DCResult] to an empty string, so the template shows no
-            ' rows.
+            ' rows, and [TestGroup], which no row has set, is cleared too.
             _FileData = _FileData.Replace("[DCResult]", DCResult.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
             Dim dtSign As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L"c)
             Dim dtLabTech As DataTable = New LabResultBLL().GetLabTechnician("", "")
             Dim LabTechnician As String = ""
@@ -226,8 +227,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim counts As Object = gtttstData.Compute("SUM(VerifyStat)", "")
 
-                ' With zero rows, gttResult stays empty and [TestGroup] is left unreplaced in the
-                ' template.
+                ' With zero rows, gttResult stays empty and [TestGroup] is cleared below.
                 If gtttstData.Rows.Count > 0 Then
 
                     Dim dtsample As DataTable
@@ -282,6 +282,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
             End If
             _FileData = _FileData.Replace("[GttResult]", gttResult.ToString())
+            _FileData = _FileData.Replace("[TestGroup]", "")
             Dim dtSign As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L"c)
             Dim dtLabTech As DataTable = New LabResultBLL().GetLabTechnician("", "")
             Dim LabTechnician As String = ""

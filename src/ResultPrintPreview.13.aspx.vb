@@ -210,7 +210,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(ltdesg.ToString()))
                 ' The filled template is merged only after all of its own placeholders are set.
                 ' Replace fills every [Result] in the combined report. When no master row is
-                ' found, the combined report is left unchanged.
+                ' found, the blanked template is merged below.
                 FileDataCombined = FileDataCombined.Replace("[Result]", FileData.ToString())
             Else
                 FileData = FileData.Replace("[TestGroup]", "")
@@ -224,6 +224,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Report1]", "")
                 FileData = FileData.Replace("[Report2]", "")
                 FileData = FileData.Replace("[Opinion]", "")
+                FileData = FileData.Replace("[LabTechnician]", "").Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
+                FileDataCombined = FileDataCombined.Replace("[Result]", FileData.ToString())
 
             End If
 
@@ -389,12 +391,14 @@ Partial Public Class LabResult_ResultPrintPreview
                 _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
 
             Else
-                ' No free-form row found: the main placeholders are cleared, and the combined
-                ' report is left unchanged.
+                ' No free-form row found: the placeholders are cleared, and the blanked template
+                ' goes into the combined report.
                 _FileData = _FileData.Replace("[TestGroup]", "")
                 _FileData = _FileData.Replace("[Result]", "")
                 _FileData = _FileData.Replace("[TestName]", "")
                 _FileData = _FileData.Replace("[LabTechnician]", "")
+                _FileData = _FileData.Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
+                _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
 
             End If
         Catch ex As Exception

@@ -182,9 +182,10 @@ Partial Class LabResult_ResultPrintPreview
                 'Signature End
 
             Else
-                ' With no rows, only [TestGroup] is cleared. The name and technician placeholders
-                ' stay in the template.
+                ' With no rows, the heading, name and technician placeholders are cleared.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "").Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
                 tableContent = "<table><tr><td>No Result Found</td></tr></table>"
             End If
 

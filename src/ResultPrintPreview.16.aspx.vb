@@ -21,10 +21,10 @@ Partial Class LabResult_ResultPrintPreview
 #Region "Histopathology"
 #Region "Semen Analysis Test"
     ''' <summary>
-    ''' Fills the semen analysis placeholders in the single-test template held in _FileData. Only
-    ''' when rows are found does it also embed that template into the [Result] slot of
-    ''' _FileDataCombined. Both strings are ByRef and are rewritten in place, so any replacements
-    ''' made before an exception are kept in the caller's copies.
+    ''' Fills the semen analysis placeholders in the single-test template held in _FileData, then
+    ''' embeds that template into the [Result] slot of _FileDataCombined. Both strings are ByRef
+    ''' and are rewritten in place, so any replacements made before an exception are kept in the
+    ''' caller's copies.
     ''' </summary>
     Public Sub DrawSemenAnalysisTestCombined(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByRef _FileData As String, ByRef _FileDataCombined As String)
         Dim GnFun As New GenFunction
@@ -503,20 +503,20 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification.ToString())
                 _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig.ToString())
-                ' This copy into _FileDataCombined, with its result tables, is made only when rows
-                ' exist. In the no-result branch, the [Result] slot of the combined template is left
-                ' as it is.
-                _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.Replace("[LabresultData]", stritem.ToString()))
 
             Else
-                ' With no rows, only [TestGroup] is blanked and [LabresultData] gets the "No
-                ' Result Found" table. The test name, clinical details, dates and technician
-                ' placeholders stay unreplaced in _FileData.
+                ' With no rows, the heading, test name, clinical details, dates and technician
+                ' placeholders are blanked and [LabresultData] gets the "No Result Found" table.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "").Replace("[ClinicalDetails]", "").Replace("[ProvDiag]", "")
+                _FileData = _FileData.Replace("[CollectedTime]", "").Replace("[ExaminedTime]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "").Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
                 stritem = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs for both branches: the built result tables or the no-result message.
             _FileData = _FileData.Replace("[LabresultData]", stritem.ToString())
+            ' The section goes into the combined page only once its result data is in place.
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
         Catch ex As Exception
             ' Errors are logged and then shown to the user through a client script. The method
             ' does not rethrow, so the caller continues with whatever state the templates were

@@ -928,9 +928,11 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechDesig]", System.Web.HttpUtility.HtmlEncode(_ClabTechDesig.ToString))
 
             Else
-                ' When there are no rows, only [TestGroup] and [LabresultData] are filled.
-                ' [TestName] and the technician placeholders stay as they are in the template.
+                ' When there are no rows, [TestGroup], [TestName] and the technician placeholders
+                ' are blanked and [LabresultData] gets the "No Result Found" table.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "").Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
                 _TestResult = "<table><tr><td>No Result Found</td></tr></table>"
             End If
 
