@@ -675,9 +675,9 @@ Partial Class LabResult_ResultPrintPreview
                             PatientInformationCombined(DTProcedure.Rows(i).Item("bmcslno"), Headinginfo)
                         Next
 
-                        ' The lists now hold every test, comma-joined. The authorised data of all
-                        ' the tests fills what the per-test calls left in the sections, so the
-                        ' reloaded template of a next test gets no earlier test's data.
+                        ' After the loop the lists hold every test, comma-joined. The authorised data
+                        ' of all the tests goes over the joined sections only now, where each test's
+                        ' own call has filled its section, so no test gets an earlier test's data.
                         Dim seperator As Char() = New Char(0) {","c}
                         subCodes = subCodes.TrimEnd(seperator)
                         pbcNos = pbcNos.TrimEnd(seperator)
