@@ -21,10 +21,10 @@ Partial Class LabResult_ResultPrintPreview
 #Region "Histopathology"
 #Region "Semen Analysis Test"
     ''' <summary>
-    ''' Fills the semen analysis placeholders in the single-test template held in _FileData. Only
-    ''' when rows are found does it also embed that template into the [Result] slot of
-    ''' _FileDataCombined. Both strings are ByRef and are rewritten in place, so any replacements
-    ''' made before an exception are kept in the caller's copies.
+    ''' Fills the semen analysis placeholders in the single-test template held in _FileData, then
+    ''' embeds that template into the [Result] slot of _FileDataCombined. Both strings are ByRef
+    ''' and are rewritten in place, so any replacements made before an exception are kept in the
+    ''' caller's copies.
     ''' </summary>
     Public Sub DrawSemenAnalysisTestCombined(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByRef _FileData As String, ByRef _FileDataCombined As String)
         Dim GnFun As New GenFunction
@@ -434,11 +434,12 @@ Partial Class LabResult_ResultPrintPreview
                 Dim strLabTechnician As String = ""
                 Dim strLabTechQualification As String = ""
                 Dim strLabTechName As String = ""
+                Dim strLabTechNames As String = ""
                 Dim RowSng() As DataRow
                 Dim strLabTechDesig As String = ""
                 ' dt holds one row per distinct LT_CODE, so each technician is processed once.
                 ' Signature images and names are appended to strLabTechnician for every match,
-                ' with no separator between one technician's name and the next. Qualification and
+                ' with a line break between one technician and the next. Qualification and
                 ' designation are overwritten on each match, so only the last matched technician's
                 ' values reach the template.
                 For i As Integer = 0 To dt.Rows.Count - 1
@@ -451,6 +452,10 @@ Partial Class LabResult_ResultPrintPreview
                             strLabTechName = RowSng(0)("LTC_DESC")
                             strLabTechQualification = If(IsDBNull(RowSng(0)("LTC_QUALIFICATION")), "", RowSng(0)("LTC_QUALIFICATION").ToString())
                             strLabTechDesig = If(IsDBNull(RowSng(0)("LTC_DESG")), "", RowSng(0)("LTC_DESG").ToString())
+                            If strLabTechNames <> "" Then
+                                strLabTechnician = strLabTechnician + " <br/>"
+                                strLabTechNames = strLabTechNames + " <br/>"
+                            End If
                             If Not IsNothing(dsLabtechSignature) AndAlso dsLabtechSignature.Rows.Count > 0 Then
                                 ' Signatures are keyed by DO_CODE but are looked up with the
                                 ' technician's LT_CODE. The codes must share one value space for
@@ -468,6 +473,7 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                             strLabTechnician = strLabTechnician + "" + strLabTechName + ""
+                            strLabTechNames = strLabTechNames + strLabTechName
                         End If
 
                     End If
@@ -477,19 +483,19 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dsMenu As DataTable
                 dsMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 ' A user whose menu data has no 'SIGNATURE' entry, or whose menu table is Nothing,
-                ' gets plain text instead of the signature markup. The text is strLabTechName,
-                ' which holds only the last technician matched in the loop above. If the menu
+                ' gets plain text instead of the signature markup. The text is strLabTechNames,
+                ' the names of every technician matched in the loop above. If the menu
                 ' table exists but has zero rows, neither branch runs, so the images and the
-                ' concatenated names are printed.
+                ' names are printed.
                 If Not IsNothing(dsMenu) Then
                     If dsMenu.Rows.Count > 0 Then
                         Dim Rws As Integer = dsMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
                         If Rws <= 0 Then
-                            strLabTechnician = strLabTechName
+                            strLabTechnician = strLabTechNames
                         End If
                     End If
                 Else
-                    strLabTechnician = strLabTechName
+                    strLabTechnician = strLabTechNames
                 End If
 
 
@@ -497,26 +503,26 @@ Partial Class LabResult_ResultPrintPreview
                 _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification.ToString())
                 _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig.ToString())
-                ' This copy into _FileDataCombined, with its result tables, is made only when rows
-                ' exist. In the no-result branch, the [Result] slot of the combined template is left
-                ' as it is.
-                _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.Replace("[LabresultData]", stritem.ToString()))
 
             Else
-                ' With no rows, only [TestGroup] is blanked and [LabresultData] gets the "No
-                ' Result Found" table. The test name, clinical details, dates and technician
-                ' placeholders stay unreplaced in _FileData.
+                ' With no rows, the heading, test name, clinical details, dates and technician
+                ' placeholders are blanked and [LabresultData] gets the "No Result Found" table.
                 _FileData = _FileData.Replace("[TestGroup]", "")
+                _FileData = _FileData.Replace("[TestName]", "").Replace("[ClinicalDetails]", "").Replace("[ProvDiag]", "")
+                _FileData = _FileData.Replace("[CollectedTime]", "").Replace("[ExaminedTime]", "")
+                _FileData = _FileData.Replace("[LabTechnician]", "").Replace("[LabTechQualification]", "").Replace("[LabTechDesig]", "")
                 stritem = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs for both branches: the built result tables or the no-result message.
             _FileData = _FileData.Replace("[LabresultData]", stritem.ToString())
+            ' The section goes into the combined page only once its result data is in place.
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
         Catch ex As Exception
             ' Errors are logged and then shown to the user through a client script. The method
             ' does not rethrow, so the caller continues with whatever state the templates were
             ' left in.
             GnFun.AddToLogFile("ResultPrintPreview.aspx > DrawSemenAnalysisTest()", ex, "", "")
-            GnFun.RunScript(Me, "ShowError('Error','Error ! " & ex.Message.ToString() & "');", True)
+            GnFun.RunScript(Me, "ShowError('Error','Error ! " & HttpUtility.JavaScriptStringEncode(ex.Message.ToString()) & "');", True)
         End Try
     End Sub
 #End Region
