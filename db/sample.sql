@@ -600,3 +600,41 @@ VALUES ('26001', '1', 'T01', 'T01S1', 'T01', 'S26001A', 'LT1', 'Y', 'N', 'N', 'U
 INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
     cyc_cat_diagnosis)
 VALUES ('26001', '1', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y');
+
+-- Bill 25101 (PT0001): stool, Rh typing and microbiology lines, each procedure by LT2501 and by LT2502, technicians
+-- without a stored signature.
+INSERT INTO lab_technician (lt_code, ltc_desc, ltc_qualification, ltc_desg, ltc_regno, sig)
+VALUES ('LT2501', 'Carla Diaz', 'DMLT', 'Lab Technician', 'REG-2501', NULL),
+       ('LT2502', 'Dev Patel', 'BSc MLT', 'Lab Technician', 'REG-2502', NULL);
+
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('25101', 'B25101', 'PT0001', 'H1', '2024-07-05 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '43', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S25101A', '25101', '2024-07-05 08:40', 'Stool', '2024-07-05 09:00', 'N', 'U1'),
+       ('S25101B', '25101', '2024-07-05 08:41', 'Whole blood (EDTA)', '2024-07-05 09:00', 'N', 'U1'),
+       ('S25101C', '25101', '2024-07-05 08:42', 'Blood culture bottle', '2024-07-05 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('25101', '1', 'S01', 'S01S1', 'S01', 'S25101A', 'LT2501', 'Y', 'N', 'N', 'U1', '2024-07-05 10:00', '2024-07-05 10:30'),
+       ('25101', '2', 'S01', 'S01S1', 'S01', 'S25101A', 'LT2502', 'Y', 'N', 'N', 'U1', '2024-07-05 10:05', '2024-07-05 10:35'),
+       ('25101', '3', 'Y01', 'Y01S1', 'Y01', 'S25101B', 'LT2501', 'Y', 'N', 'N', 'U1', '2024-07-05 10:00', '2024-07-05 10:30'),
+       ('25101', '4', 'Y01', 'Y01S1', 'Y01', 'S25101B', 'LT2502', 'Y', 'N', 'N', 'U1', '2024-07-05 10:05', '2024-07-05 10:35'),
+       ('25101', '5', 'M01', 'M01S1', 'M01', 'S25101C', 'LT2501', 'Y', 'N', 'N', 'U1', '2024-07-07 10:00', '2024-07-07 10:30'),
+       ('25101', '6', 'M01', 'M01S1', 'M01', 'S25101C', 'LT2502', 'Y', 'N', 'N', 'U1', '2024-07-07 10:05', '2024-07-07 10:35');
+
+INSERT INTO stool_result (bmc_slno, bmc_cnt, pd_code, src_pus, src_rbc, src_ova, src_cyst, src_trupo, src_others, src_occult)
+VALUES ('25101', '1', 'S01S1', '0-2 /hpf', 'Nil', 'Not seen', 'Not seen', 'Not seen', NULL, 'Negative'),
+       ('25101', '2', 'S01S1', '1-2 /hpf', 'Nil', 'Not seen', 'Not seen', 'Not seen', NULL, 'Negative');
+
+INSERT INTO blood_group_result (bmc_slno, bmc_cnt, pd_code, bgc_grpname, bgc_rhtype, bgc_remarks, bgc_remarks_type)
+VALUES ('25101', '3', 'Y01S1', NULL, 'P', NULL, 'Rh (D) positive by tube method.'),
+       ('25101', '4', 'Y01S1', NULL, 'P', NULL, 'Rh (D) positive by gel card.');
+
+INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, mrd_colldate, mrd_reporttime, mrc_labno,
+    mrc_culturereport, centralline, nosocomial)
+VALUES ('MR25101A', '25101', '5', 'M01S1', 'Aerobic blood culture (automated)', '2024-07-05 08:42', '2024-07-07 10:30',
+        'MB-24-25101', 'No growth after five days of incubation.', 'N', 'N'),
+       ('MR25101B', '25101', '6', 'M01S1', 'Aerobic blood culture (automated)', '2024-07-05 08:42', '2024-07-07 10:35',
+        'MB-24-25102', 'No growth after five days of incubation.', 'N', 'N');

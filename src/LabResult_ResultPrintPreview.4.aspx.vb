@@ -376,7 +376,7 @@ Partial Class LabResult_ResultPrintPreview
                     End If
                 Next
                 ' Signatures stay only when the user's "LR" menu holds a SIGNATURE entry. A
-                ' returned table with no rows leaves them in place; a missing table clears them.
+                ' returned table with no rows or a missing table clears them.
                 Dim _da_menu As DataTable = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_da_menu) Then
                     If (_da_menu.Rows.Count > 0) Then
@@ -385,6 +385,8 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             techsign = ""
                         End If
+                    Else
+                        techsign = ""
                     End If
                 Else
                     techsign = ""

@@ -118,11 +118,13 @@ Partial Class LabResult_ResultPrintPreview
                             ' Name, qualification and designation are overwritten for each
                             ' technician, so they hold the last match. LabTechNameDetailNew
                             ' meanwhile gets every matched technician's signature and name
-                            ' appended, and LabTechNames every name.
+                            ' appended, a line break parting each from the one before, and
+                            ' LabTechNames every name.
                             LabTechNameDetail = LabTechRows(0)("LTC_DESC")
                             LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNameDetail
                             LabTechQualification = If(IsDBNull(LabTechRows(0)("LTC_QUALIFICATION")), "", LabTechRows(0)("LTC_QUALIFICATION").ToString)
                             LabTechDesig = If(IsDBNull(LabTechRows(0)("LTC_DESG")), "", LabTechRows(0)("LTC_DESG").ToString)
+                            If LabTechNameDetailNew <> "" Then LabTechNameDetailNew &= " <br/>"
 
                             If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                                 ' Signatures are matched by comparing DO_CODE with the
@@ -156,15 +158,16 @@ Partial Class LabResult_ResultPrintPreview
                 If dt.Rows.Count > 0 Then
 
                     ' Signatures stay only when the user's menu data holds a SIGNATURE entry.
-                    ' Without one, or when the menu table is Nothing, the technicians' plain
-                    ' names are printed. An empty but non-null menu table keeps the signature
-                    ' block.
+                    ' Without one, or when the menu table is Nothing or empty, the
+                    ' technicians' plain names are printed.
                     Dim rows As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                     If rows > 0 Then
                     Else
                         LabTechNameDetailNew = LabTechNames
                     End If
 
+                Else
+                    LabTechNameDetailNew = LabTechNames
                 End If
             Else
                 LabTechNameDetailNew = LabTechNames
@@ -289,6 +292,7 @@ Partial Class LabResult_ResultPrintPreview
                                 LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNameDetail
                                 LabTechQualification = If(IsDBNull(LabTechRows(0)("LTC_QUALIFICATION")), "", LabTechRows(0)("LTC_QUALIFICATION").ToString)
                                 LabTechDesig = If(IsDBNull(LabTechRows(0)("LTC_DESG")), "", LabTechRows(0)("LTC_DESG").ToString)
+                                If LabTechNameDetailNew <> "" Then LabTechNameDetailNew &= " <br/>"
 
 
                                 If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
@@ -325,6 +329,8 @@ Partial Class LabResult_ResultPrintPreview
                             LabTechNameDetailNew = LabTechNames
                         End If
 
+                    Else
+                        LabTechNameDetailNew = LabTechNames
                     End If
                 Else
                     LabTechNameDetailNew = LabTechNames

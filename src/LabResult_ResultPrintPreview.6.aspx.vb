@@ -65,6 +65,10 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim Dt_HpCriteria As New DataTable
                 Dt_HpCriteria = lRes.GetHistopathologySettings()
+                ' As in the single report, a field's text without markup is encoded and keeps its
+                ' line breaks; text with markup (a "<br />" counts) is kept as markup.
+                Dim p3 As String = " @<(?=.*? .*?\/ ?>|br|hr|input|!--|wbr)[a-z]+.*?>|<([a-z]+).*?<\/\1>"
+                Dim AsTyped As Func(Of String, String) = Function(Value As String) If(System.Text.RegularExpressions.Regex.Matches(Value.Replace("<br />", " <span><br /></span> "), p3, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count > 0, Value, Value.Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />"))
 
                 If IsDBNull(DT_HPR.Rows(0).Item("pdc_desc")) Then FileData = FileData.Replace("[TestName]", "") Else FileData = FileData.Replace("[TestName]", HttpUtility.HtmlEncode(DT_HPR.Rows(0).Item("pdc_desc").ToString))
                 If IsDBNull(DT_HPR.Rows(0).Item("HPD_COLLECT")) Then FileData = FileData.Replace("[Collected]", "") Else FileData = FileData.Replace("[Collected]", _genFun.GetDateString(DT_HPR.Rows(0).Item("HPD_COLLECT"), "dd/MM/yyyy"))
@@ -80,7 +84,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     If IsDBNull(DT_HPR.Rows(0).Item("HPC_SPECIMEN")) Then
                         FileData = FileData.Replace("[NoOfSpecimen]", "")
                     Else
-                        FileData = FileData.Replace("[NoOfSpecimen]", DT_HPR.Rows(0).Item("HPC_SPECIMEN").ToString)
+                        FileData = FileData.Replace("[NoOfSpecimen]", AsTyped(DT_HPR.Rows(0).Item("HPC_SPECIMEN").ToString))
                     End If
                 Else
                     FileData = FileData.Replace("[NoOfSpecimen]", "")
@@ -88,14 +92,14 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 If Dt_HpCriteria.Rows(1).Item("HPC_STATUS") = "Y" Then
                     FileData = FileData.Replace("[SiteTypeSpecimenHead]", "<b>" & Dt_HpCriteria.Rows(1).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_SITETAKEN")) Then FileData = FileData.Replace("[SiteTypeSpecimen]", "") Else FileData = FileData.Replace("[SiteTypeSpecimen]", DT_HPR.Rows(0).Item("HPC_SITETAKEN").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_SITETAKEN")) Then FileData = FileData.Replace("[SiteTypeSpecimen]", "") Else FileData = FileData.Replace("[SiteTypeSpecimen]", AsTyped(DT_HPR.Rows(0).Item("HPC_SITETAKEN").ToString))
                 Else
                     FileData = FileData.Replace("[SiteTypeSpecimen]", "")
                     FileData = FileData.Replace("[SiteTypeSpecimenHead]", "")
                 End If
                 If Dt_HpCriteria.Rows(2).Item("HPC_STATUS") = "Y" Then
                     FileData = FileData.Replace("[ClinicalHistoryHead]", "<b>" & Dt_HpCriteria.Rows(2).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_HISTORY")) Then FileData = FileData.Replace("[ClinicalHistory]", "") Else FileData = FileData.Replace("[ClinicalHistory]", DT_HPR.Rows(0).Item("HPC_HISTORY").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_HISTORY")) Then FileData = FileData.Replace("[ClinicalHistory]", "") Else FileData = FileData.Replace("[ClinicalHistory]", AsTyped(DT_HPR.Rows(0).Item("HPC_HISTORY").ToString))
                 Else
                     FileData = FileData.Replace("[ClinicalHistory]", "")
                     FileData = FileData.Replace("[ClinicalHistoryHead]", "")
@@ -103,7 +107,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 If Dt_HpCriteria.Rows(3).Item("HPC_STATUS") = "Y" Then
 
                     FileData = FileData.Replace("[ClinicalImpressionHead]", "<b>" & Dt_HpCriteria.Rows(3).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_CLINICAL")) Then FileData = FileData.Replace("[ClinicalImpression]", "") Else FileData = FileData.Replace("[ClinicalImpression]", DT_HPR.Rows(0).Item("HPC_CLINICAL").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_CLINICAL")) Then FileData = FileData.Replace("[ClinicalImpression]", "") Else FileData = FileData.Replace("[ClinicalImpression]", AsTyped(DT_HPR.Rows(0).Item("HPC_CLINICAL").ToString))
                 Else
                     FileData = FileData.Replace("[ClinicalImpression]", "")
                     FileData = FileData.Replace("[ClinicalImpressionHead]", "")
@@ -111,7 +115,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 If Dt_HpCriteria.Rows(4).Item("HPC_STATUS") = "Y" Then
 
                     FileData = FileData.Replace("[GrossDescriptionHead]", "<b>" & Dt_HpCriteria.Rows(4).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_MACROSCOPIC")) Then FileData = FileData.Replace("[GrossDescription]", "") Else FileData = FileData.Replace("[GrossDescription]", DT_HPR.Rows(0).Item("HPC_MACROSCOPIC").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_MACROSCOPIC")) Then FileData = FileData.Replace("[GrossDescription]", "") Else FileData = FileData.Replace("[GrossDescription]", AsTyped(DT_HPR.Rows(0).Item("HPC_MACROSCOPIC").ToString))
                 Else
                     FileData = FileData.Replace("[GrossDescription]", "")
                     FileData = FileData.Replace("[GrossDescriptionHead]", "")
@@ -119,7 +123,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 If Dt_HpCriteria.Rows(5).Item("HPC_STATUS") = "Y" Then
 
                     FileData = FileData.Replace("[MicroDescriptionHead]", "<b>" & Dt_HpCriteria.Rows(5).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_MICROSCOPIC")) Then FileData = FileData.Replace("[MicroDescription]", "") Else FileData = FileData.Replace("[MicroDescription]", DT_HPR.Rows(0).Item("HPC_MICROSCOPIC").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_MICROSCOPIC")) Then FileData = FileData.Replace("[MicroDescription]", "") Else FileData = FileData.Replace("[MicroDescription]", AsTyped(DT_HPR.Rows(0).Item("HPC_MICROSCOPIC").ToString))
                 Else
                     FileData = FileData.Replace("[MicroDescription]", "")
                     FileData = FileData.Replace("[MicroDescriptionHead]", "")
@@ -127,14 +131,14 @@ Partial Public Class LabResult_ResultPrintPreview
                 If Dt_HpCriteria.Rows(6).Item("HPC_STATUS") = "Y" Then
 
                     FileData = FileData.Replace("[DaignosisHead]", "<b>" & Dt_HpCriteria.Rows(6).Item("HPC_DISPNAME") & "&nbsp;&nbsp;&nbsp;:" & "</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_DIAGNOSIS")) Then FileData = FileData.Replace("[Daignosis]", "") Else FileData = FileData.Replace("[Daignosis]", DT_HPR.Rows(0).Item("HPC_DIAGNOSIS").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HPC_DIAGNOSIS")) Then FileData = FileData.Replace("[Daignosis]", "") Else FileData = FileData.Replace("[Daignosis]", AsTyped(DT_HPR.Rows(0).Item("HPC_DIAGNOSIS").ToString))
                 Else
                     FileData = FileData.Replace("[Daignosis]", "")
                     FileData = FileData.Replace("[DaignosisHead]", "")
                 End If
                 If Dt_HpCriteria.Rows(7).Item("HPC_STATUS") = "Y" Then
-                    If IsDBNull(DT_HPR.Rows(0).Item("HDC_COMMENT")) Then FileData = FileData.Replace("[Comment]", "<b>" & "Comment Head " & "&nbsp;&nbsp;&nbsp;:</b>") Else FileData = FileData.Replace("[Comment]", "<b>" & DT_HPR.Rows(0).Item("HDC_COMMENT").ToString & "&nbsp;&nbsp;&nbsp;:</b>")
-                    If IsDBNull(DT_HPR.Rows(0).Item("HDC_COMMENTDETL")) Then FileData = FileData.Replace("[CommentDetl]", "") Else FileData = FileData.Replace("[CommentDetl]", DT_HPR.Rows(0).Item("HDC_COMMENTDETL").ToString)
+                    If IsDBNull(DT_HPR.Rows(0).Item("HDC_COMMENT")) Then FileData = FileData.Replace("[Comment]", "<b>" & "Comment Head " & "&nbsp;&nbsp;&nbsp;:</b>") Else FileData = FileData.Replace("[Comment]", "<b>" & HttpUtility.HtmlEncode(DT_HPR.Rows(0).Item("HDC_COMMENT").ToString) & "&nbsp;&nbsp;&nbsp;:</b>")
+                    If IsDBNull(DT_HPR.Rows(0).Item("HDC_COMMENTDETL")) Then FileData = FileData.Replace("[CommentDetl]", "") Else FileData = FileData.Replace("[CommentDetl]", AsTyped(DT_HPR.Rows(0).Item("HDC_COMMENTDETL").ToString))
                 Else
                     FileData = FileData.Replace("[Comment]", "")
                     FileData = FileData.Replace("[CommentDetl]", "")
@@ -167,6 +171,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 TechNames &= If(TechNames.Length > 0, " <br/>", "") & Techname
                                 LabTechQualification = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", HttpUtility.HtmlEncode(row(0)("LTC_QUALIFICATION").ToString))
                                 LabTechDesig = If(IsDBNull(row(0)("LTC_DESG")), "", HttpUtility.HtmlEncode(row(0)("LTC_DESG").ToString))
+                                If LabTechName <> "" Then LabTechName &= " <br/>"
 
 
                                 If Not IsNothing(dtLabTch) = True Then
@@ -222,6 +227,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         If chk <= 0 Then
                             LabTechName = TechNames
                         End If
+                    Else
+                        LabTechName = TechNames
                     End If
                 Else
                     LabTechName = TechNames

@@ -696,6 +696,9 @@ Antibiotics:
 
                             Case "8"
                                 Dim _res9 As Integer = 0
+                                ' MIC and interpretation values such as "<0.25" are stored text and
+                                ' are escaped once here, as the single report escapes them.
+                                HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
 
                                 _antidata = _antidata & "<div align='left'>"
                                 _antidata = _antidata & "<table width='100%'  cellpadding='2' cellspacing='0' >"
@@ -796,6 +799,7 @@ Antibiotics:
                                 Next
                             Case "9"
                                 Dim _res9 As Integer = 0
+                                HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
 
                                 _antidata = _antidata & "<div align='left'>"
                                 _antidata = _antidata & "<table width='100%'  cellpadding='2' cellspacing='0' >"
@@ -907,6 +911,7 @@ Antibiotics:
                             LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTechNew
                             LabTechQual = If(IsDBNull(_drLabTech(0)("LTC_QUALIFICATION")), "", _drLabTech(0)("LTC_QUALIFICATION").ToString())
                             LabTechDesig = If(IsDBNull(_drLabTech(0)("LTC_DESG")), "", _drLabTech(0)("LTC_DESG").ToString())
+                            If Labtech <> "" Then Labtech &= " <br/>"
                             If Not IsNothing(_adtLabTech) AndAlso _adtLabTech.Rows.Count > 0 Then
                                 _arrLabTech = _adtLabTech.Select("[DO_CODE]='" & MasterTable.Rows(i1)("LT_CODE").ToString() & "'")
                                 If Not IsNothing(_arrLabTech) AndAlso _arrLabTech.Count > 0 Then
@@ -932,6 +937,8 @@ Antibiotics:
                         Else
                             Labtech = LabTechNames
                         End If
+                    Else
+                        Labtech = LabTechNames
                     End If
                 Else
                     Labtech = LabTechNames

@@ -1014,7 +1014,7 @@ Public Class PDFFooter
                         If RepTypeFinal.Contains("H") And Not labcomments = "" Then
                             _FileData = _FileData.Replace("[tdAddComments]", "Additional Comments")
                             _FileData = _FileData.Replace("[AddComments:]", ":")
-                            _FileData = _FileData.Replace("[AddComments]", CType((labcomments), String))
+                            _FileData = _FileData.Replace("[AddComments]", HttpUtility.HtmlEncode(labcomments))
                         Else
                             _FileData = _FileData.Replace("[tdAddComments]", "")
                             _FileData = _FileData.Replace("[AddComments:]", "")
@@ -1059,9 +1059,12 @@ Public Class PDFFooter
                         End If
 
                     Else
-                        ' Tree view bills blank only this set; placeholders filled earlier in the
-                        ' loop keep their values.
+                        ' Tree view bills blank the rest of the header's printed placeholders;
+                        ' those filled earlier in the loop keep their values.
                         _FileData = _FileData.Replace("[SampleDate]", "")
+                        _FileData = _FileData.Replace("[AcceptDate]", "")
+                        _FileData = _FileData.Replace("[AcceptDate:]", "")
+                        _FileData = _FileData.Replace("[RefBy]", "")
                         _FileData = _FileData.Replace("[ResultReady]", "")
                         _FileData = _FileData.Replace("[ResultVerified]", "")
                         _FileData = _FileData.Replace("[IP #]", "")
@@ -1082,6 +1085,20 @@ Public Class PDFFooter
 
                         _FileData = _FileData.Replace("[Dept./Unit]", "")
                         _FileData = _FileData.Replace("[PatType]", "")
+                        _FileData = _FileData.Replace("[DOB]", "")
+                        _FileData = _FileData.Replace("[dob:]", "")
+                        _FileData = _FileData.Replace("[dob]", "")
+                        _FileData = _FileData.Replace("[Service#]", "")
+                        _FileData = _FileData.Replace("[Serv:]", "")
+                        _FileData = _FileData.Replace("[PatService#]", "")
+                        _FileData = _FileData.Replace("[tdLabNo]", "")
+                        _FileData = _FileData.Replace("[LabNo:]", "")
+                        _FileData = _FileData.Replace("[LabNo]", "")
+                        _FileData = _FileData.Replace("[tdAddComments]", "")
+                        _FileData = _FileData.Replace("[AddComments:]", "")
+                        _FileData = _FileData.Replace("[AddComments]", "")
+                        _FileData = _FileData.Replace("[PatientSid]", "")
+                        _FileData = _FileData.Replace("[TokenNo]", "")
 
                     End If
                 Next

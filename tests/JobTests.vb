@@ -46,9 +46,10 @@ Public Class JobTests
     Public Sub ReportPrintsStoredTextAsTypedAndNoPlaceholderOfALineWithoutEntry()
         ' Lines of seven departments whose entries are not made yet.
         Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("BmcSlno=23001"))
-        ' The histopathology additional comment and a plain-text addendum.
+        ' The histopathology additional comment (in the report and in its page header) and a plain-text addendum.
         Dim histopathology = PdfText("BmcSlno=23002")
         Assert.Contains("<s.mehta@example.test>", histopathology)
+        Assert.Contains("Additional Comments : Slides were sent to Dr. Sara Mehta <s.mehta@example.test> for review.", histopathology)
         Assert.Contains("j.carter@example.test", histopathology)
     End Sub
 

@@ -64,14 +64,23 @@ Public Class RuleTests
         ' An outpatient: no IP, bed or ward labels, but a patient type and a department.
         Assert.Contains("Patient Type : General Dept./Unit : General Medicine", PdfText("Page=Combined&BmcSlno=2001"))
         Assert.DoesNotContain("[", PdfText("Page=Combined&BmcSlno=2001&TreeView=Y"))
+        Assert.DoesNotContain("[", PdfText("BmcSlno=2001&TreeView=Y"))
     End Sub
 
     <Fact>
     Public Sub CombinedSectionsNameEveryTechnicianForAUserWithoutSignatures()
-        ' Bill 25001 has stool, Rh typing and microbiology sections, each by LT1 and LT2; user U2 has no SIGNATURE right.
-        Dim pages = PdfPages("HoCode=H1&usercode=U2&Page=Combined&BmcSlno=25001")
-        Assert.Equal(3, pages.Count)
-        Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
+        ' Bill 25001 has stool, Rh typing and microbiology sections, each by LT1 and LT2; user U2 has no SIGNATURE right,
+        ' U22 no menu rights at all. Bill 2001 adds a blood group section. Signatures are the 8-bit images.
+        For Each user In {"U2", "U22"}
+            Dim pages = PdfPages("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001")
+            Assert.Equal(3, pages.Count)
+            Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
+            Using doc = OpenPdf(Fetch("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001,2001"))
+                Assert.Equal(0, doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8)))
+            End Using
+        Next
+        ' Bill 25101: the same sections by two technicians without a stored signature, for a user with the right.
+        Assert.All(PdfPages("Page=Combined&BmcSlno=25101"), Sub(page) Assert.Contains("Carla Diaz Dev Patel", page))
     End Sub
 
     <Fact>
