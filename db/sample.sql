@@ -600,3 +600,60 @@ VALUES ('26001', '1', 'T01', 'T01S1', 'T01', 'S26001A', 'LT1', 'Y', 'N', 'N', 'U
 INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
     cyc_cat_diagnosis)
 VALUES ('26001', '1', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y');
+
+-- Bill 23101 (PT0001): GTT, serology, culture, semen and histopathology lines, each procedure by LT1 and by LT2.
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('23101', 'B23101', 'PT0001', 'H1', '2024-07-05 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '43', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S23101A', '23101', '2024-07-05 08:40', 'Fluoride plasma and serum', '2024-07-05 09:00', 'N', 'U1'),
+       ('S23101B', '23101', '2024-07-05 08:45', 'Midstream urine and semen', '2024-07-05 09:00', 'N', 'U1'),
+       ('S23101C', '23101', '2024-07-05 09:00', 'Tissue in formalin', '2024-07-05 11:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('23101', '1', 'G01', 'G01S1', 'G01', 'S23101A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-05 10:00', '2024-07-05 10:30'),
+       ('23101', '2', 'G01', 'G01S1', 'G01', 'S23101A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-05 10:05', '2024-07-05 10:35'),
+       ('23101', '3', 'C01', 'C01S1', 'C01', 'S23101A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-05 10:00', '2024-07-05 10:30'),
+       ('23101', '4', 'C01', 'C01S1', 'C01', 'S23101A', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-05 10:05', '2024-07-05 10:35'),
+       ('23101', '5', 'L01', 'L01S1', 'L01', 'S23101B', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-07 10:00', '2024-07-07 10:30'),
+       ('23101', '6', 'L01', 'L01S1', 'L01', 'S23101B', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-07 10:05', '2024-07-07 10:35'),
+       ('23101', '7', 'E01', 'E01S1', 'E01', 'S23101B', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-05 10:00', '2024-07-05 10:30'),
+       ('23101', '8', 'E01', 'E01S1', 'E01', 'S23101B', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-05 10:05', '2024-07-05 10:35'),
+       ('23101', '9', 'H01', 'H01S1', 'H01', 'S23101C', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-07 15:00', '2024-07-07 16:00'),
+       ('23101', '10', 'H01', 'H01S1', 'H01', 'S23101C', 'LT2', 'Y', 'N', 'N', 'U1', '2024-07-07 15:05', '2024-07-07 16:05');
+
+INSERT INTO gtt_result (bmc_slno, bmc_cnt, pd_code, gtn_order, gtc_desc, gtc_fast, gtc_unit, gtc_normal, gtc_urine, gtc_urunit)
+VALUES ('23101', '1', 'G01S1', 1, 'Fasting', '96', 'mg/dL', '70 - 100', 'Nil', NULL),
+       ('23101', '2', 'G01S1', 1, 'After 2 hours', '131', 'mg/dL', 'below 140', 'Nil', NULL);
+
+INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, clinical_detl, mrc_diagnosis, mrc_site,
+    mrc_preliminary, mrc_report, mrc_opinion, mrd_colldate, mrd_reporttime, mrc_smear, mrc_labno)
+VALUES ('MR23101A', '23101', '3', 'C01S1', 'Widal test', 'Fever for five days.', 'Enteric fever?', 'Venous blood',
+        'S. Typhi O 1:80, S. Typhi H 1:80', 'S. Paratyphi AH nil, S. Paratyphi BH nil', 'Titres not significant.',
+        '2024-07-05 08:40', '2024-07-05 10:30', NULL, NULL),
+       ('MR23101B', '23101', '4', 'C01S1', 'Widal test', 'Fever for five days.', 'Enteric fever?', 'Venous blood',
+        'S. Typhi O 1:80, S. Typhi H 1:80', 'S. Paratyphi AH nil, S. Paratyphi BH nil', 'Titres not significant.',
+        '2024-07-05 08:40', '2024-07-05 10:35', NULL, NULL),
+       ('MR23101C', '23101', '5', 'L01S1', 'Urine culture', 'Burning micturition.', 'Urinary tract infection?',
+        'Midstream urine', NULL, NULL, 'No significant growth.', '2024-07-05 08:45', '2024-07-07 10:30', 'Pus cells 2-3 /hpf',
+        'MB-24-23101'),
+       ('MR23101D', '23101', '6', 'L01S1', 'Urine culture', 'Burning micturition.', 'Urinary tract infection?',
+        'Midstream urine', NULL, NULL, 'No significant growth.', '2024-07-05 08:45', '2024-07-07 10:35', 'Pus cells 2-3 /hpf',
+        'MB-24-23102');
+
+INSERT INTO semen_result (bmc_slno, bmc_cnt, pd_code, clinic_detls, prov_diag, smn_collctdt, smn_examndt, colour, volume,
+    smn_comments)
+VALUES ('23101', '7', 'E01S1', 'Post-vasectomy check.', 'Vasectomy', '2024-07-05 08:45', '2024-07-05 09:30', 'Greyish white',
+        '2.1 ml', 'Azoospermia.'),
+       ('23101', '8', 'E01S1', 'Post-vasectomy check.', 'Vasectomy', '2024-07-05 08:45', '2024-07-05 09:35', 'Greyish white',
+        '2.1 ml', 'Azoospermia.');
+
+INSERT INTO histo_result (bmc_slno, bmc_cnt, pd_code, lab_no, hpd_collect, hpd_recvd, hpd_reporton, hdc_hosp, hpc_doctor,
+    hpc_specimen, hpc_sitetaken, hpc_history, hpc_clinical, hpc_macroscopic, hpc_microscopic, hpc_diagnosis, hpc_fcheckdocode)
+VALUES ('23101', '9', 'H01S1', 'HP-24-23101', '2024-07-05 09:00', '2024-07-05 11:00', '2024-07-07 16:00', 'City General Hospital',
+        'Dr. John Carter', 'One', 'Skin, left arm, shave biopsy', 'Pigmented papule.', 'Naevus.',
+        'Skin tissue of 0.5 cm. Embedded whole.', 'Compound naevus without atypia.', 'Compound naevus.', 'D1'),
+       ('23101', '10', 'H01S1', 'HP-24-23102', '2024-07-05 09:00', '2024-07-05 11:00', '2024-07-07 16:05', 'City General Hospital',
+        'Dr. John Carter', 'One', 'Skin, right arm, shave biopsy', 'Pigmented papule.', 'Naevus.',
+        'Skin tissue of 0.4 cm. Embedded whole.', 'Intradermal naevus.', 'Intradermal naevus.', 'D1');

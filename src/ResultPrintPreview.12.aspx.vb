@@ -175,8 +175,6 @@ Partial Public Class LabResult_ResultPrintPreview
             dtUserMenulevel = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
 
             If Not IsNothing(dtUserMenulevel) Then
-                ' An empty menu table falls through with no Else, so any collected signatures are
-                ' kept.
                 If dtUserMenulevel.Rows.Count > 0 Then
                     ' Signatures stay only when the current user has the SIGNATURE menu entry for
                     ' "LR".
@@ -184,11 +182,13 @@ Partial Public Class LabResult_ResultPrintPreview
                     If result_ > 0 Then
                         'do display
                     Else
-                        ' Without that entry, the images are dropped and every matched
-                        ' technician's name is kept. If no technician matched, this is empty.
+                        ' Without that entry, or with an empty menu table, the images are dropped
+                        ' and every matched technician's name is kept. If no technician matched,
+                        ' this is empty.
                         LabTechnician = LabTechs
                     End If
-
+                Else
+                    LabTechnician = LabTechs
                 End If
             Else
                 LabTechnician = LabTechs
@@ -330,7 +330,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     Else
                         LabTechnician = LabTechs
                     End If
-
+                Else
+                    LabTechnician = LabTechs
                 End If
             Else
                 LabTechnician = LabTechs

@@ -184,8 +184,8 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
                 ' A SIGNATURE entry in the user's LR menu keeps the signature images built above.
-                ' Without that entry, or when no menu table comes back, only the plain names are
-                ' printed. An empty menu table leaves the images in place.
+                ' Without that entry, or when no or an empty menu table comes back, only the plain
+                ' names are printed.
                 smsdt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
 
 
@@ -199,6 +199,8 @@ Partial Public Class LabResult_ResultPrintPreview
                             ' The images are dropped; every technician's name is kept.
                             str = ltnames
                         End If
+                    Else
+                        str = ltnames
                     End If
 
                 Else
@@ -379,6 +381,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         Else
                             sign = ltname
                         End If
+                    Else
+                        sign = ltname
                     End If
 
                 Else

@@ -370,9 +370,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim dt As DataTable
                 ' Signature images stay only if the user's menu rights include the SIGNATURE
-                ' entry. Without that entry, or when no menu table comes back, LabTechSig is
-                ' replaced with the matched technicians' names alone. A returned table with no
-                ' rows leaves the signatures in place.
+                ' entry. Without that entry, or when no menu table or one with no rows comes back,
+                ' LabTechSig is replaced with the matched technicians' names alone.
                 dt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dt) Then
                     If dt.Rows.Count > 0 Then
@@ -384,6 +383,8 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             LabTechSig = LabTechNames
                         End If
+                    Else
+                        LabTechSig = LabTechNames
                     End If
                 Else
                     LabTechSig = LabTechNames

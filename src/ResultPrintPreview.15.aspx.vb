@@ -168,10 +168,11 @@ Partial Class LabResult_ResultPrintPreview
                             ' name is kept.
                             TechSignature = LabTechNames
                         End If
+                    Else
+                        TechSignature = LabTechNames
                     End If
                 Else
-                    ' No menu data at all is treated the same as no right. An empty table keeps
-                    ' the images.
+                    ' No menu data at all, like an empty table, is treated the same as no right.
                     TechSignature = LabTechNames
                 End If
                 ' Not encoded here, because TechSignature holds img markup and its names are

@@ -484,15 +484,16 @@ Partial Class LabResult_ResultPrintPreview
                 dsMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 ' A user whose menu data has no 'SIGNATURE' entry, or whose menu table is Nothing,
                 ' gets plain text instead of the signature markup. The text is strLabTechNames,
-                ' the names of every technician matched in the loop above. If the menu
-                ' table exists but has zero rows, neither branch runs, so the images and the
-                ' names are printed.
+                ' the names of every technician matched in the loop above. A menu table with
+                ' zero rows gets the same plain text.
                 If Not IsNothing(dsMenu) Then
                     If dsMenu.Rows.Count > 0 Then
                         Dim Rws As Integer = dsMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
                         If Rws <= 0 Then
                             strLabTechnician = strLabTechNames
                         End If
+                    Else
+                        strLabTechnician = strLabTechNames
                     End If
                 Else
                     strLabTechnician = strLabTechNames

@@ -900,9 +900,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim _MenuBLL As New MenuBLL
                 ' The signature images are kept only when the user's menu data for "LR" / "S"
-                ' contains a SIGNATURE entry. A Nothing result, or a table without that entry,
-                ' falls back to the plain names. An empty table leaves _csign as built, images
-                ' included.
+                ' contains a SIGNATURE entry. A Nothing result, an empty table, or a table without
+                ' that entry falls back to the plain names.
                 Dim _LabtechsignResult As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_LabtechsignResult) Then
                     If _LabtechsignResult.Rows.Count > 0 Then
@@ -915,6 +914,8 @@ Partial Class LabResult_ResultPrintPreview
                             ' loop, without their images, or "" if none matched.
                             _csign = _ClabTechNames
                         End If
+                    Else
+                        _csign = _ClabTechNames
                     End If
                 Else
                     _csign = _ClabTechNames

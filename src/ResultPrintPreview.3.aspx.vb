@@ -100,9 +100,11 @@ Partial Class LabResult_ResultPrintPreview
             Dim strImg As String = ""
             Dim LTechQualification As String = ""
             Dim LTechnician As String = ""
+            Dim LTechnicians As String = ""
             Dim LTechDesig As String = ""
             ' Qualification and designation are overwritten on every match, so the last matched
-            ' technician supplies them. Names and signatures, by contrast, accumulate in strImg.
+            ' technician supplies them. Names and signatures, by contrast, accumulate in strImg,
+            ' and the names alone in LTechnicians.
             For i As Integer = 0 To medschedhistSel.Rows.Count - 1
                 If Not IsNothing(dtAllTech) Then
                     Dim dr As DataRow()
@@ -130,6 +132,7 @@ Partial Class LabResult_ResultPrintPreview
                         End If
                         ' Each name ends with a line break, so technicians do not run together.
                         strImg = strImg + "" + LTechnician + " <br/>"
+                        LTechnicians &= If(LTechnicians.Length > 0, " <br/>", "") & LTechnician
                     End If
                 End If
 
@@ -145,14 +148,15 @@ Partial Class LabResult_ResultPrintPreview
                     If intcnt > 0 Then
 
                     Else
-                        ' Without that entry, only the last matched technician's name is kept and
-                        ' all images are dropped. A non-null menu table with zero rows leaves
-                        ' strImg as built, images included.
-                        strImg = LTechnician
+                        ' Without that entry, every matched technician's name is kept and all
+                        ' images are dropped. A menu table with zero rows does the same.
+                        strImg = LTechnicians
                     End If
+                Else
+                    strImg = LTechnicians
                 End If
             Else
-                strImg = LTechnician
+                strImg = LTechnicians
             End If
             _FileData = _FileData.Replace("[LabTechnician]", strImg.ToString())
             _FileData = _FileData.Replace("[LabTechQualification]", LTechQualification.ToString())
@@ -242,9 +246,10 @@ Partial Class LabResult_ResultPrintPreview
             Dim strImg As String = ""
             Dim LTechQualification As String = ""
             Dim LTechnician As String = ""
+            Dim LTechnicians As String = ""
             Dim LTechDesig As String = ""
             ' The last matched technician supplies qualification and designation, while names and
-            ' signatures accumulate.
+            ' signatures accumulate, and the names alone in LTechnicians.
             For i As Integer = 0 To medschedhistSel.Rows.Count - 1
                 If Not IsNothing(dtAllTech) Then
                     Dim dr As DataRow()
@@ -267,13 +272,14 @@ Partial Class LabResult_ResultPrintPreview
                             End If
                         End If
                         strImg = strImg + "" + LTechnician + " <br/>"
+                        LTechnicians &= If(LTechnicians.Length > 0, " <br/>", "") & LTechnician
                     End If
                 End If
 
             Next
             Dim dtMenu As DataTable
             ' This is the SIGNATURE permission check. Without it, the output falls back to the
-            ' last technician's name only.
+            ' technicians' names only.
             dtMenu = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
             If Not IsNothing(dtMenu) Then
                 If dtMenu.Rows.Count > 0 Then
@@ -281,11 +287,13 @@ Partial Class LabResult_ResultPrintPreview
                     If intcnt > 0 Then
 
                     Else
-                        strImg = LTechnician
+                        strImg = LTechnicians
                     End If
+                Else
+                    strImg = LTechnicians
                 End If
             Else
-                strImg = LTechnician
+                strImg = LTechnicians
             End If
             _FileData = _FileData.Replace("[LabTechnician]", strImg.ToString())
             _FileData = _FileData.Replace("[LabTechQualification]", LTechQualification.ToString())
@@ -433,6 +441,8 @@ Partial Class LabResult_ResultPrintPreview
                             ' gets a blank technician block here, not the name.
                             strImg = ""
                         End If
+                    Else
+                        strImg = ""
                     End If
                 Else
                     strImg = ""

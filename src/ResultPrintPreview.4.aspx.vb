@@ -180,6 +180,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim strSign As String = ""
                 Dim ltcCode As String = ""
                 Dim ltcDesc As String = ""
+                Dim ltcDescs As String = ""
                 Dim ltcQualification As String = ""
                 Dim ltcDiseg As String = ""
 
@@ -187,7 +188,7 @@ Partial Class LabResult_ResultPrintPreview
                 ' Loops over every distinct technician. strSign gathers an optional signature
                 ' image plus the name for each one in turn, but ltcDesc, ltcQualification and
                 ' ltcDiseg are overwritten, so the qualification and designation always come from
-                ' the last technician matched.
+                ' the last technician matched. ltcDescs gathers every matched name.
                 For i As Integer = 0 To dtLT.Rows.Count - 1
                     If Not IsNothing(dtLabec) Then
 
@@ -223,6 +224,7 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
 
                                 strSign += "" & ltcDesc & " <br/>"
+                                ltcDescs &= If(ltcDescs.Length > 0, " <br/>", "") & ltcDesc
 
                             End If
                         End If
@@ -232,9 +234,8 @@ Partial Class LabResult_ResultPrintPreview
                 Next
 
                 ' The SIGNATURE menu permission decides the signature block. With it, every
-                ' technician's image and name stays; without it, or with no permission table at
-                ' all, the block becomes only the last matched technician's name. A permission
-                ' table that is present but empty keeps the full block.
+                ' technician's image and name stays; without it, or with no or an empty
+                ' permission table, the block becomes the matched technicians' names only.
                 Dim dtLeftOverMenuPer As DataTable
                 Dim menuBll As New MenuBLL
                 dtLeftOverMenuPer = menuBll.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
@@ -247,12 +248,14 @@ Partial Class LabResult_ResultPrintPreview
                         If dt > 0 Then
 
                         Else
-                            strSign = ltcDesc
+                            strSign = ltcDescs
 
                         End If
+                    Else
+                        strSign = ltcDescs
                     End If
                 Else
-                    strSign = ltcDesc
+                    strSign = ltcDescs
 
                 End If
 

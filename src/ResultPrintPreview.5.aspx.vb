@@ -387,6 +387,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 FileData = FileData.Replace("[Comments]", HtmlText(Cmnts))
                 Dim LabTech As String
+                Dim LabTechNames As String
                 Dim LabTechRole As String
                 Dim Desig As String
                 Dim Signaturelist As DataTable
@@ -396,6 +397,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 LabTechRole = ""
 
                 LabTech = ""
+                LabTechNames = ""
                 Desig = ""
 
 
@@ -407,8 +409,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim findrow2() As DataRow
 
                 ' For each distinct technician code, the signature image (if one is stored) goes
-                ' first, then the name and a line break. The qualification and designation come
-                ' from the last matched technician.
+                ' first, then the name and a line break. LabTechNames gathers the names alone. The
+                ' qualification and designation come from the last matched technician.
                 For i As Integer = 0 To (UniqueLTCcode.Rows.Count - 1)
                     If Not (IsNothing(LabTechList)) Then
                         findrow = LabTechList.Select("[LT_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
@@ -436,14 +438,14 @@ Partial Public Class LabResult_ResultPrintPreview
                                 End If
                             End If
                             NewDrSignature &= "" & LabTech & " <br/>"
+                            LabTechNames &= If(LabTechNames.Length > 0, " <br/>", "") & LabTech
                         End If
                     End If
                 Next
 
                 ' The signature images are kept only when the user's menu data has a SIGNATURE
-                ' entry. Otherwise the text becomes the name of the last matched technician alone.
-                ' A menu table that exists but has no rows leaves the images and all names in
-                ' place.
+                ' entry. Otherwise, or when the menu table is missing or has no rows, the text
+                ' becomes the matched technicians' names alone.
                 Dim FormVeri As DataTable = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(FormVeri) Then
                     If FormVeri.Rows.Count > 0 Then
@@ -451,15 +453,15 @@ Partial Public Class LabResult_ResultPrintPreview
                         If FormVerifyRows > 0 Then
 
                         Else
-                            ' LabTech holds the name from the last loop pass that found a match.
-                            ' With several technicians, only that one name remains here.
-                            NewDrSignature = LabTech
+                            NewDrSignature = LabTechNames
 
                         End If
+                    Else
+                        NewDrSignature = LabTechNames
                     End If
 
                 Else
-                    NewDrSignature = LabTech
+                    NewDrSignature = LabTechNames
                 End If
 
 

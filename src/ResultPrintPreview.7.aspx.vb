@@ -410,6 +410,7 @@ Partial Class LabResult_ResultPrintPreview
                 dtLabtech = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnician("", "")
                 Dim doctext As String = ""
                 Dim stechname As String = ""
+                Dim stechnames As String = ""
                 Dim strLADesig As String = ""
                 Dim strLAquali As String = ""
 
@@ -438,6 +439,7 @@ Partial Class LabResult_ResultPrintPreview
                                     End If
                                 End If
                                 doctext = doctext & "" & stechname & " <br/>"
+                                stechnames &= If(stechnames.Length > 0, " <br/>", "") & stechname
                             End If
                         End If
                     End If
@@ -509,11 +511,13 @@ Partial Class LabResult_ResultPrintPreview
                         If foundRowsMenu.Count > 0 Then
 
                         Else
-                            doctext = stechname
+                            doctext = stechnames
                         End If
+                    Else
+                        doctext = stechnames
                     End If
                 Else
-                    doctext = stechname
+                    doctext = stechnames
 
                 End If
 

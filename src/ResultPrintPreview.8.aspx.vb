@@ -399,6 +399,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim value As String = ""
                 Dim qualification As String = ""
                 Dim name As String = ""
+                Dim names As String = ""
                 Dim designation As String = ""
                 Dim filteredDtl1() As DataRow
                 Dim signature As Byte()
@@ -409,9 +410,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' This walks each distinct LT_CODE on the result. For each one that matches a
                 ' technician, its signature image (if any) is followed by the name, and both are
-                ' appended to value. The name ends with a line break. name, qualification and
-                ' designation are overwritten on each match, so the last matched technician's
-                ' values are the ones placed in the template.
+                ' appended to value. The name ends with a line break, and names gathers the names
+                ' alone. name, qualification and designation are overwritten on each match, so the
+                ' last matched technician's qualification and designation are placed in the
+                ' template.
                 For i = 0 To dtult.Rows.Count - 1
                     If IsNothing(USERDETAILS) = False Then
                         ' The technician code is matched as text in a DataTable filter expression.
@@ -449,6 +451,7 @@ Partial Class LabResult_ResultPrintPreview
                                     End If
                                 End If
                                 value = value + "" + name + " <br/>"
+                                names &= If(names.Length > 0, " <br/>", "") & name
 
                             End If
 
@@ -458,9 +461,9 @@ Partial Class LabResult_ResultPrintPreview
 
 
                 ' The signature images stay on the report only when this user's menu rights
-                ' include an entry with CMENU_UNIQUEID 'SIGNATURE'. A null result replaces the
-                ' block with the plain name. A table with no rows leaves the images in place. CStr
-                ' of a missing session value gives an empty string, so the lookup still runs.
+                ' include an entry with CMENU_UNIQUEID 'SIGNATURE'. A null result or a table with
+                ' no rows replaces the block with the plain names. CStr of a missing session value
+                ' gives an empty string, so the lookup still runs.
                 Dim UserWiseMenuDetails As DataTable = New MenuBLL().GetUserMenuData(CStr(Session("HoCode")), CStr(Session("UserCode")), CStr(Session("UserName")), "LR", "S", "")
 
                 If Not IsNothing(UserWiseMenuDetails) Then
@@ -469,16 +472,17 @@ Partial Class LabResult_ResultPrintPreview
                         If sigFilterCount > 0 Then
                             '' sign will display.....
                         Else
-                            ' This replaces every image and name built in the loop with just the
-                            ' last matched technician's name. With several technicians, only one
-                            ' name is printed.
-                            value = name
+                            ' This replaces every image and name built in the loop with the
+                            ' matched technicians' names alone.
+                            value = names
                         End If
+                    Else
+                        value = names
                     End If
                 Else
                     ' A null menu table is treated the same as lacking the SIGNATURE right, so
-                    ' only the name is printed.
-                    value = name
+                    ' only the names are printed.
+                    value = names
                 End If
 
                 _FileData = _FileData.Replace("[LabTechnician]", value.ToString)

@@ -46,6 +46,7 @@ Public Class JobTests
     Public Sub ReportPrintsStoredTextAsTypedAndNoPlaceholderOfALineWithoutEntry()
         ' Lines of seven departments whose entries are not made yet.
         Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("BmcSlno=23001"))
+        Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("Page=Combined&BmcSlno=23001"))
         ' The histopathology additional comment and a plain-text addendum.
         Dim histopathology = PdfText("BmcSlno=23002")
         Assert.Contains("<s.mehta@example.test>", histopathology)

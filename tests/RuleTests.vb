@@ -72,6 +72,21 @@ Public Class RuleTests
         Dim pages = PdfPages("HoCode=H1&usercode=U2&Page=Combined&BmcSlno=25001")
         Assert.Equal(3, pages.Count)
         Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
+        ' U22 has no menu rights at all: the serology, DC, free-form, GTT, culture, urine, semen and cytology sections
+        ' print no signature (the 8-bit images).
+        Using doc = OpenPdf(Fetch("HoCode=H1&usercode=U22&Page=Combined&BmcSlno=2003,2004,2005,2006,2010,2016,2018,2019"))
+            Assert.Equal(0, doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MailedSectionsNameEveryTechnicianForAUserWithoutSignatures()
+        ' Bill 23101 has GTT, serology, culture, semen and histopathology procedures, each by LT1 and LT2; the mail
+        ' puts both lines of a procedure into one section. User U2 has no SIGNATURE right.
+        Dim mailed = String.Join(" ", PageTexts(MailedPdf("HoCode=H1&usercode=U2&Page=Mail&BmcSlno=23101&ptno=PT0001", "patient1@example.test"), "T0001"))
+        For Each technician In {"Anna Fischer", "Ben Okafor"}
+            Assert.Equal(5, Text.RegularExpressions.Regex.Matches(mailed, technician).Count)
+        Next
     End Sub
 
     <Fact>
@@ -90,10 +105,18 @@ Public Class RuleTests
     End Sub
 
     <Theory>
+    <InlineData("2001")>
+    <InlineData("2003")>
     <InlineData("2004")>
     <InlineData("2005")>
+    <InlineData("2006")>
+    <InlineData("2007")>
+    <InlineData("2010")>
     <InlineData("2011")>
     <InlineData("2012")>
+    <InlineData("2015")>
+    <InlineData("2016")>
+    <InlineData("2018")>
     <InlineData("2019")>
     Public Sub UserWithNoMenuRightsGetsNoTechnicianSignature(bill As String)
         ' U2 has menu rights but not SIGNATURE; U22 has no menu rights at all. Signatures are the 8-bit images.
