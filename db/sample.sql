@@ -600,3 +600,54 @@ VALUES ('26001', '1', 'T01', 'T01S1', 'T01', 'S26001A', 'LT1', 'Y', 'N', 'N', 'U
 INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
     cyc_cat_diagnosis)
 VALUES ('26001', '1', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y');
+
+-- Technician LT22 has no signature. 22101 (PT0001): two sputum AFB, two Pap smear and two differential count lines,
+-- each procedure by LT1 and by LT22; the clinical details and the diagnosis of the sputum lines hold angle brackets.
+-- 22102 (PT0001): two blood culture lines, by LT1 checked by D1 and by LT22 checked by D2.
+INSERT INTO lab_technician (lt_code, ltc_desc, ltc_qualification, ltc_desg, ltc_regno, sig)
+VALUES ('LT22', 'Ciara Walsh', 'DMLT', 'Lab Technician', 'REG-122', NULL);
+
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('22101', 'B22101', 'PT0001', 'H1', '2024-07-21 08:30', 'D1', NULL, 'Pulmonology', 'N', 'N', '51', NULL),
+       ('22102', 'B22102', 'PT0001', 'H1', '2024-07-22 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '52', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S22101A', '22101', '2024-07-21 08:40', 'Sputum', '2024-07-21 09:00', 'N', 'U1'),
+       ('S22101B', '22101', '2024-07-21 08:41', 'Cervical smear', '2024-07-21 09:00', 'N', 'U1'),
+       ('S22101C', '22101', '2024-07-21 08:42', 'Whole blood (EDTA)', '2024-07-21 09:00', 'N', 'U1'),
+       ('S22102A', '22102', '2024-07-22 08:40', 'Blood culture bottle', '2024-07-22 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, tsc_addendumentered, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('22101', '1', 'P01', 'P01S1', 'P01', 'S22101A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-21 15:00', '2024-07-21 15:30'),
+       ('22101', '2', 'P01', 'P01S1', 'P01', 'S22101A', 'LT22', 'Y', 'N', 'N', 'U1', '2024-07-21 15:05', '2024-07-21 15:35'),
+       ('22101', '3', 'T01', 'T01S1', 'T01', 'S22101B', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-22 10:00', '2024-07-22 10:30'),
+       ('22101', '4', 'T01', 'T01S1', 'T01', 'S22101B', 'LT22', 'Y', 'N', 'N', 'U1', '2024-07-22 10:05', '2024-07-22 10:35'),
+       ('22101', '5', 'D01', 'D01S1', 'D01', 'S22101C', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-21 10:00', '2024-07-21 10:30'),
+       ('22101', '6', 'D01', 'D01S1', 'D01', 'S22101C', 'LT22', 'Y', 'N', 'N', 'U1', '2024-07-21 10:05', '2024-07-21 10:35'),
+       ('22102', '1', 'M01', 'M01S1', 'M01', 'S22102A', 'LT1', 'Y', 'N', 'N', 'U1', '2024-07-24 10:00', '2024-07-24 10:30'),
+       ('22102', '2', 'M01', 'M01S1', 'M01', 'S22102A', 'LT22', 'Y', 'N', 'N', 'U1', '2024-07-24 10:05', '2024-07-24 10:35');
+
+INSERT INTO micro_result (mrc_slno, bmc_slno, bmc_cnt, pd_code, mic_desc, clinical_detl, mrc_diagnosis, mrc_site,
+    mrc_preliminary, mrc_report, mrc_opinion, mrd_colldate, mrd_reporttime, mrc_labno, mrc_culturereport, centralline,
+    nosocomial, mrc_checkdocode)
+VALUES ('MR22101A', '22101', '1', 'P01S1', 'Sputum AFB', 'Cough for three weeks; referred by Dr. Sara Mehta <s.mehta@example.test>.',
+        'Pulmonary tuberculosis <to be excluded>', 'Sputum (early morning)', 'No acid fast bacilli seen.', 'AFB negative.',
+        'Repeat on a second sample.', '2024-07-21 08:40', '2024-07-21 15:30', NULL, NULL, 'N', 'N', NULL),
+       ('MR22101B', '22101', '2', 'P01S1', 'Sputum AFB', 'Cough for three weeks; referred by Dr. Sara Mehta <s.mehta@example.test>.',
+        'Pulmonary tuberculosis <to be excluded>', 'Sputum (early morning)', 'No acid fast bacilli seen.', 'AFB negative.',
+        'Repeat on a second sample.', '2024-07-21 08:40', '2024-07-21 15:35', NULL, NULL, 'N', 'N', NULL),
+       ('MR22102A', '22102', '1', 'M01S1', 'Aerobic blood culture (automated)', NULL, NULL, NULL, NULL, NULL, NULL,
+        '2024-07-22 08:40', '2024-07-24 10:30', 'MB-24-22102', 'No growth after five days of incubation.', 'N', 'N', 'D1'),
+       ('MR22102B', '22102', '2', 'M01S1', 'Aerobic blood culture (automated)', NULL, NULL, NULL, NULL, NULL, NULL,
+        '2024-07-22 08:40', '2024-07-24 10:35', 'MB-24-22103', 'No growth after five days of incubation.', 'N', 'N', 'D2');
+
+INSERT INTO cytology_result (bmc_slno, bmc_cnt, pd_code, cyc_clinical, cyc_specimen, cyc_recommend, cyc_spc_adequacy_sat,
+    cyc_cat_diagnosis)
+VALUES ('22101', '3', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y'),
+       ('22101', '4', 'T01S1', 'Routine screening.', 'Conventional cervical smear', 'Repeat screening in three years.', 'Y', 'Y');
+
+INSERT INTO dc_result (bmc_slno, bmc_cnt, pd_code, dcc_neutro, dcc_lymph, dcc_eosin, dcc_baso, dcc_mono, dcc_blast,
+    dcc_pmyelo, dcc_myelo, dcc_mmyelo, dcc_stab, dcc_others)
+VALUES ('22101', '5', 'D01S1', '60', '32', '3', '0', '5', '0', '0', '0', '0', '0', NULL),
+       ('22101', '6', 'D01S1', '61', '31', '3', '0', '5', '0', '0', '0', '0', '0', NULL);

@@ -99,12 +99,13 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim dtLabTech As DataTable, dtLabTechSig As DataTable
             dtLabTechSig = (New LabResultBLL).GetLabTechnicianSignatures("L"c)
             dtLabTech = (New LabResultBLL).GetLabTechnician("", "")
-            Dim SigText As String, LabQualf As String, LabDesg As String, TechnicianName As String
+            Dim SigText As String, LabQualf As String, LabDesg As String, TechnicianName As String, TechnicianNames As String
             Dim drSel() As DataRow, drAcpt() As DataRow
 
-            SigText = "" : LabQualf = "" : LabDesg = "" : TechnicianName = ""
-            ' SigText builds up across every technician pair, while TechnicianName, LabQualf and
-            ' LabDesg keep only the last match, which the later placeholders then use.
+            SigText = "" : LabQualf = "" : LabDesg = "" : TechnicianName = "" : TechnicianNames = ""
+            ' SigText builds up across every technician pair, a line break between one technician
+            ' and the next, and TechnicianNames gathers every name; LabQualf and LabDesg keep only
+            ' the last match, which the later placeholders then use.
             For i As Integer = 0 To dtTestGroup.Rows.Count - 1
                 If Not IsNothing(dtLabTech) Then
                     drSel = dtLabTech.Select("[LT_CODE]='" + dtTestGroup.Rows(i)("LT_CODE").ToString() + "'")
@@ -113,6 +114,10 @@ Partial Public Class LabResult_ResultPrintPreview
                             TechnicianName = drSel(0)("LTC_DESC")
                             LabQualf = If(IsDBNull(drSel(0)("LTC_QUALIFICATION")), "", drSel(0)("LTC_QUALIFICATION").ToString)
                             LabDesg = If(IsDBNull(drSel(0)("LTC_DESG")), "", drSel(0)("LTC_DESG").ToString)
+                            If TechnicianNames <> "" Then
+                                SigText &= " <br/>"
+                                TechnicianNames &= " <br/>"
+                            End If
 
                             If Not IsNothing(dtLabTechSig) Then
                                 If dtLabTechSig.Rows.Count > 0 Then
@@ -134,6 +139,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             End If
 
                             SigText &= "" & HttpUtility.HtmlEncode(TechnicianName) & ""
+                            TechnicianNames &= HttpUtility.HtmlEncode(TechnicianName)
                         End If
                     End If
                 End If
@@ -145,14 +151,14 @@ Partial Public Class LabResult_ResultPrintPreview
             If Not IsNothing(DtUrMenuDetails) Then
                 If DtUrMenuDetails.Rows.Count > 0 Then
                     Dim ISLabSignature As Integer = DtUrMenuDetails.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                    ' Without the SIGNATURE menu entry, the name of the last matched technician
-                    ' alone replaces all the accumulated images and names.
-                    If ISLabSignature <= 0 Then SigText = HttpUtility.HtmlEncode(TechnicianName)
+                    ' Without the SIGNATURE menu entry, the names of every matched technician
+                    ' replace all the accumulated images and names.
+                    If ISLabSignature <= 0 Then SigText = TechnicianNames
                 Else
-                    SigText = HttpUtility.HtmlEncode(TechnicianName)
+                    SigText = TechnicianNames
                 End If
             Else
-                SigText = HttpUtility.HtmlEncode(TechnicianName)
+                SigText = TechnicianNames
             End If
 
             _FileData = _FileData.Replace("[LabTechnician]", SigText.ToString)

@@ -40,7 +40,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
             If dtSKResult.Rows.Count > 0 Then
                 Dim dtLabTechnician, dtTechnician, dtAuthenticationInMenuSecurity As DataTable
-                Dim strLabTechnician, strLab, strQualification, strDesig As String
+                Dim strLabTechnician, strLab, strLabs, strQualification, strDesig As String
                 Dim dv As New DataView(dtSKResult)
                 ' Passing True to ToTable returns distinct values, so a technician on several
                 ' result rows is listed and signed only once.
@@ -799,6 +799,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 dtTechnician = New LabResultBLL().GetLabTechnician("", "")
                 strLabTechnician = ""
                 strLab = ""
+                strLabs = ""
                 strQualification = ""
                 strDesig = ""
                 Dim filteredNewlines As DataRow()
@@ -821,6 +822,10 @@ Partial Public Class LabResult_ResultPrintPreview
                                 ' the placeholder is cleared rather than left in the template.
                                 strQualification = If(IsDBNull(filteredNewlines(0)("LTC_QUALIFICATION")), "", filteredNewlines(0)("LTC_QUALIFICATION").ToString)
                                 strDesig = If(IsDBNull(filteredNewlines(0)("LTC_DESG")), "", filteredNewlines(0)("LTC_DESG").ToString)
+                                If strLabs <> "" Then
+                                    strLabTechnician = strLabTechnician & " <br/>"
+                                    strLabs = strLabs & " <br/>"
+                                End If
                                 If Not IsNothing(TechnicianSigndtData) Then
                                     If TechnicianSigndtData.Rows.Count > 0 Then
                                         ' The signature table is keyed by DO_CODE, but it is
@@ -844,10 +849,12 @@ Partial Public Class LabResult_ResultPrintPreview
                                     End If
                                 End If
                                 ' Each matched technician adds its signature image, if any, and
-                                ' then its description, with no separator between technicians.
+                                ' then its description, with a line break between technicians.
                                 ' With two technicians who both have signatures, the text runs:
-                                ' image, first description, image, second description.
+                                ' image, first description, line break, image, second description.
+                                ' strLabs gathers the descriptions alone.
                                 strLabTechnician = "" & strLabTechnician & "" & strLab & ""
+                                strLabs = strLabs & strLab
 
                             End If
                         End If
@@ -866,17 +873,17 @@ Partial Public Class LabResult_ResultPrintPreview
                         validSignature = dtAuthenticationInMenuSecurity.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If validSignature > 0 Then
                         Else
-                            ' This replaces the whole accumulated text with strLab. strLab holds
-                            ' the description of the last technician matched in the loop, so only
-                            ' that one name is printed and none of the signatures.
-                            strLabTechnician = strLab
+                            ' This replaces the whole accumulated text with strLabs. strLabs holds
+                            ' the description of every technician matched in the loop, so every
+                            ' name is printed and none of the signatures.
+                            strLabTechnician = strLabs
                         End If
                     Else
-                        strLabTechnician = strLab
+                        strLabTechnician = strLabs
                     End If
                 Else
                     ' Same outcome as the branches above when the menu lookup returns Nothing.
-                    strLabTechnician = strLab
+                    strLabTechnician = strLabs
                 End If
                 ' The technician placeholders are replaced only when result rows exist. See the
                 ' empty-result branch below.

@@ -99,21 +99,21 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         'ClinicalDiagnosis
                         If Not IsDBNull(.Rows(0)("CLINICAL_DETL")) Then
-                            _FileData = _FileData.Replace("[ClinicalDiagnosis]", .Rows(0)("CLINICAL_DETL"))
+                            _FileData = _FileData.Replace("[ClinicalDiagnosis]", HttpUtility.HtmlEncode(.Rows(0)("CLINICAL_DETL").ToString))
                         Else
                             _FileData = _FileData.Replace("[ClinicalDiagnosis]", "")
                         End If
 
                         'ProvisionalDiagnosis
                         If Not IsDBNull(.Rows(0)("MRC_DIAGNOSIS")) Then
-                            _FileData = _FileData.Replace("[ProvisionalDiagnosis]", .Rows(0)("MRC_DIAGNOSIS"))
+                            _FileData = _FileData.Replace("[ProvisionalDiagnosis]", HttpUtility.HtmlEncode(.Rows(0)("MRC_DIAGNOSIS").ToString))
                         Else
                             _FileData = _FileData.Replace("[ProvisionalDiagnosis]", "")
                         End If
 
                         'Specimen
                         If Not IsDBNull(.Rows(0)("SMC_DESC")) Then
-                            _FileData = _FileData.Replace("[Specimen]", .Rows(0)("SMC_DESC"))
+                            _FileData = _FileData.Replace("[Specimen]", HttpUtility.HtmlEncode(.Rows(0)("SMC_DESC").ToString))
                         Else
                             _FileData = _FileData.Replace("[Specimen]", "")
                         End If
@@ -127,14 +127,14 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         'Site
                         If Not IsDBNull(.Rows(0)("MRC_SITE")) Then
-                            _FileData = _FileData.Replace("[Site]", .Rows(0)("MRC_SITE"))
+                            _FileData = _FileData.Replace("[Site]", HttpUtility.HtmlEncode(.Rows(0)("MRC_SITE").ToString))
                         Else
                             _FileData = _FileData.Replace("[Site]", "")
                         End If
 
                         'Test
                         If Not IsDBNull(.Rows(0)("PDC_DESC")) Then
-                            _FileData = _FileData.Replace("[Test]", .Rows(0)("PDC_DESC"))
+                            _FileData = _FileData.Replace("[Test]", HttpUtility.HtmlEncode(.Rows(0)("PDC_DESC").ToString))
                         Else
                             _FileData = _FileData.Replace("[Test]", "")
                         End If
@@ -197,9 +197,11 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim LabTechQualification As String = ""
                 Dim LabTechDesg As String = ""
                 Dim LabTechnician As String = ""
-                ' Each distinct technician appends an image and name to LabTechSign. Name,
-                ' qualification and designation are overwritten on each pass, so with two
-                ' technicians [LabTechQualification] and [LabTechDesig] show only the second one.
+                Dim LabTechNames As String = ""
+                ' Each distinct technician appends an image and name to LabTechSign, a line break
+                ' between one technician and the next, and the name to LabTechNames. Qualification
+                ' and designation are overwritten on each pass, so with two technicians
+                ' [LabTechQualification] and [LabTechDesig] show only the second one.
                 For j = 0 To dtMicroscopyForAntiBiotic.Rows.Count - 1
                     If Not IsNothing(DoctorSign) Then
                         dt1 = DoctorSign.Select("[LT_CODE]='" & dtMicroscopyForAntiBiotic.Rows(j)("LT_CODE").ToString() & "'")
@@ -207,6 +209,10 @@ Partial Public Class LabResult_ResultPrintPreview
                             LabTechnician = dt1(0)("LTC_DESC")
                             LabTechQualification = If(IsDBNull(dt1(0)("LTC_QUALIFICATION")), "", dt1(0)("LTC_QUALIFICATION").ToString())
                             LabTechDesg = If(IsDBNull(dt1(0)("LTC_DESG")), "", dt1(0)("LTC_DESG").ToString())
+                            If LabTechNames <> "" Then
+                                LabTechSign &= " <br/>"
+                                LabTechNames &= " <br/>"
+                            End If
                             If Not IsNothing(dtsig) AndAlso dtsig.Rows.Count > 0 Then
                                 ' The signature table is keyed by DO_CODE, matched here against
                                 ' the technician's LT_CODE.
@@ -222,12 +228,13 @@ Partial Public Class LabResult_ResultPrintPreview
                                 End If
                             End If
                             LabTechSign &= "" & LabTechnician & ""
+                            LabTechNames &= LabTechnician
                         End If
                     End If
                 Next
                 ' Signature images appear only when the current user's menu data holds a SIGNATURE
-                ' entry. Without it, or when the menu table is missing or empty, only the last
-                ' technician's name is printed and all images and other names are dropped.
+                ' entry. Without it, or when the menu table is missing or empty, every technician's
+                ' name is printed and all images are dropped.
                 dtUserMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtUserMenu) Then
                     If dtUserMenu.Rows.Count > 0 Then
@@ -235,13 +242,13 @@ Partial Public Class LabResult_ResultPrintPreview
                         intdataexists = dtUserMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If intdataexists > 0 Then
                         Else
-                            LabTechSign = LabTechnician
+                            LabTechSign = LabTechNames
                         End If
                     Else
-                        LabTechSign = LabTechnician
+                        LabTechSign = LabTechNames
                     End If
                 Else
-                    LabTechSign = LabTechnician
+                    LabTechSign = LabTechNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", LabTechSign.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", LabTechQualification.ToString())

@@ -514,11 +514,10 @@ Partial Class LabResult_ResultPrintPreview
                             Dim orgView As New DataView(dtOrgData)
                             Dim orgDistinct As DataTable = orgView.ToTable(True, "ORGCODE", "GROWTH")
                             Dim dt As DataTable
-                            ' CopyToDataTable throws InvalidOperationException when no row matches
-                            ' the filter. A result whose organism rows all have a null ORGCODE
-                            ' therefore ends in the outer Catch, and every token not yet replaced
-                            ' stays in the template.
-                            dt = System.Data.DataTableExtensions.CopyToDataTable(orgDistinct.Select("[ORGCODE] IS NOT NULL", ""))
+                            Dim orgRows As DataRow() = orgDistinct.Select("[ORGCODE] IS NOT NULL", "")
+                            ' Rows that all lack an organism code leave no row here, and take the
+                            ' list form below.
+                            dt = If(orgRows.Any, System.Data.DataTableExtensions.CopyToDataTable(orgRows), New DataTable)
 
 
                             ' The single-line report form is used only when there is exactly one
@@ -1714,10 +1713,11 @@ skiporg:
                 Dim LTQual As String = ""
                 Dim LTName As String = ""
                 Dim LTDesig As String = ""
+                Dim LTNames As String = ""
                 ' dtInvData has one row per distinct (TESTGROUPNAME, LT_CODE) pair, so a
-                ' technician listed under two group names is visited twice. LTName, LTQual and
-                ' LTDesig keep only the last match. LTBlock collects every signature and name in
-                ' turn.
+                ' technician listed under two group names is visited twice. LTQual and LTDesig
+                ' keep only the last match. LTBlock collects every signature and name in turn,
+                ' with a line break between one technician and the next, and LTNames every name.
                 For cnt As Integer = 0 To dtInvData.Rows.Count - 1
                     If Not IsNothing(LTDetails) Then
                         Dim DR() As DataRow = LTDetails.Select("[LT_CODE]='" & dtInvData.Rows(cnt)("LT_CODE").ToString & "'")
@@ -1726,6 +1726,10 @@ skiporg:
                                 LTName = DR(0)("LTC_DESC")
                                 LTQual = If(IsDBNull(DR(0)("LTC_QUALIFICATION")), "", DR(0)("LTC_QUALIFICATION").ToString)
                                 LTDesig = If(IsDBNull(DR(0)("LTC_DESG")), "", DR(0)("LTC_DESG").ToString)
+                                If LTNames <> "" Then
+                                    LTBlock = LTBlock & " <br/>"
+                                    LTNames = LTNames & " <br/>"
+                                End If
                                 If Not IsNothing(LTSign) Then
                                     If LTSign.Rows.Count > 0 Then
                                         ' Signatures are looked up by DO_CODE using the
@@ -1751,12 +1755,15 @@ skiporg:
                                 End If
                                 ' The name is appended whether or not a signature image was found.
                                 LTBlock = LTBlock & "" & LTName & ""
+                                LTNames = LTNames & LTName
                             End If
                         End If
                     End If
                 Next
                 Dim DocSignName As String = ""
                 Dim DRDoc() As DataRow
+                Dim docqal As String = ""
+                Dim docdesig As String = ""
                 ' dtchek holds the distinct MRC_CHECKDOCODE values of the master rows; a null code
                 ' is among them and is skipped.
                 If Not dtchek Is Nothing AndAlso dtchek.Rows.Count > 0 Then
@@ -1766,14 +1773,14 @@ skiporg:
                             Dim DocSignName1 As DataTable = New LabResultBLL().GetLabTechnicianSignatures("D")
                             DRDoc = DocSignName1.Select("[DO_CODE]='" & dtchek.Rows(cntchk)("MRC_CHECKDOCODE").ToString() & "'")
                             Dim docname As String
-                            Dim docqal As String
-                            Dim docdesig As String
-                            ' Name, qualification and designation always come from the first
-                            ' master row, whichever doctor code is being processed. Only the
-                            ' signature image depends on the code.
-                            docname = dtMaster.Rows(0)("DOC_NAME").ToString()
-                            docqal = dtMaster.Rows(0)("DOC_QUAL").ToString()
-                            docdesig = dtMaster.Rows(0)("DTC_DESC").ToString()
+                            ' Name, qualification and designation come from a master row of
+                            ' the doctor code being processed; the qualification and
+                            ' designation printed are the last doctor's.
+                            Dim docRow As DataRow = dtMaster.Select("[MRC_CHECKDOCODE]='" & dtchek.Rows(cntchk)("MRC_CHECKDOCODE").ToString() & "'")(0)
+                            docname = docRow("DOC_NAME").ToString()
+                            docqal = docRow("DOC_QUAL").ToString()
+                            docdesig = docRow("DTC_DESC").ToString()
+                            If DocSignName.Length > 0 Then DocSignName &= " <br/>"
                             If Not IsNothing(DRDoc) Then
                                 If DRDoc.Count > 0 Then
                                     Dim cb As Byte() = DirectCast(DRDoc(0)("SIG"), Byte())
@@ -1783,28 +1790,24 @@ skiporg:
                                     imgsrc = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
                                     DocSignName = DocSignName & "<img src='" & imgsrc & "'  height='50' /> <br/>"
                                     DocSignName = DocSignName & "" & docname & ""
-                                    ' The first doctor code that is not null consumes all three
-                                    ' tokens. Later codes still add to DocSignName but find
-                                    ' nothing left to replace.
-                                    _FileData = _FileData.Replace("[VerifiedDoctor]", DocSignName.ToString)
-                                    _FileData = _FileData.Replace("[VerifiedDocQual]", docqal)
-                                    _FileData = _FileData.Replace("[VerifiedDocDesig]", docdesig)
                                 Else
                                     DocSignName = DocSignName & "" & docname & ""
-                                    _FileData = _FileData.Replace("[VerifiedDoctor]", DocSignName.ToString)
-                                    _FileData = _FileData.Replace("[VerifiedDocQual]", docqal)
-                                    _FileData = _FileData.Replace("[VerifiedDocDesig]", docdesig)
                                 End If
 
                             End If
                         End If
                     Next
-                    ' DocSignName is still empty here only when every doctor code was null. The
-                    ' tokens are then blanked instead of printed raw.
+                    ' Every checking doctor's signature and name, on a line of their own. DocSignName
+                    ' is still empty here only when every doctor code was null. The tokens are then
+                    ' blanked instead of printed raw.
                     If DocSignName.Length = 0 Then
                         _FileData = _FileData.Replace("[VerifiedDoctor]", "")
                         _FileData = _FileData.Replace("[VerifiedDocQual]", "")
                         _FileData = _FileData.Replace("[VerifiedDocDesig]", "")
+                    Else
+                        _FileData = _FileData.Replace("[VerifiedDoctor]", DocSignName.ToString)
+                        _FileData = _FileData.Replace("[VerifiedDocQual]", docqal)
+                        _FileData = _FileData.Replace("[VerifiedDocDesig]", docdesig)
                     End If
                 Else
                     _FileData = _FileData.Replace("[VerifiedDoctor]", "")
@@ -1818,16 +1821,16 @@ skiporg:
                     If dtmenurights.Rows.Count > 0 Then
                         Dim iCheck As Integer = dtmenurights.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         ' Without the SIGNATURE right, or when the rights table is Nothing or
-                        ' empty, LTBlock becomes the last technician's plain name. All signature
-                        ' images and the names of earlier technicians are dropped.
+                        ' empty, LTBlock becomes the technicians' plain names. All signature
+                        ' images are dropped.
                         If iCheck <= 0 Then
-                            LTBlock = LTName
+                            LTBlock = LTNames
                         End If
                     Else
-                        LTBlock = LTName
+                        LTBlock = LTNames
                     End If
                 Else
-                    LTBlock = LTName
+                    LTBlock = LTNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", LTBlock.ToString)
                 _FileData = _FileData.Replace("[LabTechQualification]", LTQual.ToString)

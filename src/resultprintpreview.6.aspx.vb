@@ -334,8 +334,8 @@ Partial Class LabResult_ResultPrintPreview
                 Next
 
                 ' Signature images are kept only when the user's menu data has a SIGNATURE entry.
-                ' If the data is missing, or lacks that entry, only the last matched technician's
-                ' name is printed. If it has no rows at all, the built text is kept as is.
+                ' If the data is missing, has no rows at all, or lacks that entry, only the last
+                ' matched technician's name is printed.
                 dtUserPerm = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtUserPerm) Then
                     If dtUserPerm.Rows.Count > 0 Then
@@ -345,6 +345,8 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             strSignLab = ltcDesc
                         End If
+                    Else
+                        strSignLab = ltcDesc
                     End If
                 Else
                     strSignLab = ltcDesc

@@ -50,6 +50,10 @@ Public Class JobTests
         Dim histopathology = PdfText("BmcSlno=23002")
         Assert.Contains("<s.mehta@example.test>", histopathology)
         Assert.Contains("j.carter@example.test", histopathology)
+        ' The microscopy clinical details and diagnosis.
+        Dim microscopy = PdfText("BmcSlno=22101")
+        Assert.Contains("<s.mehta@example.test>.", microscopy)
+        Assert.Contains("Pulmonary tuberculosis <to be excluded>", microscopy)
     End Sub
 
     <Fact>

@@ -74,6 +74,20 @@ Public Class RuleTests
         Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
     End Sub
 
+    <Theory>
+    <InlineData("U1")>
+    <InlineData("U2")>
+    Public Sub EveryTechnicianAndCheckingDoctorIsNamedOnALineOfTheirOwn(user As String)
+        ' Bill 22101: sputum AFB, Pap smear and differential count, two lines each, by LT1 and by LT22 (no signature),
+        ' print six sections; mailed bill 22102: blood culture by LT1 and LT22, checked by D1 and D2. U2 has no SIGNATURE right.
+        Dim report = String.Join(" ", PdfPages("HoCode=H1&usercode=" & user & "&BmcSlno=22101"))
+        Assert.Equal(6, Text.RegularExpressions.Regex.Matches(report, "\bAnna Fischer Ciara Walsh\b").Count)
+        Dim mailed = String.Join(" ", PageTexts(MailedPdf("HoCode=H1&usercode=" & user & "&Page=Mail&BmcSlno=22102&ptno=PT0001", "patient1@example.test"), "T0001"))
+        For Each name In {"Anna Fischer", "Ciara Walsh", "Sara Mehta"}
+            Assert.Matches("\b" & name & "\b", mailed)
+        Next
+    End Sub
+
     <Fact>
     Public Sub BillWithNoResultsPrintsNothing()
         Dim answer = AsText(Fetch("BmcSlno=1006"))
@@ -94,6 +108,7 @@ Public Class RuleTests
     <InlineData("2005")>
     <InlineData("2011")>
     <InlineData("2012")>
+    <InlineData("2013")>
     <InlineData("2019")>
     Public Sub UserWithNoMenuRightsGetsNoTechnicianSignature(bill As String)
         ' U2 has menu rights but not SIGNATURE; U22 has no menu rights at all. Signatures are the 8-bit images.
