@@ -52,6 +52,10 @@ Public Class JobTests
         Assert.Contains("<s.mehta@example.test>", histopathology)
         Assert.Contains("Additional Comments : Slides were sent to Dr. Sara Mehta <s.mehta@example.test> for review.", histopathology)
         Assert.Contains("j.carter@example.test", histopathology)
+        ' The microscopy clinical details and diagnosis.
+        Dim microscopy = PdfText("BmcSlno=22101")
+        Assert.Contains("<s.mehta@example.test>.", microscopy)
+        Assert.Contains("Pulmonary tuberculosis <to be excluded>", microscopy)
     End Sub
 
     <Fact>

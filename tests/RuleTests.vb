@@ -94,6 +94,20 @@ Public Class RuleTests
         Next
     End Sub
 
+    <Theory>
+    <InlineData("U1")>
+    <InlineData("U2")>
+    Public Sub EveryTechnicianAndCheckingDoctorIsNamedOnALineOfTheirOwn(user As String)
+        ' Bill 22101: sputum AFB, Pap smear and differential count, two lines each, by LT1 and by LT22 (no signature),
+        ' print six sections; mailed bill 22102: blood culture by LT1 and LT22, checked by D1 and D2. U2 has no SIGNATURE right.
+        Dim report = String.Join(" ", PdfPages("HoCode=H1&usercode=" & user & "&BmcSlno=22101"))
+        Assert.Equal(6, Text.RegularExpressions.Regex.Matches(report, "\bAnna Fischer Ciara Walsh\b").Count)
+        Dim mailed = String.Join(" ", PageTexts(MailedPdf("HoCode=H1&usercode=" & user & "&Page=Mail&BmcSlno=22102&ptno=PT0001", "patient1@example.test"), "T0001"))
+        For Each name In {"Anna Fischer", "Ciara Walsh", "Sara Mehta"}
+            Assert.Matches("\b" & name & "\b", mailed)
+        Next
+    End Sub
+
     <Fact>
     Public Sub BillWithNoResultsPrintsNothing()
         Dim answer = AsText(Fetch("BmcSlno=1006"))
@@ -119,6 +133,7 @@ Public Class RuleTests
     <InlineData("2010")>
     <InlineData("2011")>
     <InlineData("2012")>
+    <InlineData("2013")>
     <InlineData("2015")>
     <InlineData("2016")>
     <InlineData("2018")>
