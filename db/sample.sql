@@ -746,3 +746,16 @@ INSERT INTO dc_result (bmc_slno, bmc_cnt, pd_code, dcc_neutro, dcc_lymph, dcc_eo
     dcc_pmyelo, dcc_myelo, dcc_mmyelo, dcc_stab, dcc_others)
 VALUES ('22101', '5', 'D01S1', '60', '32', '3', '0', '5', '0', '0', '0', '0', '0', NULL),
        ('22101', '6', 'D01S1', '61', '31', '3', '0', '5', '0', '0', '0', '0', '0', NULL);
+
+-- 23003 (PT0001): one page group whose tests differ in state, Blood Sugar checked and the Lipid Profile provisional.
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('23003', 'B23003', 'PT0001', 'H1', '2024-07-08 08:30', 'D1', NULL, 'General Medicine', 'N', 'N', '44', NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S23003A', '23003', '2024-07-08 08:45', 'Serum', '2024-07-08 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsc_printed, interprint, tsc_normtype, tsc_result, tsn_result, tsc_units, tsc_remarks, tsc_panic, tdc_doctorview,
+    tsc_machineresult, tsc_chekuscode, tsd_entrydate, tsd_checkdate)
+VALUES ('23003', '1', 'N01', 'N01', NULL, 'S23003A', 'LT1', 'Y', 'N', 'N', 'N', NULL, 95, 'mg/dL', NULL, 'N', 'N', 'N', 'U1', '2024-07-08 10:00', '2024-07-08 10:30'),
+       ('23003', '2', 'N02', 'N02S1', 'N02', 'S23003A', 'LT1', 'P', 'N', 'N', 'N', NULL, 190, 'mg/dL', NULL, 'N', 'N', 'N', 'U1', '2024-07-08 10:00', NULL);

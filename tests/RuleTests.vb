@@ -11,6 +11,17 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub PageGroupOfTestsInDifferentStatesPrintsEachTestOnce()
+        ' Bill 23003: Blood Sugar checked and the Lipid Profile provisional, both in BIOCHEMISTRY; H2 breaks pages by group.
+        For Each hospital In {"H1", "H2"}
+            Dim report = PdfText("HoCode=" & hospital & "&usercode=U1&BmcSlno=23003")
+            For Each result In {"Blood Sugar (Fasting) 95", "Total Cholesterol 190"}
+                Assert.Single(Text.RegularExpressions.Regex.Matches(report, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PanicResultNotViewedByADoctorIsHeldBack()
         Dim report = AsText(Fetch("BmcSlno=1005"))
         Assert.Contains("<span id=""LBLerror"">", report)
