@@ -85,7 +85,7 @@ Public Class JobTests
         Dim mailed = String.Join(" ", PageTexts(pdf, "T0001"))
         ' Each sample's section prints once, though the lines of samples A and B interleave.
         For Each result In {"Blood Sugar (Fasting) 92", "Haemoglobin 14.2"}
-            Assert.Single(Text.RegularExpressions.Regex.Matches(mailed, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+            AssertOnce(mailed, result)
         Next
         ' Histopathology J and K are mailed as H is.
         Assert.Contains("HP-24-0108", String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2008&ptno=PT0001", "patient1@example.test"), "T0001")))
@@ -109,7 +109,7 @@ Public Class JobTests
                 ' A test that is no group lists each of its sub-tests once.
                 Dim subTests = PdfText("Page=Sample&BillNo=24001")
                 For Each subTest In {"S24001A Serum Sodium", "S24001A Serum Potassium"}
-                    Assert.Single(Text.RegularExpressions.Regex.Matches(subTests, Text.RegularExpressions.Regex.Escape(subTest)).Cast(Of Object))
+                    AssertOnce(subTests, subTest)
                 Next
             End Sub)
         Eventually(

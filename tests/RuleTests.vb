@@ -16,7 +16,7 @@ Public Class RuleTests
         For Each hospital In {"H1", "H2"}
             Dim report = PdfText("HoCode=" & hospital & "&usercode=U1&BmcSlno=23003")
             For Each result In {"Blood Sugar (Fasting) 95", "Total Cholesterol 190"}
-                Assert.Single(Text.RegularExpressions.Regex.Matches(report, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+                AssertOnce(report, result)
             Next
         Next
     End Sub
@@ -43,7 +43,7 @@ Public Class RuleTests
         Dim mailed = String.Join(" ", PageTexts(MailedPdf("Page=Mail&BmcSlno=2005&ptno=PT0001", "patient1@example.test"), "T0001"))
         For Each report In {combined, mailed}
             For Each result In {"Normal peripheral smear.", "No malarial parasites seen."}
-                Assert.Single(Text.RegularExpressions.Regex.Matches(report, Text.RegularExpressions.Regex.Escape(result)).Cast(Of Object))
+                AssertOnce(report, result)
             Next
         Next
     End Sub
@@ -87,9 +87,7 @@ Public Class RuleTests
             Dim pages = PdfPages("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001")
             Assert.Equal(3, pages.Count)
             Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
-            Using doc = OpenPdf(Fetch("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001,2001,2003,2004,2005,2006,2010,2016,2018,2019"))
-                Assert.Equal(0, doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8)))
-            End Using
+            Assert.Equal(0, SignatureImages("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001,2001,2003,2004,2005,2006,2010,2016,2018,2019"))
         Next
         ' Bill 25101: the same sections by two technicians without a stored signature, for a user with the right.
         Assert.All(PdfPages("Page=Combined&BmcSlno=25101"), Sub(page) Assert.Contains("Carla Diaz Dev Patel", page))
@@ -151,12 +149,7 @@ Public Class RuleTests
     <InlineData("2019")>
     Public Sub UserWithNoMenuRightsGetsNoTechnicianSignature(bill As String)
         ' U2 has menu rights but not SIGNATURE; U22 has no menu rights at all. Signatures are the 8-bit images.
-        Dim signatures = Function(user As String)
-                             Using doc = OpenPdf(Fetch("HoCode=H1&usercode=" & user & "&BmcSlno=" & bill))
-                                 Return doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8))
-                             End Using
-                         End Function
-        Assert.Equal(signatures("U2"), signatures("U22"))
+        Assert.Equal(SignatureImages("HoCode=H1&usercode=U2&BmcSlno=" & bill), SignatureImages("HoCode=H1&usercode=U22&BmcSlno=" & bill))
     End Sub
 
 End Class

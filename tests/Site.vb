@@ -64,6 +64,18 @@ Public Module Site
         Return String.Join(" ", PdfPages(query))
     End Function
 
+    ''' <summary>The signature images (the 8-bit ones) of the PDF the page answers for the query.</summary>
+    Public Function SignatureImages(query As String) As Integer
+        Using doc = OpenPdf(Fetch(query))
+            Return doc.GetPages().Sum(Function(page) page.GetImages().Count(Function(image) image.BitsPerComponent = 8))
+        End Using
+    End Function
+
+    ''' <summary>Asserts that part stands in text exactly once.</summary>
+    Public Sub AssertOnce(text As String, part As String)
+        Assert.Single(Regex.Matches(text, Regex.Escape(part)).Cast(Of Object))
+    End Sub
+
     ''' <summary>The texts of the QR codes (1-bit images) on the first page of the PDF.</summary>
     Public Function QrLinks(data As Byte()) As List(Of String)
         Dim links As New List(Of String)
