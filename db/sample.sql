@@ -586,6 +586,20 @@ INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdc
 VALUES ('24001', '1', 'N24', 'N24S1', 'N24', 'S24001A', 'LT1', 'Y', 139, 'mmol/L', '2024-07-01 10:00', '2024-07-01 10:30'),
        ('24001', '1', 'N24', 'N24S2', 'N24', 'S24001A', 'LT1', 'Y', 4.1, 'mmol/L', '2024-07-01 10:00', '2024-07-01 10:30');
 
+-- Sample slip of an inpatient without a bed: bill 24002 (PT0002) on stay IP0002, which has no bed number.
+INSERT INTO inpatient (ip_no, pt_no, bdc_no, nsc_desc)
+VALUES ('IP0002', 'PT0002', NULL, NULL);
+
+INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
+VALUES ('24002', 'B24002', 'PT0002', 'H1', '2024-07-02 08:30', 'D1', 'IP0002', 'Internal Medicine', 'N', 'Y', NULL, NULL);
+
+INSERT INTO sample (smc_slno, bmc_slno, smc_date, smc_desc, smd_acceptdate, smc_outside, us_code)
+VALUES ('S24002A', '24002', '2024-07-02 08:40', 'Serum', '2024-07-02 09:00', 'N', 'U1');
+
+INSERT INTO test_result (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, smc_slno, lt_code, tsc_checked,
+    tsn_result, tsc_units, tsd_entrydate, tsd_checkdate)
+VALUES ('24002', '1', 'N01', 'N01', NULL, 'S24002A', 'LT1', 'Y', 90, 'mg/dL', '2024-07-02 10:00', '2024-07-02 10:30');
+
 -- Bill 26001 (PT0001): a Pap smear that has only the categorical diagnosis flag set.
 INSERT INTO bill (bmc_slno, bm_no, pt_no, ho_code, bmd_date, do_code, ip_no, dpc_desc, bmc_mlc, insured, opn_token, prd_date)
 VALUES ('26001', 'B26001', 'PT0001', 'H1', '2024-07-01 08:30', 'D1', NULL, 'Gynaecology', 'N', 'N', '61', NULL);

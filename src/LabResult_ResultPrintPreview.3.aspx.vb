@@ -282,11 +282,13 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
 
                             Else
-                                ' The bed label becomes a single space rather than empty text,
-                                ' which keeps the template cell occupied.
+                                ' The bed and nursing station labels become a single space
+                                ' rather than empty text, which keeps the template cells occupied.
                                 _FileData = _FileData.Replace("[Bed #]", " ")
                                 _FileData = _FileData.Replace("[:]", "")
                                 _FileData = _FileData.Replace("[BedNo]", "")
+                                _FileData = _FileData.Replace("[NURSTATION]", " ")
+                                _FileData = _FileData.Replace("[NURSINGSTATION]", "")
                             End If
                         Else
                             ' "[display]" is replaced only for outpatients, where it hides the

@@ -117,6 +117,8 @@ Public Class JobTests
                 Dim slip = PdfText("Page=Sample&BillNo=1001")
                 Assert.Contains("S1001A Blood Sugar (Fasting)", slip)
                 Assert.Contains("S1001B Haemoglobin", slip)
+                ' An inpatient without a bed leaves no placeholder of the bed or nursing station.
+                Assert.DoesNotContain("[", PdfText("Page=Sample&BillNo=24002"))
             End Sub)
     End Sub
 
