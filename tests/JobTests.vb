@@ -38,8 +38,10 @@ Public Class JobTests
         Dim culture = PdfText("BmcSlno=2010")
         Assert.Contains("Smear/Deposit : Pus cells 10-15 /hpf", culture)
         Assert.DoesNotContain("Colistin", culture)
-        ' Hospital H7 prints microbiology in layout 7, with its extended fields.
-        Assert.Contains("Anatomical Site : Left antecubital vein", PdfText("HoCode=H7&usercode=U1&BmcSlno=2011"))
+        ' Hospital H7 prints microbiology in layout 7, with its extended fields and the Gram stain under its caption.
+        Dim layout7 = PdfText("HoCode=H7&usercode=U1&BmcSlno=2011")
+        Assert.Contains("Anatomical Site : Left antecubital vein", layout7)
+        Assert.Contains("Gram Stain : Gram negative bacilli", layout7)
     End Sub
 
     <Fact>
@@ -49,7 +51,8 @@ Public Class JobTests
         Assert.DoesNotMatch("\[[A-Za-z]+\]", PdfText("Page=Combined&BmcSlno=23001"))
         ' The histopathology additional comment (in the report and in its page header) and a plain-text addendum.
         Dim histopathology = PdfText("BmcSlno=23002")
-        Assert.Contains("<s.mehta@example.test>", histopathology)
+        ' The first page holds the comment in its header and in the report.
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(PdfPages("BmcSlno=23002")(0), "<s\.mehta@example\.test>").Count)
         Assert.Contains("Additional Comments : Slides were sent to Dr. Sara Mehta <s.mehta@example.test> for review.", histopathology)
         Assert.Contains("j.carter@example.test", histopathology)
         ' The microscopy clinical details and diagnosis.
