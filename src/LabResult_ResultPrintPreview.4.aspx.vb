@@ -346,6 +346,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _dt_sig As DataTable = (New LabResultBLL).GetLabTechnicianSignatures("L"c)
                 Dim _dt_reptech As DataTable = (New LabResultBLL).GetLabTechnician("", "")
                 Dim techsign As String = ""
+                Dim techNames As String = ""
                 Dim tech_QAULIFICATION As String = ""
                 Dim tech_DESC As String = ""
                 Dim tech_DESIG As String = ""
@@ -372,24 +373,25 @@ Partial Class LabResult_ResultPrintPreview
                                 End If
                             End If
                             techsign += "" & HttpUtility.HtmlEncode(tech_DESC) & " <br/>"
+                            techNames += "" & HttpUtility.HtmlEncode(tech_DESC) & " <br/>"
                         End If
                     End If
                 Next
-                ' Signatures stay only when the user's "LR" menu holds a SIGNATURE entry. A
-                ' returned table with no rows or a missing table clears them.
+                ' Signatures stay only when the user's "LR" menu holds a SIGNATURE entry. Without
+                ' it, or with a returned table with no rows or a missing table, only the names stay.
                 Dim _da_menu As DataTable = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_da_menu) Then
                     If (_da_menu.Rows.Count > 0) Then
                         Dim _python_menu_data As Integer = _da_menu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
                         If (_python_menu_data > 0) Then
                         Else
-                            techsign = ""
+                            techsign = techNames
                         End If
                     Else
-                        techsign = ""
+                        techsign = techNames
                     End If
                 Else
-                    techsign = ""
+                    techsign = techNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", techsign.ToString())
                 _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(tech_QAULIFICATION.ToString()))

@@ -87,6 +87,7 @@ Public Class RuleTests
             Dim pages = PdfPages("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001")
             Assert.Equal(3, pages.Count)
             Assert.All(pages, Sub(page) Assert.Contains("Anna Fischer Ben Okafor", page))
+            Assert.Contains("Anna Fischer", PdfText("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=2001"))
             Assert.Equal(0, SignatureImages("HoCode=H1&usercode=" & user & "&Page=Combined&BmcSlno=25001,2001,2003,2004,2005,2006,2010,2016,2018,2019"))
         Next
         ' Bill 25101: the same sections by two technicians without a stored signature, for a user with the right.
