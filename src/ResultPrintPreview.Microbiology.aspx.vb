@@ -628,12 +628,12 @@ skiporg:
                 ' below is made on this one.
                 Dim dtSensitivity As DataTable = New LabResultBLL().GetAntibioticsPrint(dtMaster.Rows(0)("MRC_SLNO"))
                 HtmlEncodeTextColumns(dtSensitivity, "ANC_DESC")
-                Dim dtExistingData As New MicrobiologyResultMaster
+                Dim existingResult As MicrobiologyResultMaster
                 ' Only layout 7 reads the stored result details; the other layouts get Nothing.
                 If sMictype = "7" Then
-                    dtExistingData = New LabResultBLL().GetExistingMicrobiologyResult(bmcslno, dtMaster.Rows(0)("BMC_CNT"), dtMaster.Rows(0)("PD_CODE"))
+                    existingResult = New LabResultBLL().GetExistingMicrobiologyResult(bmcslno, dtMaster.Rows(0)("BMC_CNT"), dtMaster.Rows(0)("PD_CODE"))
                 Else
-                    dtExistingData = Nothing
+                    existingResult = Nothing
                 End If
                 ' A Nothing result skips both branches, so the sensitivity tokens stay in the
                 ' template; only an empty table blanks them. For layouts 5 and 7, this test and
@@ -1247,8 +1247,8 @@ skiporg:
                                 OrderedOrgCntName = ""
 
 
-                                If Not dtExistingData Is Nothing Then
-                                    With dtExistingData
+                                If Not existingResult Is Nothing Then
+                                    With existingResult
                                         ' VB string comparison treats Nothing as equal to "". A
                                         ' description that is Nothing therefore counts as empty in
                                         ' these tests and is never reached by the Replace calls
@@ -1427,11 +1427,11 @@ skiporg:
 
                                             Next
 
-                                            If Not dtExistingData Is Nothing Then
-                                                If dtExistingData.MicroAgentList.Count > 0 Then
+                                            If Not existingResult Is Nothing Then
+                                                If existingResult.MicroAgentList.Count > 0 Then
                                                     Dim ogMicroagent As New Cylaza.Mediware.CAS.Core.MicroAgentDetails
 
-                                                    For Each data As Cylaza.Mediware.CAS.Core.MicroAgentDetails In dtExistingData.MicroAgentList
+                                                    For Each data As Cylaza.Mediware.CAS.Core.MicroAgentDetails In existingResult.MicroAgentList
                                                         ' Every MicroAgentDetails entry whose Organism
                                                         ' equals this ORGCODE adds its own separator and
                                                         ' rows. Two entries for one code print two blocks.
