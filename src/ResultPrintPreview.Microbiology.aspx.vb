@@ -1213,20 +1213,19 @@ skiporg:
                                 Next
 
                             Case "7"
-                                Dim dtsantibioticdata As New DataTable
+                                Dim dtUserMenus As DataTable
                                 Dim objMenuBLL As New MenuBLL
-                                dtsantibioticdata = New DataTable
-                                dtsantibioticdata = objMenuBLL.GetUserMenuData(HttpContext.Current.Session("HoCode"), HttpContext.Current.Session("UserCode"), HttpContext.Current.Session("UserName"), "LR", "S", "")
+                                dtUserMenus = objMenuBLL.GetUserMenuData(HttpContext.Current.Session("HoCode"), HttpContext.Current.Session("UserCode"), HttpContext.Current.Session("UserName"), "LR", "S", "")
                                 ' If the user has no menu rows at all, this raises an exception
                                 ' that the outer Catch logs. Every token not yet replaced then
                                 ' stays in the template, including both signature blocks.
-                                If dtsantibioticdata.Rows.Count <= 0 Then
+                                If dtUserMenus.Rows.Count <= 0 Then
                                     Throw New System.Exception("Unable to access rights")
                                 End If
                                 ' Only a user holding the ALLOW_TO_VIEW_HIDDEN_ANTIBIOTICS menu
                                 ' entry gets the query with "Y". Everyone else gets "N", the same
                                 ' call layout 5 makes.
-                                If (dtsantibioticdata.Select("CMENU_UNIQUEID='ALLOW_TO_VIEW_HIDDEN_ANTIBIOTICS'").Count > 0) Then
+                                If (dtUserMenus.Select("CMENU_UNIQUEID='ALLOW_TO_VIEW_HIDDEN_ANTIBIOTICS'").Count > 0) Then
                                     dtSensitivity = New LabResultBLL().GetAntiBioticsPrintModified(dtMaster.Rows(0)("MRC_SLNO"), "Y")
                                 Else
                                     dtSensitivity = New LabResultBLL().GetAntiBioticsPrintModified(dtMaster.Rows(0)("MRC_SLNO"), "N")
