@@ -1428,7 +1428,6 @@ skiporg:
 
                                             If Not existingResult Is Nothing Then
                                                 If existingResult.MicroAgentList.Count > 0 Then
-                                                    Dim ogMicroagent As New Cylaza.Mediware.CAS.Core.MicroAgentDetails
 
                                                     For Each data As Cylaza.Mediware.CAS.Core.MicroAgentDetails In existingResult.MicroAgentList
                                                         ' Every MicroAgentDetails entry whose Organism
@@ -1553,7 +1552,6 @@ skiporg:
                                 ' description, numbered from 1.
                                 For o As Integer = 0 To iOrgCount - 1
                                     iCNT = iCNT + 1
-                                    Dim cnt As String = ""
                                     OrderedOrgCntName = OrderedOrgCntName & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & iCNT & "</b></td>"
                                 Next
                                 OrderedOrgCntName = OrderedOrgCntName & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'> <b>Min.Zone </b></td>"
@@ -1636,7 +1634,6 @@ skiporg:
 
                                 For o As Integer = 0 To iOrgCount - 1
                                     iCNT = iCNT + 1
-                                    Dim cnt As String = ""
                                     OrderedOrgCntName = OrderedOrgCntName & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & iCNT & "</b></td>"
                                 Next
                                 OrderedOrgCntName = OrderedOrgCntName & "</tr>"
@@ -1741,7 +1738,6 @@ skiporg:
                                                 ' the cast and ends in the outer Catch.
                                                 Dim cb As Byte() = DirectCast(Sign(0)("SIG"), Byte())
                                                 Dim ms As New MemoryStream(cb)
-                                                Dim imgctrl1 As System.Web.UI.HtmlControls.HtmlImage = New Web.UI.HtmlControls.HtmlImage
                                                 Dim imgsrc As String
                                                 ' The bytes are embedded as a base64 data URI, so
                                                 ' the signature travels inside the HTML and needs no
@@ -1784,7 +1780,6 @@ skiporg:
                                 If DRDoc.Count > 0 Then
                                     Dim cb As Byte() = DirectCast(DRDoc(0)("SIG"), Byte())
                                     Dim ms As New MemoryStream(cb)
-                                    Dim imgctrl1 As System.Web.UI.HtmlControls.HtmlImage = New Web.UI.HtmlControls.HtmlImage
                                     Dim imgsrc As String
                                     imgsrc = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, (ms.ToArray()).Length)
                                     DocSignName = DocSignName & "<img src='" & imgsrc & "'  height='50' /> <br/>"
