@@ -53,14 +53,12 @@ Partial Class LabResult_ResultPrintPreview
                 Dim view As New DataView(dtMaster)
                 ' One row per distinct checking-doctor code, a null code included. These rows
                 ' drive the verified-by block.
-                Dim distinctValues As DataTable = view.ToTable(True, "MRC_CHECKDOCODE")
-                Dim dtchek As DataTable = distinctValues
+                Dim dtchek As DataTable = view.ToTable(True, "MRC_CHECKDOCODE")
                 If dtMaster.Rows.Count > 0 Then
                     Dim view1 As New DataView(dtMaster)
                     ' One row per distinct (TESTGROUPNAME, LT_CODE) pair. These rows drive the
                     ' technician block.
-                    Dim distView As DataTable = view1.ToTable(True, "TESTGROUPNAME", "LT_CODE")
-                    dtInvData = distView
+                    dtInvData = view1.ToTable(True, "TESTGROUPNAME", "LT_CODE")
                     ' Header fields come from the first master row only; all master rows are
                     ' treated as one result.
                     _FileData = _FileData.Replace("[TestName]", dtMaster.Rows(0)("TESTNAME"))
