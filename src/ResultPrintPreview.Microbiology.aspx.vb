@@ -1763,8 +1763,8 @@ skiporg:
                     For cntchk As Integer = 0 To dtchek.Rows.Count - 1
                         If Not IsDBNull(dtchek.Rows(cntchk)("MRC_CHECKDOCODE")) Then
                             ' Signatures of type D are fetched again for each doctor code.
-                            Dim DocSignName1 As DataTable = New LabResultBLL().GetLabTechnicianSignatures("D")
-                            DRDoc = DocSignName1.Select("[DO_CODE]='" & dtchek.Rows(cntchk)("MRC_CHECKDOCODE").ToString() & "'")
+                            Dim dtDocSign As DataTable = New LabResultBLL().GetLabTechnicianSignatures("D")
+                            DRDoc = dtDocSign.Select("[DO_CODE]='" & dtchek.Rows(cntchk)("MRC_CHECKDOCODE").ToString() & "'")
                             Dim docname As String
                             ' Name, qualification and designation come from a master row of
                             ' the doctor code being processed; the qualification and
