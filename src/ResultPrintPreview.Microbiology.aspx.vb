@@ -37,10 +37,9 @@ Partial Class LabResult_ResultPrintPreview
         ' any of them reaches the caller instead of the log.
         Dim sMictype As String = New LabResultBLL().GetMicTypeFormat(Session("HoCode"))
         dtMaster = New LabResultBLL().GetMasterDataForMicrobiologyPrint(bmcslno, bmccnt, pdcode, sMictype)
-        Dim GrowthDetailsFlag As Integer = 0
         ' A value of 1 selects the organism list variant that also handles a lone NGRO result. Any
         ' other value uses the classed lists.
-        GrowthDetailsFlag = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
+        Dim GrowthDetailsFlag As Integer = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
         If IsNothing(GrowthDetailsFlag) Then
             GrowthDetailsFlag = 0
         End If
@@ -65,10 +64,9 @@ Partial Class LabResult_ResultPrintPreview
                     _FileData = _FileData.Replace("[InvestigationName]", dtMaster.Rows(0)("MIC_DESC"))
                     _FileData = _FileData.Replace("[SpecimenName]", dtMaster.Rows(0)("SMC_DESC"))
                     _FileData = _FileData.Replace("[LabNo]", dtMaster.Rows(0)("MRC_LABNO").ToString)
-                    Dim ReamrksCaptnChangeFlag As Integer = 0
                     ' A value of 1 renames two captions: the smear row becomes Site of collection
                     ' and the remarks row becomes Note.
-                    ReamrksCaptnChangeFlag = ConfigurationManager.AppSettings("ReamrksCaptnChange")
+                    Dim ReamrksCaptnChangeFlag As Integer = ConfigurationManager.AppSettings("ReamrksCaptnChange")
                     If IsNothing(ReamrksCaptnChangeFlag) Then
                         ReamrksCaptnChangeFlag = 0
                     End If
@@ -475,8 +473,7 @@ Partial Class LabResult_ResultPrintPreview
                     ElseIf dtMaster.Rows(0)("TSC_PRINTED") = "Y" Then
 
                         If PrintStat = "D" Then
-                            Dim DuplicateFlag As Integer = 0
-                            DuplicateFlag = ConfigurationManager.AppSettings("ShowDuplicate")
+                            Dim DuplicateFlag As Integer = ConfigurationManager.AppSettings("ShowDuplicate")
                             If IsNothing(DuplicateFlag) Then
                                 DuplicateFlag = 0
                             End If
