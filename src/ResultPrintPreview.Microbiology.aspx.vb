@@ -599,7 +599,7 @@ Partial Class LabResult_ResultPrintPreview
 
                     End If
                 End If
-                _FileData = _FileData.Replace("[Organisms]", OrderedOrgCntName.ToString)
+                _FileData = _FileData.Replace("[Organisms]", OrderedOrgCntName)
                 _FileData = _FileData.Replace("[Growth]", OrderedGrowthDesc)
                 ' Only two shapes of the remarks list hide the Remarks caption. One is an empty
                 ' string, which means no organism rows were listed. The other is exactly four
@@ -673,7 +673,7 @@ skiporg:
                                 ' The wrapper must be inserted and the buffer cleared before the
                                 ' rows are built. The same variable carries the rows into
                                 ' [MicrobiologyResult] once the Select has finished.
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 ' Two antibiotics share each table row: row i goes on the left and
                                 ' row i + 1 on the right. Five antibiotics give three rows,
@@ -732,7 +732,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 For i = 0 To dtSensitivity.Rows.Count - 1 Step 2
                                     OrderedOrgCntName = OrderedOrgCntName & "<tr>"
@@ -809,7 +809,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 ' Each half of a row is an antibiotic cell plus a Result and a MIC
                                 ' cell for each of four organisms, nine cells in all. A missing
@@ -892,7 +892,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 ' This layout has no Min. Zone column, so each half is five cells
                                 ' and the padding is five.
@@ -955,7 +955,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 For i = 0 To dtSensitivity.Rows.Count - 1 Step 2
                                     OrderedOrgCntName = OrderedOrgCntName & "<tr>"
@@ -1055,7 +1055,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div></p>"
 
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 Dim dv As DataView = New DataView(dtSensitivity)
                                 Dim dtFinalData As DataTable = dv.ToTable(True, "ORC_DESC", "OR_CODE")
@@ -1151,7 +1151,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
                                 For i = 0 To dtSensitivity.Rows.Count - 1 Step 2
                                     OrderedOrgCntName = OrderedOrgCntName & "<tr>"
@@ -1237,7 +1237,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
 
 
@@ -1564,7 +1564,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
 
                                 ' With two organisms a row holds the antibiotic cell, then MIC,
@@ -1643,7 +1643,7 @@ skiporg:
                                 OrderedOrgCntName = OrderedOrgCntName & "</tbody>"
                                 OrderedOrgCntName = OrderedOrgCntName & " </table>"
                                 OrderedOrgCntName = OrderedOrgCntName & "</div>"
-                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName.ToString)
+                                _FileData = _FileData.Replace("[AntibioticSensitivity]", OrderedOrgCntName)
                                 OrderedOrgCntName = ""
 
                                 ' As in layout 8, but without zone columns: each row holds 1 + 2 ×
@@ -1696,7 +1696,7 @@ skiporg:
                     End If
                 End If
                 'End of formatting of microbiology printing
-                _FileData = _FileData.Replace("[MicrobiologyResult]", OrderedOrgCntName.ToString)
+                _FileData = _FileData.Replace("[MicrobiologyResult]", OrderedOrgCntName)
                 Dim LTSign As DataTable = New LabResultBLL().GetLabTechnicianSignatures("L")
                 Dim LTDetails As DataTable = New LabResultBLL().GetLabTechnician("", "")
                 HtmlEncodeTextColumns(LTDetails, "LTC_DESC", "LTC_QUALIFICATION", "LTC_DESG")
@@ -1794,7 +1794,7 @@ skiporg:
                         _FileData = _FileData.Replace("[VerifiedDocQual]", "")
                         _FileData = _FileData.Replace("[VerifiedDocDesig]", "")
                     Else
-                        _FileData = _FileData.Replace("[VerifiedDoctor]", DocSignName.ToString)
+                        _FileData = _FileData.Replace("[VerifiedDoctor]", DocSignName)
                         _FileData = _FileData.Replace("[VerifiedDocQual]", docqal)
                         _FileData = _FileData.Replace("[VerifiedDocDesig]", docdesig)
                     End If
@@ -1821,14 +1821,14 @@ skiporg:
                 Else
                     LTBlock = LTNames
                 End If
-                _FileData = _FileData.Replace("[LabTechnician]", LTBlock.ToString)
-                _FileData = _FileData.Replace("[LabTechQualification]", LTQual.ToString)
+                _FileData = _FileData.Replace("[LabTechnician]", LTBlock)
+                _FileData = _FileData.Replace("[LabTechQualification]", LTQual)
                 'Lab technician name and qualification in the Approved By block
-                _FileData = _FileData.Replace("[ApprovedBY]", LTBlock.ToString)
+                _FileData = _FileData.Replace("[ApprovedBY]", LTBlock)
                 ' [ApprovDocDesignation] receives the technician's qualification; LTDesig goes
                 ' only to [LabTechDesig].
-                _FileData = _FileData.Replace("[ApprovDocDesignation]", LTQual.ToString)
-                _FileData = _FileData.Replace("[LabTechDesig]", LTDesig.ToString)
+                _FileData = _FileData.Replace("[ApprovDocDesignation]", LTQual)
+                _FileData = _FileData.Replace("[LabTechDesig]", LTDesig)
                 ' [Signature] is always cleared; signature images appear only inside the
                 ' technician and doctor blocks.
                 _FileData = _FileData.Replace("[Signature]", "")
