@@ -1357,22 +1357,21 @@ skiporg:
                                             ' markers are not converted in this layout.
                                             OrderedGrowthDesc = If(If(IsDBNull(dtGrowth.Rows(j)("ORGCODE")), " ", dtGrowth.Rows(j)("ORGCODE")) = "NGRO", "<span class='nodata'>---</span>", If(IsDBNull(dtGrowth.Rows(j)("GROWTH")), " ", dtGrowth.Rows(j)("GROWTH").ToString.Replace("<", "&lt;").Replace(">", "&gt;")))
                                             OrderedOrgCntName = OrderedOrgCntName & "<td nowrap style='width:20%'><b>Growth:" & OrderedGrowthDesc & "</b></td>"
-                                            Dim rtbData As String
+                                            Dim remarksText As String
                                             OrderedGrowthRemrksDesc = ""
                                             If IsDBNull(dtGrowth.Rows(j)("GROWTH_REMARKS")) Then
                                                 OrderedGrowthRemrksDesc = ""
                                             Else
-                                                rtbData = dtGrowth.Rows(j)("GROWTH_REMARKS").ToString.Replace("<", "&lt;").Replace(">", "&gt;")
-                                                Dim rtbRemark As String = ""
+                                                remarksText = dtGrowth.Rows(j)("GROWTH_REMARKS").ToString.Replace("<", "&lt;").Replace(">", "&gt;")
                                                 ' CRLF pairs are turned into breaks before lone LF
                                                 ' characters. In the reverse order "a\r\nb" would
                                                 ' become "a\r<br/>b", and the CRLF replacement would
                                                 ' never match. In this order both "a\r\nb" and
                                                 ' "a\nb" print as a<br/>b. A lone CR is left as it
                                                 ' is.
-                                                rtbRemark = Replace(rtbData, vbCrLf, "<br/>")
-                                                rtbRemark = Replace(rtbRemark, vbLf, "<br/>")
-                                                OrderedGrowthRemrksDesc = OrderedGrowthRemrksDesc & rtbRemark
+                                                Dim remarksHtml As String = Replace(remarksText, vbCrLf, "<br/>")
+                                                remarksHtml = Replace(remarksHtml, vbLf, "<br/>")
+                                                OrderedGrowthRemrksDesc = OrderedGrowthRemrksDesc & remarksHtml
                                             End If
                                             OrderedOrgCntName = OrderedOrgCntName & "<td style='width:40%' ><b>Remarks:" & OrderedGrowthRemrksDesc & "</b></td>"
                                             OrderedOrgCntName = OrderedOrgCntName & "</tr>"
