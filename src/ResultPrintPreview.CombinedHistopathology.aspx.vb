@@ -181,7 +181,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                             If row.Count > 0 Then
                                                 Dim bytes As Byte() = CType(row(0)("SIG"), Byte())
                                                 Dim ms As New MemoryStream(bytes)
-                                                Dim _htmlImage = New HtmlImage()
                                                 Dim imageBase64Data As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                                 LabTechName &= "<img src='" & imageBase64Data & "'  height='50' /> <br/>"
                                             End If
@@ -204,7 +203,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             If Not DrSign Is Nothing AndAlso DrSign.Rows.Count > 0 Then
                                 Dim Bytes As Byte() = CType(DrSign.Rows(0)("SIG"), Byte())
                                 Dim ms As New MemoryStream(Bytes)
-                                Dim _htmlImage = New HtmlImage()
                                 Dim imageBase64Data As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                 Signature &= "<img src='" & imageBase64Data & "'  height='50' /> <br/>"
                                 Signature &= "" & fcheck & ""

@@ -917,7 +917,6 @@ Antibiotics:
                                 If Not IsNothing(_arrLabTech) AndAlso _arrLabTech.Count > 0 Then
                                     Dim _GetBinaryDataLabTech As Byte() = CType(_arrLabTech(0)("SIG"), Byte())
                                     Dim _MyMemoryStreamLabTech As New IO.MemoryStream(_GetBinaryDataLabTech)
-                                    Dim _LraLabTech As New System.Web.UI.HtmlControls.HtmlImage()
                                     Dim _Path As String = "data:image/png;base64," + Convert.ToBase64String(_MyMemoryStreamLabTech.ToArray(), 0, _MyMemoryStreamLabTech.ToArray().Length)
                                     Labtech += "<img src='" & _Path & "'  height='50' /> <br/>"
 

@@ -367,7 +367,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(row1) AndAlso row1.Count > 0 Then
                                     Dim bytes As Byte() = DirectCast(row1(0)("SIG"), Byte())
                                     Dim memstream As New MemoryStream(bytes)
-                                    Dim img As New System.Web.UI.HtmlControls.HtmlImage
                                     Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(memstream.ToArray(), 0, memstream.ToArray().Length)
                                     techsign += "<img src='" & imageString & "'  height='50' /> <br/>"
                                 End If

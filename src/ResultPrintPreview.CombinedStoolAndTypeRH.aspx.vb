@@ -135,7 +135,6 @@ Partial Class LabResult_ResultPrintPreview
                                         Dim ImgToBind() As Byte
                                         ImgToBind = SignRows(0)("SIG")
                                         Dim _ms As MemoryStream = New MemoryStream(ImgToBind)
-                                        Dim _objImage As HtmlImage = New HtmlImage()
                                         Dim _converted As String = "data:image/png;base64," + Convert.ToBase64String(_ms.ToArray(), 0, _ms.ToArray().Length)
                                         LabTechNameDetailNew = LabTechNameDetailNew & "<img src='" & _converted & "'  height='50' /> <br/>"
                                     End If
@@ -302,7 +301,6 @@ Partial Class LabResult_ResultPrintPreview
                                             Dim ImgToBind() As Byte
                                             ImgToBind = SignRows(0)("SIG")
                                             Dim _ms As MemoryStream = New MemoryStream(ImgToBind)
-                                            Dim _objImage As HtmlImage = New HtmlImage()
                                             Dim _converted As String = "data:image/png;base64," + Convert.ToBase64String(_ms.ToArray(), 0, _ms.ToArray().Length)
                                             LabTechNameDetailNew = LabTechNameDetailNew & "<img src='" & _converted & "'  height='50' /> <br/>"
                                         End If

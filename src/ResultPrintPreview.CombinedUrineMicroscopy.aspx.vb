@@ -138,7 +138,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(drdosign) AndAlso drdosign.Count > 0 Then
                                     Dim SignStream = CType(drdosign(0)("SIG"), Byte())
                                     Dim SignDOC As New MemoryStream(SignStream)
-                                    Dim SignImage As New System.Web.UI.HtmlControls.HtmlImage
                                     ' The image bytes are embedded inline, so the report needs no
                                     ' separate image request.
                                     Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignDOC.ToArray(), 0, SignDOC.ToArray().Length)
