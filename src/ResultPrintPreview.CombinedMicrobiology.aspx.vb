@@ -21,10 +21,9 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim _colspn As Integer = 0
             Dim MasterTable As New DataTable
             Dim _MasterData As DataTable = New LabResultBLL().GetMasterDataForMicrobiologyPrint(bmcslno, bmccnt, pdcode, "")
-            Dim masterData As Integer = 0
-            masterData = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
-            If IsNothing(masterData) Then
-                masterData = 0
+            Dim hideGrowthDetails As Integer = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
+            If IsNothing(hideGrowthDetails) Then
+                hideGrowthDetails = 0
             End If
             If Not IsNothing(_MasterData) Then
                 If _MasterData.Rows.Count > 0 Then
@@ -122,7 +121,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 _ggdt = New LabResultBLL().GetOrganismDataForPrint(_MasterData.Rows(0)("MRC_SLNO"))
                 If Not IsNothing(_ggdt) AndAlso _ggdt.Rows.Count > 0 Then
 
-                    If masterData = 1 Then
+                    If hideGrowthDetails = 1 Then
                         Dim NoGrowth As DataTable
                         Dim GrowthRows As DataRow() = New DataView(_ggdt).ToTable(True, "ORGCODE", "GROWTH").Select("[ORGCODE] IS NOT NULL", "")
                         ' Rows that all lack an organism code leave no row here, and take the list form below.
