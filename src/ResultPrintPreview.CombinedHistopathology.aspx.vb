@@ -18,7 +18,7 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawHistopathologyresultCombined(ByRef FileData As String, ByVal BmcSlno As String, ByVal Bmccnt As String, ByVal MastPdCode As String, ByVal pd_Code As String, ByRef FileDataCombined As String)
         Dim gn As New GenFunction
         Dim lRes As New Cylaza.Mediware.CAS.Domain.LabResultBLL
-        Dim DT_HPR As New DataTable
+        Dim DT_HPR As DataTable
         Try
             DT_HPR = lRes.GetHistoPathologyResult(BmcSlno.Trim(), pd_Code.Trim(), Bmccnt, "P"c)
             If DT_HPR.Rows.Count > 0 Then
@@ -46,7 +46,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Else
                     If DT_HPR.Rows(0).Item("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim ShowDuplicate As Integer = 0
+                            Dim ShowDuplicate As Integer
                             ShowDuplicate = CInt(ConfigurationManager.AppSettings("ShowDuplicate"))
                             If IsNothing(ShowDuplicate) Then ShowDuplicate = 0
                             If ShowDuplicate = 1 Then
@@ -63,7 +63,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 FileData = FileData.Replace("[TestGroup]", HttpUtility.HtmlEncode(TestGroupName))
 
-                Dim Dt_HpCriteria As New DataTable
+                Dim Dt_HpCriteria As DataTable
                 Dt_HpCriteria = lRes.GetHistopathologySettings()
                 ' As in the single report, a field's text without markup is encoded and keeps its
                 ' line breaks; text with markup (a "<br />" counts) is kept as markup.

@@ -32,7 +32,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     _FileData = _FileData.Replace("[InvestigationName]", _MasterData.Rows(0)("MIC_DESC"))
                     _FileData = _FileData.Replace("[SpecimenName]", _MasterData.Rows(0)("SMC_DESC"))
                     _FileData = _FileData.Replace("[LabNo]", _MasterData.Rows(0)("MRC_LABNO").ToString())
-                    Dim RemarksCaptn As Integer = 0
+                    Dim RemarksCaptn As Integer
                     RemarksCaptn = ConfigurationManager.AppSettings("ReamrksCaptnChange")
                     If IsNothing(RemarksCaptn) Then
                         RemarksCaptn = 0
@@ -92,7 +92,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         _FileData = _FileData.Replace("[TestGroup]", _MasterData.Rows(0)("TESTGROUPNAME") & "(UNVERIFIED RESULT)")
                     ElseIf _MasterData.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim ShowDuplicate As Integer = 0
+                            Dim ShowDuplicate As Integer
                             ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
                             If IsNothing(ShowDuplicate) Then
                                 ShowDuplicate = 0

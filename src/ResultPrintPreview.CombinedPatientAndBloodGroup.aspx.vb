@@ -21,8 +21,8 @@ Partial Class LabResult_ResultPrintPreview
 
         Dim genderstr As String = ""
         Dim AgeYrs As String = ""
-        Dim _patTableCombined As New DataTable
-        Dim _patTablenew As New DataTable
+        Dim _patTableCombined As DataTable
+        Dim _patTablenew As DataTable
         _patTableCombined = ViewState("PrintData")
         ' CopyToDataTable throws when no row matches bmcslno. This line and the lookup below run
         ' outside the Try, so their exceptions reach the caller instead of the log.
@@ -185,7 +185,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' the text inside that marker.
                         If (_FileData.IndexOf("<!--[RequestedDate]-->") > 0) Then
                             Dim _billBll As New BillingBLL
-                            Dim dtReqDetails As New DataTable
+                            Dim dtReqDetails As DataTable
                             dtReqDetails = _billBll.GetLabRequestDetails(bmcslno, _patTable.Rows(patcounts)("pt_no").ToString())
                             If dtReqDetails.Rows.Count > 0 Then
                                 _FileData = _FileData.Replace("[RequestedDate]", HttpUtility.HtmlEncode(dtReqDetails.Rows(0)("PRD_date").ToString()))
@@ -289,7 +289,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' The DUPLICATE suffix needs three things: the test is already printed,
                     ' PrintStat is "D", and the ShowDuplicate setting equals 1.
                     If (PrintStat = "D") Then 'RePrint with Duplicate
-                        Dim _showdupli As Integer = 0
+                        Dim _showdupli As Integer
                         ' A non-numeric ShowDuplicate value throws on conversion, and the method
                         ' returns "Error !".
                         _showdupli = ConfigurationManager.AppSettings("ShowDuplicate")

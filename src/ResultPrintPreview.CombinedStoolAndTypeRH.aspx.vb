@@ -46,7 +46,6 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             If _dtTestName.Rows(j).Item("TSC_PRINTED") = "Y" Then
                                 If PrintStat = "D" Then
-                                    DuplicateResult = 0
                                     ' A missing ShowDuplicate key converts to 0. A non-numeric
                                     ' value throws and goes to the Catch, so [Result] in the
                                     ' combined template stays unfilled.
@@ -223,7 +222,7 @@ Partial Class LabResult_ResultPrintPreview
                 Else
                     If dt.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim DuplicateResult As Integer = 0
+                            Dim DuplicateResult As Integer
                             DuplicateResult = ConfigurationManager.AppSettings("ShowDuplicate")
                             If IsNothing(DuplicateResult) Then
                                 DuplicateResult = 0

@@ -35,7 +35,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' mode and the ShowDuplicate setting equal to 1. Otherwise the plain
                     ' description is used.
                     If PrintStat = "D" Then
-                        Dim ShowDup As Integer = 0
+                        Dim ShowDup As Integer
                         ShowDup = System.Configuration.ConfigurationManager.AppSettings("ShowDuplicate")
                         If (IsNothing(ShowDup)) Then ShowDup = 0
                         If (ShowDup = 1) Then
