@@ -35,12 +35,10 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim fcheck As String
 
-                Dim Lno As String = FileData
-
                 Dim DR As DataView = New DataView(DT_HPR)
                 Dim Dt_Fcheck As DataTable = DR.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
 
-                Dim LabNo As String = "", TestGroupName As String = ""
+                Dim TestGroupName As String = ""
                 If DT_HPR.Rows(0).Item("TSC_CHECKED") = "P" Then
                     TestGroupName = DT_HPR.Rows(0).Item("TESTGROUPNAME") & "(PROVISIONAL RESULT)"
                 Else

@@ -709,7 +709,6 @@ Antibiotics:
 
                                 For i = 0 To _res2 - 1
                                     _res9 = _res9 + 1
-                                    Dim organ_nm As String = ""
                                     _antidata = _antidata & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
 
                                 Next
@@ -810,7 +809,6 @@ Antibiotics:
 
                                 For i = 0 To _res2 - 1
                                     _res9 = _res9 + 1
-                                    Dim organ_nm As String = ""
                                     _antidata = _antidata & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
 
                                 Next
