@@ -928,8 +928,8 @@ Antibiotics:
 
                 If Not IsNothing(_dtPres) Then
                     If _dtPres.Rows.Count > 0 Then
-                        Dim _drs As Integer = _dtPres.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If _drs > 0 Then
+                        Dim _signatureRights As Integer = _dtPres.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If _signatureRights > 0 Then
                         Else
                             Labtech = LabTechNames
                         End If

@@ -381,8 +381,8 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _da_menu As DataTable = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_da_menu) Then
                     If (_da_menu.Rows.Count > 0) Then
-                        Dim _python_menu_data As Integer = _da_menu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If (_python_menu_data > 0) Then
+                        Dim _signature_rights As Integer = _da_menu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If (_signature_rights > 0) Then
                         Else
                             techsign = techNames
                         End If

@@ -158,8 +158,8 @@ Partial Class LabResult_ResultPrintPreview
                     ' Signatures stay only when the user's menu data holds a SIGNATURE entry.
                     ' Without one, or when the menu table is Nothing or empty, the
                     ' technicians' plain names are printed.
-                    Dim rows As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                    If rows > 0 Then
+                    Dim signatureRights As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                    If signatureRights > 0 Then
                     Else
                         LabTechNameDetailNew = LabTechNames
                     End If
@@ -320,8 +320,8 @@ Partial Class LabResult_ResultPrintPreview
 
                         ' The same SIGNATURE menu rule as the stool section decides whether
                         ' signatures are kept.
-                        Dim rows As Integer = dt1.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If rows > 0 Then
+                        Dim signatureRights As Integer = dt1.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If signatureRights > 0 Then
                         Else
                             LabTechNameDetailNew = LabTechNames
                         End If
