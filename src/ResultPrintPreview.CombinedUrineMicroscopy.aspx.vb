@@ -136,11 +136,11 @@ Partial Class LabResult_ResultPrintPreview
                             If Not IsNothing(Sign) AndAlso Sign.Rows.Count > 0 Then
                                 Dim drdosign As DataRow() = Sign.Select("[DO_CODE]='" & distinctLabLT.Rows(i)("LT_CODE").ToString() & "'")
                                 If Not IsNothing(drdosign) AndAlso drdosign.Count > 0 Then
-                                    Dim SignStream = CType(drdosign(0)("SIG"), Byte())
-                                    Dim SignDOC As New MemoryStream(SignStream)
+                                    Dim SignBytes = CType(drdosign(0)("SIG"), Byte())
+                                    Dim SignStream As New MemoryStream(SignBytes)
                                     ' The image bytes are embedded inline, so the report needs no
                                     ' separate image request.
-                                    Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignDOC.ToArray(), 0, SignDOC.ToArray().Length)
+                                    Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignStream.ToArray(), 0, SignStream.ToArray().Length)
                                     TechSignature += "<img src='" & imgBase64Data & "'  height='50' /> <br/>"
                                 End If
                             End If
