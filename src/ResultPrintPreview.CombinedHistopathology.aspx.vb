@@ -35,8 +35,8 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim fcheck As String
 
-                Dim DR As DataView = New DataView(DT_HPR)
-                Dim Dt_Fcheck As DataTable = DR.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
+                Dim Dv_Fcheck As DataView = New DataView(DT_HPR)
+                Dim Dt_Fcheck As DataTable = Dv_Fcheck.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
 
                 Dim TestGroupName As String = ""
                 If DT_HPR.Rows(0).Item("TSC_CHECKED") = "P" Then
@@ -65,8 +65,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dt_HpCriteria = lRes.GetHistopathologySettings()
                 ' As in the single report, a field's text without markup is encoded and keeps its
                 ' line breaks; text with markup (a "<br />" counts) is kept as markup.
-                Dim p3 As String = " @<(?=.*? .*?\/ ?>|br|hr|input|!--|wbr)[a-z]+.*?>|<([a-z]+).*?<\/\1>"
-                Dim AsTyped As Func(Of String, String) = Function(Value As String) If(System.Text.RegularExpressions.Regex.Matches(Value.Replace("<br />", " <span><br /></span> "), p3, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count > 0, Value, Value.Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />"))
+                Dim markupPattern As String = " @<(?=.*? .*?\/ ?>|br|hr|input|!--|wbr)[a-z]+.*?>|<([a-z]+).*?<\/\1>"
+                Dim AsTyped As Func(Of String, String) = Function(Value As String) If(System.Text.RegularExpressions.Regex.Matches(Value.Replace("<br />", " <span><br /></span> "), markupPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count > 0, Value, Value.Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />"))
 
                 If IsDBNull(DT_HPR.Rows(0).Item("pdc_desc")) Then FileData = FileData.Replace("[TestName]", "") Else FileData = FileData.Replace("[TestName]", HttpUtility.HtmlEncode(DT_HPR.Rows(0).Item("pdc_desc").ToString))
                 If IsDBNull(DT_HPR.Rows(0).Item("HPD_COLLECT")) Then FileData = FileData.Replace("[Collected]", "") Else FileData = FileData.Replace("[Collected]", _genFun.GetDateString(DT_HPR.Rows(0).Item("HPD_COLLECT"), "dd/MM/yyyy"))
