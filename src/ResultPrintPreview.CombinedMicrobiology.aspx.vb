@@ -694,7 +694,7 @@ Antibiotics:
                                 Next
 
                             Case "8"
-                                Dim _res9 As Integer = 0
+                                Dim _organismNo As Integer = 0
                                 ' MIC and interpretation values such as "<0.25" are stored text and
                                 ' are escaped once here, as the single report escapes them.
                                 HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
@@ -705,11 +705,11 @@ Antibiotics:
                                 _antidata = _antidata & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid'  align='center'><b>Antibiotic</b></td>"
 
 
-                                Dim _res2 As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
+                                Dim _organismCount As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
 
-                                For i = 0 To _res2 - 1
-                                    _res9 = _res9 + 1
-                                    _antidata = _antidata & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
+                                For i = 0 To _organismCount - 1
+                                    _organismNo = _organismNo + 1
+                                    _antidata = _antidata & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _organismNo & "</b></td>"
 
                                 Next
 
@@ -719,7 +719,7 @@ Antibiotics:
 
                                 _antidata = _antidata & "<tr> <td style='border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='center'> </td> "
 
-                                For j As Integer = 0 To _res2 - 1
+                                For j As Integer = 0 To _organismCount - 1
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>MIC </b> </td> "
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Inpt. </b> </td>"
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Zone </b> </td>"
@@ -741,7 +741,7 @@ Antibiotics:
                                 For mr = 0 To _adt.Rows.Count - 1
                                     _res1 = _res1 & "<tr>"
                                     _res1 = _res1 & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='left'>" & HttpUtility.HtmlEncode(_adt.Rows(mr)("ANC_DESC").ToString()) & "</td>"
-                                    Select Case _res2
+                                    Select Case _organismCount
                                         Case 1
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_MIC1").ToString() & "</b></td> "
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_SEN1").ToString() & "</b></td> "
@@ -796,7 +796,7 @@ Antibiotics:
 
                                 Next
                             Case "9"
-                                Dim _res9 As Integer = 0
+                                Dim _organismNo As Integer = 0
                                 HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
 
                                 _antidata = _antidata & "<div align='left'>"
@@ -805,11 +805,11 @@ Antibiotics:
                                 _antidata = _antidata & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid'  align='center'><b>Antibiotic</b></td>"
 
 
-                                Dim _res2 As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
+                                Dim _organismCount As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
 
-                                For i = 0 To _res2 - 1
-                                    _res9 = _res9 + 1
-                                    _antidata = _antidata & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
+                                For i = 0 To _organismCount - 1
+                                    _organismNo = _organismNo + 1
+                                    _antidata = _antidata & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _organismNo & "</b></td>"
 
                                 Next
 
@@ -817,7 +817,7 @@ Antibiotics:
 
                                 _antidata = _antidata & "<tr> <td style='border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='center'> </td> "
 
-                                For j As Integer = 0 To _res2 - 1
+                                For j As Integer = 0 To _organismCount - 1
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>MIC </b> </td> "
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Intp. </b> </td>"
                                 Next
@@ -838,7 +838,7 @@ Antibiotics:
                                 For mr = 0 To _adt.Rows.Count - 1
                                     _res1 = _res1 & "<tr>"
                                     _res1 = _res1 & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='left'>" & HttpUtility.HtmlEncode(_adt.Rows(mr)("ANC_DESC").ToString()) & "</td>"
-                                    Select Case _res2
+                                    Select Case _organismCount
                                         Case 1
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_MIC1").ToString() & "</b></td> "
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_SEN1").ToString() & "</b></td> "
