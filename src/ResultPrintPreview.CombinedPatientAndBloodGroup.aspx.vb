@@ -276,10 +276,10 @@ Partial Class LabResult_ResultPrintPreview
             Dim _resulttable As DataTable = (New LabResultBLL).GetBloodGrpDetermEntry(bmcslno, pdcode, bmccnt, "C"c)
             Dim resultvalue As String = ""
             If _resulttable.Rows.Count > 0 Then
-                Dim _dv_priority As New DataView(_resulttable)
+                Dim _dv_ltcode As New DataView(_resulttable)
                 ' Distinct technician codes give one signature block per technician, however many
                 ' result rows each has.
-                Dim _dt_priority As DataTable = _dv_priority.ToTable(True, "LT_CODE")
+                Dim _dt_ltcode As DataTable = _dv_ltcode.ToTable(True, "LT_CODE")
                 Dim TestGroup As String = ""
                 ' Status comes from the first result row. A provisional check takes precedence
                 ' over the printed flag.
@@ -321,9 +321,9 @@ Partial Class LabResult_ResultPrintPreview
                         _testgrpname = "Blood Group Determination"
                 End Select
                 resultvalue += "<div >"
-                For Each i As Object In _dt_smcslno.Rows
-                    resultvalue = resultvalue & "<div style='margin-top: 50px;border-bottom:1px solid black;'><b>Sample# : " & HttpUtility.HtmlEncode(i("SMC_SLNO").ToString()) & "  </b></div>"
-                    For Each _rowPrint As DataRow In _resulttable.Select("[SMC_SLNO]='" & i("SMC_SLNO") & "'")
+                For Each _rowSample As Object In _dt_smcslno.Rows
+                    resultvalue = resultvalue & "<div style='margin-top: 50px;border-bottom:1px solid black;'><b>Sample# : " & HttpUtility.HtmlEncode(_rowSample("SMC_SLNO").ToString()) & "  </b></div>"
+                    For Each _rowPrint As DataRow In _resulttable.Select("[SMC_SLNO]='" & _rowSample("SMC_SLNO") & "'")
                         resultvalue = resultvalue & "<div style='margin-top: 50px;'>Procedure:&nbsp;<span style='margin-left:50px;'>" & HttpUtility.HtmlEncode(_rowPrint("PDC_DESC").ToString()) & "</span></div>"
                         resultvalue += "<table style='margin-top: 5px;line-height:25px;' width='100%'   cellspacing='0' cellpadding='0' >"
                         resultvalue += "<tr>"
@@ -353,9 +353,9 @@ Partial Class LabResult_ResultPrintPreview
                 ' Qualification and designation are overwritten for each technician, so their
                 ' placeholders get the last matched technician. Names and signatures build up for
                 ' all of them.
-                For i As Integer = 0 To _dt_priority.Rows.Count - 1
+                For i As Integer = 0 To _dt_ltcode.Rows.Count - 1
                     If Not IsNothing(_dt_reptech) Then
-                        Dim row As DataRow() = _dt_reptech.Select("[LT_CODE]='" + _dt_priority.Rows(i).Item("LT_CODE").ToString() + "'")
+                        Dim row As DataRow() = _dt_reptech.Select("[LT_CODE]='" + _dt_ltcode.Rows(i).Item("LT_CODE").ToString() + "'")
                         If Not IsNothing(row) AndAlso row.Count > 0 Then
                             tech_QAULIFICATION = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", row(0)("LTC_QUALIFICATION").ToString())
                             tech_DESIG = If(IsDBNull(row(0)("LTC_DESG")), "", row(0)("LTC_DESG").ToString())
@@ -363,7 +363,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' The signature image is added only when a stored signature matches
                             ' the technician code. The name prints either way.
                             If Not IsNothing(_dt_sig) AndAlso _dt_sig.Rows.Count > 0 Then
-                                Dim row1 As DataRow() = _dt_sig.Select("[DO_CODE]='" + _dt_priority.Rows(i).Item("LT_CODE").ToString() + "'")
+                                Dim row1 As DataRow() = _dt_sig.Select("[DO_CODE]='" + _dt_ltcode.Rows(i).Item("LT_CODE").ToString() + "'")
                                 If Not IsNothing(row1) AndAlso row1.Count > 0 Then
                                     Dim bytes As Byte() = DirectCast(row1(0)("SIG"), Byte())
                                     Dim memstream As New MemoryStream(bytes)
