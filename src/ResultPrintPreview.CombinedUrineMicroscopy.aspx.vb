@@ -153,9 +153,9 @@ Partial Class LabResult_ResultPrintPreview
                 Next
 
                 Dim dtdatauser As DataTable
-                Dim d As New Cylaza.Mediware.CAS.Domain.MenuBLL
+                Dim objMenu As New Cylaza.Mediware.CAS.Domain.MenuBLL
                 ' Menu rights for "LR"/"S" decide whether signature images may be shown.
-                dtdatauser = d.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                dtdatauser = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtdatauser) Then
                     If dtdatauser.Rows.Count > 0 Then
                         Dim ifexist As Integer
