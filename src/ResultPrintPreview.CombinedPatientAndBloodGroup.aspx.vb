@@ -347,7 +347,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _dt_reptech As DataTable = (New LabResultBLL).GetLabTechnician("", "")
                 Dim techsign As String = ""
                 Dim techNames As String = ""
-                Dim tech_QAULIFICATION As String = ""
+                Dim tech_QUALIFICATION As String = ""
                 Dim tech_DESC As String = ""
                 Dim tech_DESIG As String = ""
                 ' Qualification and designation are overwritten for each technician, so their
@@ -357,7 +357,7 @@ Partial Class LabResult_ResultPrintPreview
                     If Not IsNothing(_dt_reptech) Then
                         Dim row As DataRow() = _dt_reptech.Select("[LT_CODE]='" + _dt_ltcode.Rows(i).Item("LT_CODE").ToString() + "'")
                         If Not IsNothing(row) AndAlso row.Count > 0 Then
-                            tech_QAULIFICATION = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", row(0)("LTC_QUALIFICATION").ToString())
+                            tech_QUALIFICATION = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", row(0)("LTC_QUALIFICATION").ToString())
                             tech_DESIG = If(IsDBNull(row(0)("LTC_DESG")), "", row(0)("LTC_DESG").ToString())
                             tech_DESC = row(0)("LTC_DESC")
                             ' The signature image is added only when a stored signature matches
@@ -393,7 +393,7 @@ Partial Class LabResult_ResultPrintPreview
                     techsign = techNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", techsign.ToString())
-                _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(tech_QAULIFICATION.ToString()))
+                _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(tech_QUALIFICATION.ToString()))
                 _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(tech_DESIG.ToString()))
             Else
                 _FileData = _FileData.Replace("[TestGroup]", "")
