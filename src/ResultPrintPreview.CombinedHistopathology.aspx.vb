@@ -18,7 +18,7 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawHistopathologyresultCombined(ByRef FileData As String, ByVal BmcSlno As String, ByVal Bmccnt As String, ByVal MastPdCode As String, ByVal pd_Code As String, ByRef FileDataCombined As String)
         Dim gn As New GenFunction
         Dim lRes As New Cylaza.Mediware.CAS.Domain.LabResultBLL
-        Dim DT_HPR As New DataTable
+        Dim DT_HPR As DataTable
         Try
             DT_HPR = lRes.GetHistoPathologyResult(BmcSlno.Trim(), pd_Code.Trim(), Bmccnt, "P"c)
             If DT_HPR.Rows.Count > 0 Then
@@ -35,18 +35,16 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim fcheck As String
 
-                Dim Lno As String = FileData
+                Dim Dv_Fcheck As DataView = New DataView(DT_HPR)
+                Dim Dt_Fcheck As DataTable = Dv_Fcheck.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
 
-                Dim DR As DataView = New DataView(DT_HPR)
-                Dim Dt_Fcheck As DataTable = DR.ToTable(True, "HPC_FCHECKDOCODE", "FCHECKDOCTOR")
-
-                Dim LabNo As String = "", TestGroupName As String = ""
+                Dim TestGroupName As String = ""
                 If DT_HPR.Rows(0).Item("TSC_CHECKED") = "P" Then
                     TestGroupName = DT_HPR.Rows(0).Item("TESTGROUPNAME") & "(PROVISIONAL RESULT)"
                 Else
                     If DT_HPR.Rows(0).Item("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim ShowDuplicate As Integer = 0
+                            Dim ShowDuplicate As Integer
                             ShowDuplicate = CInt(ConfigurationManager.AppSettings("ShowDuplicate"))
                             If IsNothing(ShowDuplicate) Then ShowDuplicate = 0
                             If ShowDuplicate = 1 Then
@@ -63,12 +61,12 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 FileData = FileData.Replace("[TestGroup]", HttpUtility.HtmlEncode(TestGroupName))
 
-                Dim Dt_HpCriteria As New DataTable
+                Dim Dt_HpCriteria As DataTable
                 Dt_HpCriteria = lRes.GetHistopathologySettings()
                 ' As in the single report, a field's text without markup is encoded and keeps its
                 ' line breaks; text with markup (a "<br />" counts) is kept as markup.
-                Dim p3 As String = " @<(?=.*? .*?\/ ?>|br|hr|input|!--|wbr)[a-z]+.*?>|<([a-z]+).*?<\/\1>"
-                Dim AsTyped As Func(Of String, String) = Function(Value As String) If(System.Text.RegularExpressions.Regex.Matches(Value.Replace("<br />", " <span><br /></span> "), p3, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count > 0, Value, Value.Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />"))
+                Dim markupPattern As String = " @<(?=.*? .*?\/ ?>|br|hr|input|!--|wbr)[a-z]+.*?>|<([a-z]+).*?<\/\1>"
+                Dim AsTyped As Func(Of String, String) = Function(Value As String) If(System.Text.RegularExpressions.Regex.Matches(Value.Replace("<br />", " <span><br /></span> "), markupPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase).Count > 0, Value, Value.Replace("&", " &amp;").Replace("<", " &lt;").Replace(">", " &gt;").Replace(vbCrLf, "<br />").Replace(Chr(13), "<br />").Replace(Chr(10), "<br />"))
 
                 If IsDBNull(DT_HPR.Rows(0).Item("pdc_desc")) Then FileData = FileData.Replace("[TestName]", "") Else FileData = FileData.Replace("[TestName]", HttpUtility.HtmlEncode(DT_HPR.Rows(0).Item("pdc_desc").ToString))
                 If IsDBNull(DT_HPR.Rows(0).Item("HPD_COLLECT")) Then FileData = FileData.Replace("[Collected]", "") Else FileData = FileData.Replace("[Collected]", _genFun.GetDateString(DT_HPR.Rows(0).Item("HPD_COLLECT"), "dd/MM/yyyy"))
@@ -181,7 +179,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                             If row.Count > 0 Then
                                                 Dim bytes As Byte() = CType(row(0)("SIG"), Byte())
                                                 Dim ms As New MemoryStream(bytes)
-                                                Dim _htmlImage = New HtmlImage()
                                                 Dim imageBase64Data As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                                 LabTechName &= "<img src='" & imageBase64Data & "'  height='50' /> <br/>"
                                             End If
@@ -204,7 +201,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             If Not DrSign Is Nothing AndAlso DrSign.Rows.Count > 0 Then
                                 Dim Bytes As Byte() = CType(DrSign.Rows(0)("SIG"), Byte())
                                 Dim ms As New MemoryStream(Bytes)
-                                Dim _htmlImage = New HtmlImage()
                                 Dim imageBase64Data As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                 Signature &= "<img src='" & imageBase64Data & "'  height='50' /> <br/>"
                                 Signature &= "" & fcheck & ""

@@ -21,10 +21,9 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim _colspn As Integer = 0
             Dim MasterTable As New DataTable
             Dim _MasterData As DataTable = New LabResultBLL().GetMasterDataForMicrobiologyPrint(bmcslno, bmccnt, pdcode, "")
-            Dim masterData As Integer = 0
-            masterData = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
-            If IsNothing(masterData) Then
-                masterData = 0
+            Dim hideGrowthDetails As Integer = ConfigurationManager.AppSettings("HideGrowthDetailsInMicrobiologyPrint")
+            If IsNothing(hideGrowthDetails) Then
+                hideGrowthDetails = 0
             End If
             If Not IsNothing(_MasterData) Then
                 If _MasterData.Rows.Count > 0 Then
@@ -33,7 +32,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     _FileData = _FileData.Replace("[InvestigationName]", _MasterData.Rows(0)("MIC_DESC"))
                     _FileData = _FileData.Replace("[SpecimenName]", _MasterData.Rows(0)("SMC_DESC"))
                     _FileData = _FileData.Replace("[LabNo]", _MasterData.Rows(0)("MRC_LABNO").ToString())
-                    Dim RemarksCaptn As Integer = 0
+                    Dim RemarksCaptn As Integer
                     RemarksCaptn = ConfigurationManager.AppSettings("ReamrksCaptnChange")
                     If IsNothing(RemarksCaptn) Then
                         RemarksCaptn = 0
@@ -93,7 +92,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         _FileData = _FileData.Replace("[TestGroup]", _MasterData.Rows(0)("TESTGROUPNAME") & "(UNVERIFIED RESULT)")
                     ElseIf _MasterData.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim ShowDuplicate As Integer = 0
+                            Dim ShowDuplicate As Integer
                             ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
                             If IsNothing(ShowDuplicate) Then
                                 ShowDuplicate = 0
@@ -122,7 +121,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 _ggdt = New LabResultBLL().GetOrganismDataForPrint(_MasterData.Rows(0)("MRC_SLNO"))
                 If Not IsNothing(_ggdt) AndAlso _ggdt.Rows.Count > 0 Then
 
-                    If masterData = 1 Then
+                    If hideGrowthDetails = 1 Then
                         Dim NoGrowth As DataTable
                         Dim GrowthRows As DataRow() = New DataView(_ggdt).ToTable(True, "ORGCODE", "GROWTH").Select("[ORGCODE] IS NOT NULL", "")
                         ' Rows that all lack an organism code leave no row here, and take the list form below.
@@ -695,7 +694,7 @@ Antibiotics:
                                 Next
 
                             Case "8"
-                                Dim _res9 As Integer = 0
+                                Dim _organismNo As Integer = 0
                                 ' MIC and interpretation values such as "<0.25" are stored text and
                                 ' are escaped once here, as the single report escapes them.
                                 HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
@@ -706,12 +705,11 @@ Antibiotics:
                                 _antidata = _antidata & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid'  align='center'><b>Antibiotic</b></td>"
 
 
-                                Dim _res2 As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
+                                Dim _organismCount As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
 
-                                For i = 0 To _res2 - 1
-                                    _res9 = _res9 + 1
-                                    Dim organ_nm As String = ""
-                                    _antidata = _antidata & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
+                                For i = 0 To _organismCount - 1
+                                    _organismNo = _organismNo + 1
+                                    _antidata = _antidata & "<td colspan='3' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _organismNo & "</b></td>"
 
                                 Next
 
@@ -721,7 +719,7 @@ Antibiotics:
 
                                 _antidata = _antidata & "<tr> <td style='border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='center'> </td> "
 
-                                For j As Integer = 0 To _res2 - 1
+                                For j As Integer = 0 To _organismCount - 1
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>MIC </b> </td> "
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Inpt. </b> </td>"
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Zone </b> </td>"
@@ -743,7 +741,7 @@ Antibiotics:
                                 For mr = 0 To _adt.Rows.Count - 1
                                     _res1 = _res1 & "<tr>"
                                     _res1 = _res1 & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='left'>" & HttpUtility.HtmlEncode(_adt.Rows(mr)("ANC_DESC").ToString()) & "</td>"
-                                    Select Case _res2
+                                    Select Case _organismCount
                                         Case 1
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_MIC1").ToString() & "</b></td> "
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_SEN1").ToString() & "</b></td> "
@@ -798,7 +796,7 @@ Antibiotics:
 
                                 Next
                             Case "9"
-                                Dim _res9 As Integer = 0
+                                Dim _organismNo As Integer = 0
                                 HtmlEncodeTextColumns(_adt, "MRC_MIC1", "MRC_MIC2", "MRC_MIC3", "MRC_MIC4", "MRC_SEN1", "MRC_SEN2", "MRC_SEN3", "MRC_SEN4")
 
                                 _antidata = _antidata & "<div align='left'>"
@@ -807,12 +805,11 @@ Antibiotics:
                                 _antidata = _antidata & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid'  align='center'><b>Antibiotic</b></td>"
 
 
-                                Dim _res2 As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
+                                Dim _organismCount As Integer = _ggdt.Select("[ORC_DESC] IS NOT NULL").Count()
 
-                                For i = 0 To _res2 - 1
-                                    _res9 = _res9 + 1
-                                    Dim organ_nm As String = ""
-                                    _antidata = _antidata & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _res9 & "</b></td>"
+                                For i = 0 To _organismCount - 1
+                                    _organismNo = _organismNo + 1
+                                    _antidata = _antidata & "<td colspan='2' style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b> Organism " & _organismNo & "</b></td>"
 
                                 Next
 
@@ -820,7 +817,7 @@ Antibiotics:
 
                                 _antidata = _antidata & "<tr> <td style='border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='center'> </td> "
 
-                                For j As Integer = 0 To _res2 - 1
+                                For j As Integer = 0 To _organismCount - 1
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>MIC </b> </td> "
                                     _antidata = _antidata & "<td style='border-bottom:1px solid #000;border-right:1px solid' align='center'> <b>Intp. </b> </td>"
                                 Next
@@ -841,7 +838,7 @@ Antibiotics:
                                 For mr = 0 To _adt.Rows.Count - 1
                                     _res1 = _res1 & "<tr>"
                                     _res1 = _res1 & "<td style='border-top:1px solid #000;border-left:1px solid #000;border-bottom:1px solid #000;border-right:1px solid' align='left'>" & HttpUtility.HtmlEncode(_adt.Rows(mr)("ANC_DESC").ToString()) & "</td>"
-                                    Select Case _res2
+                                    Select Case _organismCount
                                         Case 1
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_MIC1").ToString() & "</b></td> "
                                             _res1 = _res1 & "<td style='border-top:1px solid #000;border-right:1px solid #000;border-bottom:1px solid #000;' align='center'><b>" & _adt.Rows(mr)("MRC_SEN1").ToString() & "</b></td> "
@@ -917,7 +914,6 @@ Antibiotics:
                                 If Not IsNothing(_arrLabTech) AndAlso _arrLabTech.Count > 0 Then
                                     Dim _GetBinaryDataLabTech As Byte() = CType(_arrLabTech(0)("SIG"), Byte())
                                     Dim _MyMemoryStreamLabTech As New IO.MemoryStream(_GetBinaryDataLabTech)
-                                    Dim _LraLabTech As New System.Web.UI.HtmlControls.HtmlImage()
                                     Dim _Path As String = "data:image/png;base64," + Convert.ToBase64String(_MyMemoryStreamLabTech.ToArray(), 0, _MyMemoryStreamLabTech.ToArray().Length)
                                     Labtech += "<img src='" & _Path & "'  height='50' /> <br/>"
 
@@ -932,8 +928,8 @@ Antibiotics:
 
                 If Not IsNothing(_dtPres) Then
                     If _dtPres.Rows.Count > 0 Then
-                        Dim _drs As Integer = _dtPres.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If _drs > 0 Then
+                        Dim _signatureRights As Integer = _dtPres.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If _signatureRights > 0 Then
                         Else
                             Labtech = LabTechNames
                         End If

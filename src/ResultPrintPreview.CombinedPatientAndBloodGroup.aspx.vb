@@ -21,8 +21,8 @@ Partial Class LabResult_ResultPrintPreview
 
         Dim genderstr As String = ""
         Dim AgeYrs As String = ""
-        Dim _patTableCombined As New DataTable
-        Dim _patTablenew As New DataTable
+        Dim _patTableCombined As DataTable
+        Dim _patTablenew As DataTable
         _patTableCombined = ViewState("PrintData")
         ' CopyToDataTable throws when no row matches bmcslno. This line and the lookup below run
         ' outside the Try, so their exceptions reach the caller instead of the log.
@@ -185,7 +185,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' the text inside that marker.
                         If (_FileData.IndexOf("<!--[RequestedDate]-->") > 0) Then
                             Dim _billBll As New BillingBLL
-                            Dim dtReqDetails As New DataTable
+                            Dim dtReqDetails As DataTable
                             dtReqDetails = _billBll.GetLabRequestDetails(bmcslno, _patTable.Rows(patcounts)("pt_no").ToString())
                             If dtReqDetails.Rows.Count > 0 Then
                                 _FileData = _FileData.Replace("[RequestedDate]", HttpUtility.HtmlEncode(dtReqDetails.Rows(0)("PRD_date").ToString()))
@@ -276,10 +276,10 @@ Partial Class LabResult_ResultPrintPreview
             Dim _resulttable As DataTable = (New LabResultBLL).GetBloodGrpDetermEntry(bmcslno, pdcode, bmccnt, "C"c)
             Dim resultvalue As String = ""
             If _resulttable.Rows.Count > 0 Then
-                Dim _dv_priority As New DataView(_resulttable)
+                Dim _dv_ltcode As New DataView(_resulttable)
                 ' Distinct technician codes give one signature block per technician, however many
                 ' result rows each has.
-                Dim _dt_priority As DataTable = _dv_priority.ToTable(True, "LT_CODE")
+                Dim _dt_ltcode As DataTable = _dv_ltcode.ToTable(True, "LT_CODE")
                 Dim TestGroup As String = ""
                 ' Status comes from the first result row. A provisional check takes precedence
                 ' over the printed flag.
@@ -289,7 +289,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' The DUPLICATE suffix needs three things: the test is already printed,
                     ' PrintStat is "D", and the ShowDuplicate setting equals 1.
                     If (PrintStat = "D") Then 'RePrint with Duplicate
-                        Dim _showdupli As Integer = 0
+                        Dim _showdupli As Integer
                         ' A non-numeric ShowDuplicate value throws on conversion, and the method
                         ' returns "Error !".
                         _showdupli = ConfigurationManager.AppSettings("ShowDuplicate")
@@ -321,9 +321,9 @@ Partial Class LabResult_ResultPrintPreview
                         _testgrpname = "Blood Group Determination"
                 End Select
                 resultvalue += "<div >"
-                For Each i As Object In _dt_smcslno.Rows
-                    resultvalue = resultvalue & "<div style='margin-top: 50px;border-bottom:1px solid black;'><b>Sample# : " & HttpUtility.HtmlEncode(i("SMC_SLNO").ToString()) & "  </b></div>"
-                    For Each _rowPrint As DataRow In _resulttable.Select("[SMC_SLNO]='" & i("SMC_SLNO") & "'")
+                For Each _rowSample As Object In _dt_smcslno.Rows
+                    resultvalue = resultvalue & "<div style='margin-top: 50px;border-bottom:1px solid black;'><b>Sample# : " & HttpUtility.HtmlEncode(_rowSample("SMC_SLNO").ToString()) & "  </b></div>"
+                    For Each _rowPrint As DataRow In _resulttable.Select("[SMC_SLNO]='" & _rowSample("SMC_SLNO") & "'")
                         resultvalue = resultvalue & "<div style='margin-top: 50px;'>Procedure:&nbsp;<span style='margin-left:50px;'>" & HttpUtility.HtmlEncode(_rowPrint("PDC_DESC").ToString()) & "</span></div>"
                         resultvalue += "<table style='margin-top: 5px;line-height:25px;' width='100%'   cellspacing='0' cellpadding='0' >"
                         resultvalue += "<tr>"
@@ -347,27 +347,26 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _dt_reptech As DataTable = (New LabResultBLL).GetLabTechnician("", "")
                 Dim techsign As String = ""
                 Dim techNames As String = ""
-                Dim tech_QAULIFICATION As String = ""
+                Dim tech_QUALIFICATION As String = ""
                 Dim tech_DESC As String = ""
                 Dim tech_DESIG As String = ""
                 ' Qualification and designation are overwritten for each technician, so their
                 ' placeholders get the last matched technician. Names and signatures build up for
                 ' all of them.
-                For i As Integer = 0 To _dt_priority.Rows.Count - 1
+                For i As Integer = 0 To _dt_ltcode.Rows.Count - 1
                     If Not IsNothing(_dt_reptech) Then
-                        Dim row As DataRow() = _dt_reptech.Select("[LT_CODE]='" + _dt_priority.Rows(i).Item("LT_CODE").ToString() + "'")
+                        Dim row As DataRow() = _dt_reptech.Select("[LT_CODE]='" + _dt_ltcode.Rows(i).Item("LT_CODE").ToString() + "'")
                         If Not IsNothing(row) AndAlso row.Count > 0 Then
-                            tech_QAULIFICATION = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", row(0)("LTC_QUALIFICATION").ToString())
+                            tech_QUALIFICATION = If(IsDBNull(row(0)("LTC_QUALIFICATION")), "", row(0)("LTC_QUALIFICATION").ToString())
                             tech_DESIG = If(IsDBNull(row(0)("LTC_DESG")), "", row(0)("LTC_DESG").ToString())
                             tech_DESC = row(0)("LTC_DESC")
                             ' The signature image is added only when a stored signature matches
                             ' the technician code. The name prints either way.
                             If Not IsNothing(_dt_sig) AndAlso _dt_sig.Rows.Count > 0 Then
-                                Dim row1 As DataRow() = _dt_sig.Select("[DO_CODE]='" + _dt_priority.Rows(i).Item("LT_CODE").ToString() + "'")
+                                Dim row1 As DataRow() = _dt_sig.Select("[DO_CODE]='" + _dt_ltcode.Rows(i).Item("LT_CODE").ToString() + "'")
                                 If Not IsNothing(row1) AndAlso row1.Count > 0 Then
                                     Dim bytes As Byte() = DirectCast(row1(0)("SIG"), Byte())
                                     Dim memstream As New MemoryStream(bytes)
-                                    Dim img As New System.Web.UI.HtmlControls.HtmlImage
                                     Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(memstream.ToArray(), 0, memstream.ToArray().Length)
                                     techsign += "<img src='" & imageString & "'  height='50' /> <br/>"
                                 End If
@@ -382,8 +381,8 @@ Partial Class LabResult_ResultPrintPreview
                 Dim _da_menu As DataTable = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(_da_menu) Then
                     If (_da_menu.Rows.Count > 0) Then
-                        Dim _python_menu_data As Integer = _da_menu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If (_python_menu_data > 0) Then
+                        Dim _signature_rights As Integer = _da_menu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If (_signature_rights > 0) Then
                         Else
                             techsign = techNames
                         End If
@@ -394,7 +393,7 @@ Partial Class LabResult_ResultPrintPreview
                     techsign = techNames
                 End If
                 _FileData = _FileData.Replace("[LabTechnician]", techsign.ToString())
-                _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(tech_QAULIFICATION.ToString()))
+                _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(tech_QUALIFICATION.ToString()))
                 _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(tech_DESIG.ToString()))
             Else
                 _FileData = _FileData.Replace("[TestGroup]", "")

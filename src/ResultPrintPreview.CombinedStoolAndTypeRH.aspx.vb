@@ -46,7 +46,6 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             If _dtTestName.Rows(j).Item("TSC_PRINTED") = "Y" Then
                                 If PrintStat = "D" Then
-                                    DuplicateResult = 0
                                     ' A missing ShowDuplicate key converts to 0. A non-numeric
                                     ' value throws and goes to the Catch, so [Result] in the
                                     ' combined template stays unfilled.
@@ -135,7 +134,6 @@ Partial Class LabResult_ResultPrintPreview
                                         Dim ImgToBind() As Byte
                                         ImgToBind = SignRows(0)("SIG")
                                         Dim _ms As MemoryStream = New MemoryStream(ImgToBind)
-                                        Dim _objImage As HtmlImage = New HtmlImage()
                                         Dim _converted As String = "data:image/png;base64," + Convert.ToBase64String(_ms.ToArray(), 0, _ms.ToArray().Length)
                                         LabTechNameDetailNew = LabTechNameDetailNew & "<img src='" & _converted & "'  height='50' /> <br/>"
                                     End If
@@ -160,8 +158,8 @@ Partial Class LabResult_ResultPrintPreview
                     ' Signatures stay only when the user's menu data holds a SIGNATURE entry.
                     ' Without one, or when the menu table is Nothing or empty, the
                     ' technicians' plain names are printed.
-                    Dim rows As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                    If rows > 0 Then
+                    Dim signatureRights As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                    If signatureRights > 0 Then
                     Else
                         LabTechNameDetailNew = LabTechNames
                     End If
@@ -224,7 +222,7 @@ Partial Class LabResult_ResultPrintPreview
                 Else
                     If dt.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            Dim DuplicateResult As Integer = 0
+                            Dim DuplicateResult As Integer
                             DuplicateResult = ConfigurationManager.AppSettings("ShowDuplicate")
                             If IsNothing(DuplicateResult) Then
                                 DuplicateResult = 0
@@ -302,7 +300,6 @@ Partial Class LabResult_ResultPrintPreview
                                             Dim ImgToBind() As Byte
                                             ImgToBind = SignRows(0)("SIG")
                                             Dim _ms As MemoryStream = New MemoryStream(ImgToBind)
-                                            Dim _objImage As HtmlImage = New HtmlImage()
                                             Dim _converted As String = "data:image/png;base64," + Convert.ToBase64String(_ms.ToArray(), 0, _ms.ToArray().Length)
                                             LabTechNameDetailNew = LabTechNameDetailNew & "<img src='" & _converted & "'  height='50' /> <br/>"
                                         End If
@@ -323,8 +320,8 @@ Partial Class LabResult_ResultPrintPreview
 
                         ' The same SIGNATURE menu rule as the stool section decides whether
                         ' signatures are kept.
-                        Dim rows As Integer = dt1.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If rows > 0 Then
+                        Dim signatureRights As Integer = dt1.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
+                        If signatureRights > 0 Then
                         Else
                             LabTechNameDetailNew = LabTechNames
                         End If

@@ -35,7 +35,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' mode and the ShowDuplicate setting equal to 1. Otherwise the plain
                     ' description is used.
                     If PrintStat = "D" Then
-                        Dim ShowDup As Integer = 0
+                        Dim ShowDup As Integer
                         ShowDup = System.Configuration.ConfigurationManager.AppSettings("ShowDuplicate")
                         If (IsNothing(ShowDup)) Then ShowDup = 0
                         If (ShowDup = 1) Then
@@ -136,12 +136,11 @@ Partial Class LabResult_ResultPrintPreview
                             If Not IsNothing(Sign) AndAlso Sign.Rows.Count > 0 Then
                                 Dim drdosign As DataRow() = Sign.Select("[DO_CODE]='" & distinctLabLT.Rows(i)("LT_CODE").ToString() & "'")
                                 If Not IsNothing(drdosign) AndAlso drdosign.Count > 0 Then
-                                    Dim SignStream = CType(drdosign(0)("SIG"), Byte())
-                                    Dim SignDOC As New MemoryStream(SignStream)
-                                    Dim SignImage As New System.Web.UI.HtmlControls.HtmlImage
+                                    Dim SignBytes = CType(drdosign(0)("SIG"), Byte())
+                                    Dim SignStream As New MemoryStream(SignBytes)
                                     ' The image bytes are embedded inline, so the report needs no
                                     ' separate image request.
-                                    Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignDOC.ToArray(), 0, SignDOC.ToArray().Length)
+                                    Dim imgBase64Data As String = "data:image/png;base64," & Convert.ToBase64String(SignStream.ToArray(), 0, SignStream.ToArray().Length)
                                     TechSignature += "<img src='" & imgBase64Data & "'  height='50' /> <br/>"
                                 End If
                             End If
@@ -154,9 +153,9 @@ Partial Class LabResult_ResultPrintPreview
                 Next
 
                 Dim dtdatauser As DataTable
-                Dim d As New Cylaza.Mediware.CAS.Domain.MenuBLL
+                Dim objMenu As New Cylaza.Mediware.CAS.Domain.MenuBLL
                 ' Menu rights for "LR"/"S" decide whether signature images may be shown.
-                dtdatauser = d.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                dtdatauser = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dtdatauser) Then
                     If dtdatauser.Rows.Count > 0 Then
                         Dim ifexist As Integer
