@@ -54,7 +54,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' (PrintStat = "D"), and ShowDuplicate is 1. In every other case the plain
                         ' group description is used.
                         If PrintStat = "D" Then
-                            Dim showduplicate As Integer = 0
+                            Dim showduplicate As Integer
                             ' The setting is converted implicitly to Integer. A missing key
                             ' converts to 0, so the duplicate suffix stays off. A non-numeric
                             ' value throws InvalidCastException, which lands in the Catch below
@@ -464,7 +464,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(RowSng) AndAlso RowSng.Count > 0 Then
                                     Dim bytes As Byte() = RowSng(0)("SIG")
                                     Dim ms As New MemoryStream(bytes)
-                                    Dim userImage As New HtmlControls.HtmlImage()
                                     Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     ' The fixed 50px height keeps every signature the same size
                                     ' whatever its stored resolution. The <br/> puts the name on
