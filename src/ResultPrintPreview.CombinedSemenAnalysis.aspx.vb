@@ -427,10 +427,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' The signature and technician tables are each fetched once per call, not once per
                 ' technician.
-                Dim dsLabtechSignature As DataTable
-                dsLabtechSignature = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnicianSignatures("L"c)
-                Dim dsLabTech As DataTable
-                dsLabTech = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnician("", "")
+                Dim dtLabTechSignature As DataTable
+                dtLabTechSignature = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnicianSignatures("L"c)
+                Dim dtLabTech As DataTable
+                dtLabTech = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnician("", "")
                 Dim strLabTechnician As String = ""
                 Dim strLabTechQualification As String = ""
                 Dim strLabTechName As String = ""
@@ -443,10 +443,10 @@ Partial Class LabResult_ResultPrintPreview
                 ' designation are overwritten on each match, so only the last matched technician's
                 ' values reach the template.
                 For i As Integer = 0 To dt.Rows.Count - 1
-                    ' A technician whose code has no row in dsLabTech adds nothing: no name and no
+                    ' A technician whose code has no row in dtLabTech adds nothing: no name and no
                     ' signature.
-                    If Not IsNothing(dsLabTech) Then
-                        RowSng = dsLabTech.Select("[LT_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
+                    If Not IsNothing(dtLabTech) Then
+                        RowSng = dtLabTech.Select("[LT_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
 
                         If Not IsNothing(RowSng) AndAlso RowSng.Count > 0 Then
                             strLabTechName = RowSng(0)("LTC_DESC")
@@ -456,11 +456,11 @@ Partial Class LabResult_ResultPrintPreview
                                 strLabTechnician = strLabTechnician + " <br/>"
                                 strLabTechNames = strLabTechNames + " <br/>"
                             End If
-                            If Not IsNothing(dsLabtechSignature) AndAlso dsLabtechSignature.Rows.Count > 0 Then
+                            If Not IsNothing(dtLabTechSignature) AndAlso dtLabTechSignature.Rows.Count > 0 Then
                                 ' Signatures are keyed by DO_CODE but are looked up with the
                                 ' technician's LT_CODE. The codes must share one value space for
                                 ' an image to be found. Without a match, only the name is printed.
-                                RowSng = dsLabtechSignature.Select("[DO_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
+                                RowSng = dtLabTechSignature.Select("[DO_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
                                 If Not IsNothing(RowSng) AndAlso RowSng.Count > 0 Then
                                     Dim bytes As Byte() = RowSng(0)("SIG")
                                     Dim ms As New MemoryStream(bytes)
@@ -479,15 +479,15 @@ Partial Class LabResult_ResultPrintPreview
                 Next
                 ' The menu lookup uses the current session's HoCode, UserCode and UserName, so
                 ' whether signatures appear depends on who is printing, not on the result.
-                Dim dsMenu As DataTable
-                dsMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                Dim dtMenu As DataTable
+                dtMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 ' A user whose menu data has no 'SIGNATURE' entry, or whose menu table is Nothing,
                 ' gets plain text instead of the signature markup. The text is strLabTechNames,
                 ' the names of every technician matched in the loop above. A menu table with
                 ' zero rows gets the same plain text.
-                If Not IsNothing(dsMenu) Then
-                    If dsMenu.Rows.Count > 0 Then
-                        Dim Rws As Integer = dsMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                If Not IsNothing(dtMenu) Then
+                    If dtMenu.Rows.Count > 0 Then
+                        Dim Rws As Integer = dtMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
                         If Rws <= 0 Then
                             strLabTechnician = strLabTechNames
                         End If
