@@ -52,7 +52,6 @@ Partial Class LabResult_ResultPrintPreview
                     ' TESTGROUPNAME instead of PGC_DESC. The ShowDuplicate setting decides whether
                     ' "(DUPLICATE)" is appended.
                     If (PrintStat = "D") Then
-                        _ShowDupDetectType = 0
                         _ShowDupDetectType = ConfigurationManager.AppSettings("ShowDuplicate")
                         If (IsNothing(_ShowDupDetectType)) Then
                             _ShowDupDetectType = 0
@@ -880,7 +879,6 @@ Partial Class LabResult_ResultPrintPreview
                                         ' handler.
                                         Dim bytes As Byte() = DirectCast(_drLabTechnician(0).Item("SIG"), Byte())
                                         Dim ms As New MemoryStream(bytes)
-                                        Dim imglogo As New System.Web.UI.HtmlControls.HtmlImage
                                         Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                         ' The signature is inlined as a base64 data URI, so the
                                         ' page needs no separate image file. It is drawn 50 px
