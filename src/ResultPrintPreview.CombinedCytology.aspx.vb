@@ -900,12 +900,11 @@ Partial Class LabResult_ResultPrintPreview
                 ' The signature images are kept only when the user's menu data for "LR" / "S"
                 ' contains a SIGNATURE entry. A Nothing result, an empty table, or a table without
                 ' that entry falls back to the plain names.
-                Dim _LabtechsignResult As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
-                If Not IsNothing(_LabtechsignResult) Then
-                    If _LabtechsignResult.Rows.Count > 0 Then
-                        Dim _Test As Integer = 0
-                        _Test = _LabtechsignResult.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
-                        If _Test > 0 Then
+                Dim _UserMenuData As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                If Not IsNothing(_UserMenuData) Then
+                    If _UserMenuData.Rows.Count > 0 Then
+                        Dim _SignatureCount As Integer = _UserMenuData.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        If _SignatureCount > 0 Then
 
                         Else
                             ' _ClabTechNames holds the names of every technician matched in the
