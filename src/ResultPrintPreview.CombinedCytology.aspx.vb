@@ -29,7 +29,7 @@ Partial Class LabResult_ResultPrintPreview
             ' are skipped.
             If _TestDetails.Rows.Count > 0 Then
                 Dim _Consultant As DataTable
-                Dim _LabTechnician As DataTable, _LabTechnicianResult As DataTable
+                Dim _LabTechnicianSignatures As DataTable, _LabTechnicianResult As DataTable
                 Dim _SubTestName As String
                 ' _Count is shared by every numbered list, and each list resets it before its
                 ' first item.
@@ -844,7 +844,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Signature rows are matched by DO_CODE against the same LT_CODE values used for
                 ' the names.
-                _LabTechnician = _LabResultBLL.GetLabTechnicianSignatures("L"c)
+                _LabTechnicianSignatures = _LabResultBLL.GetLabTechnicianSignatures("L"c)
                 _LabTechnicianResult = _LabResultBLL.GetLabTechnician("", "")
 
                 Dim _csign As String = "", _ClabTechQualification As String = "", _ClabTechDesig As String = ""
@@ -870,14 +870,14 @@ Partial Class LabResult_ResultPrintPreview
                                 _ClabTechNames += " <br/>"
                             End If
 
-                            If (Not IsNothing(_LabTechnician)) Then
-                                If (_LabTechnician.Rows.Count > 0) Then
-                                    Dim _drLabTechnician As DataRow() = _LabTechnician.Select("[DO_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
-                                    If (Not IsNothing(_drLabTechnician) AndAlso _drLabTechnician.Count > 0) Then
+                            If (Not IsNothing(_LabTechnicianSignatures)) Then
+                                If (_LabTechnicianSignatures.Rows.Count > 0) Then
+                                    Dim _drSignature As DataRow() = _LabTechnicianSignatures.Select("[DO_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
+                                    If (Not IsNothing(_drSignature) AndAlso _drSignature.Count > 0) Then
                                         ' SIG must hold a byte array. A value of any other type
                                         ' fails the cast and sends the whole report to the error
                                         ' handler.
-                                        Dim bytes As Byte() = DirectCast(_drLabTechnician(0).Item("SIG"), Byte())
+                                        Dim bytes As Byte() = DirectCast(_drSignature(0).Item("SIG"), Byte())
                                         Dim ms As New MemoryStream(bytes)
                                         Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                         ' The signature is inlined as a base64 data URI, so the
