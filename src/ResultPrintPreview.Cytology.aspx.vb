@@ -49,7 +49,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim i, j, k As Integer
                 Dim strTestName As String
                 Dim newbyte() As Byte
-                Dim imgscr As System.Web.UI.HtmlControls.HtmlImage
                 Dim ms As MemoryStream
                 Dim imageSrc As String
                 Dim IdentifyPrintDuplicate As Integer
@@ -67,7 +66,6 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' PrintStat is "D". It takes its name from TESTGROUPNAME, while every other
                     ' branch uses PGC_DESC.
                     If PrintStat = "D" Then
-                        IdentifyPrintDuplicate = 0
                         ' Only a ShowDuplicate setting of 1 adds the "(DUPLICATE)" suffix. A
                         ' non-numeric setting makes CInt throw, which lands in the Catch below.
                         IdentifyPrintDuplicate = CInt(ConfigurationManager.AppSettings("ShowDuplicate"))
@@ -837,7 +835,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                             If filteredSignNewlines.Count > 0 Then
                                                 newbyte = filteredSignNewlines(0)("SIG")
                                                 ms = New MemoryStream(newbyte)
-                                                imgscr = New System.Web.UI.HtmlControls.HtmlImage
                                                 ' The signature bytes are embedded inline as a
                                                 ' base64 data URI, so the printed page needs no
                                                 ' separate image request. Height is fixed at 50 and
