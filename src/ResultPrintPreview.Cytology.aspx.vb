@@ -800,8 +800,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 strLabs = ""
                 strQualification = ""
                 strDesig = ""
-                Dim filteredNewlines As DataRow()
-                Dim filteredSignNewlines As DataRow()
+                Dim filteredTechnicians As DataRow()
+                Dim filteredSignatures As DataRow()
 
                 ' One pass per distinct LT_CODE found in the result rows. strQualification and
                 ' strDesig are overwritten on each match, so the template receives the values of
@@ -812,14 +812,14 @@ Partial Public Class LabResult_ResultPrintPreview
                         ' Single quotes are doubled so a code containing an apostrophe does not
                         ' break the DataTable.Select filter expression. Only the first matching
                         ' row is used.
-                        filteredNewlines = dtTechnician.Select("[LT_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
-                        If Not IsNothing(filteredNewlines) Then
-                            If filteredNewlines.Count > 0 Then
-                                strLab = filteredNewlines(0)("LTC_DESC")
+                        filteredTechnicians = dtTechnician.Select("[LT_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
+                        If Not IsNothing(filteredTechnicians) Then
+                            If filteredTechnicians.Count > 0 Then
+                                strLab = filteredTechnicians(0)("LTC_DESC")
                                 ' DBNull qualification or designation becomes an empty string so
                                 ' the placeholder is cleared rather than left in the template.
-                                strQualification = If(IsDBNull(filteredNewlines(0)("LTC_QUALIFICATION")), "", filteredNewlines(0)("LTC_QUALIFICATION").ToString)
-                                strDesig = If(IsDBNull(filteredNewlines(0)("LTC_DESG")), "", filteredNewlines(0)("LTC_DESG").ToString)
+                                strQualification = If(IsDBNull(filteredTechnicians(0)("LTC_QUALIFICATION")), "", filteredTechnicians(0)("LTC_QUALIFICATION").ToString)
+                                strDesig = If(IsDBNull(filteredTechnicians(0)("LTC_DESG")), "", filteredTechnicians(0)("LTC_DESG").ToString)
                                 If strLabs <> "" Then
                                     strLabTechnician = strLabTechnician & " <br/>"
                                     strLabs = strLabs & " <br/>"
@@ -830,10 +830,10 @@ Partial Public Class LabResult_ResultPrintPreview
                                         ' matched here against the lab technician's LT_CODE. A
                                         ' technician with no signature row still gets the
                                         ' description appended below.
-                                        filteredSignNewlines = TechnicianSigndtData.Select("[DO_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
-                                        If Not IsNothing(filteredSignNewlines) Then
-                                            If filteredSignNewlines.Count > 0 Then
-                                                newbyte = filteredSignNewlines(0)("SIG")
+                                        filteredSignatures = TechnicianSigndtData.Select("[DO_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
+                                        If Not IsNothing(filteredSignatures) Then
+                                            If filteredSignatures.Count > 0 Then
+                                                newbyte = filteredSignatures(0)("SIG")
                                                 ms = New MemoryStream(newbyte)
                                                 ' The signature bytes are embedded inline as a
                                                 ' base64 data URI, so the printed page needs no
