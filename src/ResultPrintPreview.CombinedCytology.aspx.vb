@@ -28,7 +28,7 @@ Partial Class LabResult_ResultPrintPreview
             ' With no detail rows, the report shows "No Result Found" and all technician lookups
             ' are skipped.
             If _TestDetails.Rows.Count > 0 Then
-                Dim _Consultant As DataTable
+                Dim _TechnicianCodes As DataTable
                 Dim _LabTechnicianSignatures As DataTable, _LabTechnicianResult As DataTable
                 Dim _SubTestName As String
                 ' _Count is shared by every numbered list, and each list resets it before its
@@ -38,8 +38,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dv As New DataView(_TestDetails)
                 ' Holds one row per distinct LT_CODE, so a technician who appears on several
                 ' result rows is signed only once. This table drives the signature loop below.
-                Dim distinctValues As DataTable = dv.ToTable(True, "LT_CODE")
-                _Consultant = distinctValues
+                _TechnicianCodes = dv.ToTable(True, "LT_CODE")
 
                 _SubTestName = ""
                 ' The header is taken from the first row only. A provisional result (TSC_CHECKED =
@@ -852,11 +851,11 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Technicians whose code has no match in _LabTechnicianResult add nothing to the
                 ' signature block.
-                For i = 0 To _Consultant.Rows.Count - 1
+                For i = 0 To _TechnicianCodes.Rows.Count - 1
                     If (Not IsNothing(_LabTechnicianResult)) Then
 
                         ' Only the first matching row is used if a code appears more than once.
-                        Dim _drResult As DataRow() = _LabTechnicianResult.Select("[LT_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
+                        Dim _drResult As DataRow() = _LabTechnicianResult.Select("[LT_CODE]='" & _TechnicianCodes.Rows(i)("LT_CODE").ToString & "'")
                         If (Not IsNothing(_drResult) AndAlso _drResult.Count > 0) Then
 
                             _ClabTech = _drResult(0)("LTC_DESC")
@@ -872,7 +871,7 @@ Partial Class LabResult_ResultPrintPreview
 
                             If (Not IsNothing(_LabTechnicianSignatures)) Then
                                 If (_LabTechnicianSignatures.Rows.Count > 0) Then
-                                    Dim _drSignature As DataRow() = _LabTechnicianSignatures.Select("[DO_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
+                                    Dim _drSignature As DataRow() = _LabTechnicianSignatures.Select("[DO_CODE]='" & _TechnicianCodes.Rows(i)("LT_CODE").ToString & "'")
                                     If (Not IsNothing(_drSignature) AndAlso _drSignature.Count > 0) Then
                                         ' SIG must hold a byte array. A value of any other type
                                         ' fails the cast and sends the whole report to the error
