@@ -500,9 +500,9 @@ Partial Class LabResult_ResultPrintPreview
 
 
 
-                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString())
-                _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification.ToString())
-                _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig.ToString())
+                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician)
+                _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification)
+                _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig)
 
             Else
                 ' With no rows, the heading, test name, clinical details, dates and technician
@@ -514,9 +514,9 @@ Partial Class LabResult_ResultPrintPreview
                 stritem = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs for both branches: the built result tables or the no-result message.
-            _FileData = _FileData.Replace("[LabresultData]", stritem.ToString())
+            _FileData = _FileData.Replace("[LabresultData]", stritem)
             ' The section goes into the combined page only once its result data is in place.
-            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData)
         Catch ex As Exception
             ' Errors are logged and then shown to the user through a client script. The method
             ' does not rethrow, so the caller continues with whatever state the templates were
