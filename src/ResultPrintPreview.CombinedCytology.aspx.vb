@@ -918,11 +918,11 @@ Partial Class LabResult_ResultPrintPreview
                 End If
 
                 ' Not encoded again, since the string already holds img tags and encoded names.
-                _FileData = _FileData.Replace("[LabTechnician]", _csign.ToString)
+                _FileData = _FileData.Replace("[LabTechnician]", _csign)
                 ' Qualification and designation also come from the last technician matched in the
                 ' loop. They are "" when no technician matched or when the columns were null.
-                _FileData = _FileData.Replace("[LabTechQualification]", System.Web.HttpUtility.HtmlEncode(_ClabTechQualification.ToString))
-                _FileData = _FileData.Replace("[LabTechDesig]", System.Web.HttpUtility.HtmlEncode(_ClabTechDesig.ToString))
+                _FileData = _FileData.Replace("[LabTechQualification]", System.Web.HttpUtility.HtmlEncode(_ClabTechQualification))
+                _FileData = _FileData.Replace("[LabTechDesig]", System.Web.HttpUtility.HtmlEncode(_ClabTechDesig))
 
             Else
                 ' When there are no rows, [TestGroup], [TestName] and the technician placeholders
@@ -935,10 +935,10 @@ Partial Class LabResult_ResultPrintPreview
 
             ' Runs for both branches, so the template always receives either the findings or the
             ' "No Result Found" table.
-            _FileData = _FileData.Replace("[LabresultData]", _TestResult.ToString)
+            _FileData = _FileData.Replace("[LabresultData]", _TestResult)
             ' String.Replace swaps every [Result] in the combined document; if the marker is
             ' missing, the combined text is left unchanged.
-            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString)
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData)
 
 
         Catch ex As Exception
