@@ -884,9 +884,9 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 ' The technician placeholders are replaced only when result rows exist. See the
                 ' empty-result branch below.
-                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString)
-                _FileData = _FileData.Replace("[LabTechQualification]", strQualification.ToString)
-                _FileData = _FileData.Replace("[LabTechDesig]", strDesig.ToString)
+                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician)
+                _FileData = _FileData.Replace("[LabTechQualification]", strQualification)
+                _FileData = _FileData.Replace("[LabTechDesig]", strDesig)
             Else
                 ' With no rows, only [TestGroup] and [LabresultData] are replaced. [TestName] and
                 ' the technician placeholders stay in the template as they are.
@@ -896,7 +896,7 @@ Partial Public Class LabResult_ResultPrintPreview
             ' [LabresultData] is always replaced, either with the findings or with the "No Result
             ' Found" table. String.Replace changes every occurrence of the placeholder in the
             ' template.
-            _FileData = _FileData.Replace("[LabresultData]", strResult.ToString)
+            _FileData = _FileData.Replace("[LabresultData]", strResult)
 
         Catch ex As Exception
             ' Replacements made before the failure stay in _FileData, because it is updated in
