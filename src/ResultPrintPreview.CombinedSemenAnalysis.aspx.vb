@@ -487,8 +487,8 @@ Partial Class LabResult_ResultPrintPreview
                 ' zero rows gets the same plain text.
                 If Not IsNothing(dtMenu) Then
                     If dtMenu.Rows.Count > 0 Then
-                        Dim Rws As Integer = dtMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
-                        If Rws <= 0 Then
+                        Dim SignatureCount As Integer = dtMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        If SignatureCount <= 0 Then
                             strLabTechnician = strLabTechNames
                         End If
                     Else
