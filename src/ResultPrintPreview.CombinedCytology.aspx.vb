@@ -28,8 +28,8 @@ Partial Class LabResult_ResultPrintPreview
             ' With no detail rows, the report shows "No Result Found" and all technician lookups
             ' are skipped.
             If _TestDetails.Rows.Count > 0 Then
-                Dim _Consultant As DataTable
-                Dim _LabTechnician As DataTable, _LabTechnicianResult As DataTable
+                Dim _TechnicianCodes As DataTable
+                Dim _LabTechnicianSignatures As DataTable, _LabTechnicianResult As DataTable
                 Dim _SubTestName As String
                 ' _Count is shared by every numbered list, and each list resets it before its
                 ' first item.
@@ -38,8 +38,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim dv As New DataView(_TestDetails)
                 ' Holds one row per distinct LT_CODE, so a technician who appears on several
                 ' result rows is signed only once. This table drives the signature loop below.
-                Dim distinctValues As DataTable = dv.ToTable(True, "LT_CODE")
-                _Consultant = distinctValues
+                _TechnicianCodes = dv.ToTable(True, "LT_CODE")
 
                 _SubTestName = ""
                 ' The header is taken from the first row only. A provisional result (TSC_CHECKED =
@@ -52,7 +51,6 @@ Partial Class LabResult_ResultPrintPreview
                     ' TESTGROUPNAME instead of PGC_DESC. The ShowDuplicate setting decides whether
                     ' "(DUPLICATE)" is appended.
                     If (PrintStat = "D") Then
-                        _ShowDupDetectType = 0
                         _ShowDupDetectType = ConfigurationManager.AppSettings("ShowDuplicate")
                         If (IsNothing(_ShowDupDetectType)) Then
                             _ShowDupDetectType = 0
@@ -845,7 +843,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Signature rows are matched by DO_CODE against the same LT_CODE values used for
                 ' the names.
-                _LabTechnician = _LabResultBLL.GetLabTechnicianSignatures("L"c)
+                _LabTechnicianSignatures = _LabResultBLL.GetLabTechnicianSignatures("L"c)
                 _LabTechnicianResult = _LabResultBLL.GetLabTechnician("", "")
 
                 Dim _csign As String = "", _ClabTechQualification As String = "", _ClabTechDesig As String = ""
@@ -853,11 +851,11 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Technicians whose code has no match in _LabTechnicianResult add nothing to the
                 ' signature block.
-                For i = 0 To _Consultant.Rows.Count - 1
+                For i = 0 To _TechnicianCodes.Rows.Count - 1
                     If (Not IsNothing(_LabTechnicianResult)) Then
 
                         ' Only the first matching row is used if a code appears more than once.
-                        Dim _drResult As DataRow() = _LabTechnicianResult.Select("[LT_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
+                        Dim _drResult As DataRow() = _LabTechnicianResult.Select("[LT_CODE]='" & _TechnicianCodes.Rows(i)("LT_CODE").ToString & "'")
                         If (Not IsNothing(_drResult) AndAlso _drResult.Count > 0) Then
 
                             _ClabTech = _drResult(0)("LTC_DESC")
@@ -871,16 +869,15 @@ Partial Class LabResult_ResultPrintPreview
                                 _ClabTechNames += " <br/>"
                             End If
 
-                            If (Not IsNothing(_LabTechnician)) Then
-                                If (_LabTechnician.Rows.Count > 0) Then
-                                    Dim _drLabTechnician As DataRow() = _LabTechnician.Select("[DO_CODE]='" & _Consultant.Rows(i)("LT_CODE").ToString & "'")
-                                    If (Not IsNothing(_drLabTechnician) AndAlso _drLabTechnician.Count > 0) Then
+                            If (Not IsNothing(_LabTechnicianSignatures)) Then
+                                If (_LabTechnicianSignatures.Rows.Count > 0) Then
+                                    Dim _drSignature As DataRow() = _LabTechnicianSignatures.Select("[DO_CODE]='" & _TechnicianCodes.Rows(i)("LT_CODE").ToString & "'")
+                                    If (Not IsNothing(_drSignature) AndAlso _drSignature.Count > 0) Then
                                         ' SIG must hold a byte array. A value of any other type
                                         ' fails the cast and sends the whole report to the error
                                         ' handler.
-                                        Dim bytes As Byte() = DirectCast(_drLabTechnician(0).Item("SIG"), Byte())
+                                        Dim bytes As Byte() = DirectCast(_drSignature(0).Item("SIG"), Byte())
                                         Dim ms As New MemoryStream(bytes)
-                                        Dim imglogo As New System.Web.UI.HtmlControls.HtmlImage
                                         Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                         ' The signature is inlined as a base64 data URI, so the
                                         ' page needs no separate image file. It is drawn 50 px
@@ -902,12 +899,11 @@ Partial Class LabResult_ResultPrintPreview
                 ' The signature images are kept only when the user's menu data for "LR" / "S"
                 ' contains a SIGNATURE entry. A Nothing result, an empty table, or a table without
                 ' that entry falls back to the plain names.
-                Dim _LabtechsignResult As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
-                If Not IsNothing(_LabtechsignResult) Then
-                    If _LabtechsignResult.Rows.Count > 0 Then
-                        Dim _Test As Integer = 0
-                        _Test = _LabtechsignResult.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
-                        If _Test > 0 Then
+                Dim _UserMenuData As DataTable = _MenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                If Not IsNothing(_UserMenuData) Then
+                    If _UserMenuData.Rows.Count > 0 Then
+                        Dim _SignatureCount As Integer = _UserMenuData.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        If _SignatureCount > 0 Then
 
                         Else
                             ' _ClabTechNames holds the names of every technician matched in the
@@ -922,11 +918,11 @@ Partial Class LabResult_ResultPrintPreview
                 End If
 
                 ' Not encoded again, since the string already holds img tags and encoded names.
-                _FileData = _FileData.Replace("[LabTechnician]", _csign.ToString)
+                _FileData = _FileData.Replace("[LabTechnician]", _csign)
                 ' Qualification and designation also come from the last technician matched in the
                 ' loop. They are "" when no technician matched or when the columns were null.
-                _FileData = _FileData.Replace("[LabTechQualification]", System.Web.HttpUtility.HtmlEncode(_ClabTechQualification.ToString))
-                _FileData = _FileData.Replace("[LabTechDesig]", System.Web.HttpUtility.HtmlEncode(_ClabTechDesig.ToString))
+                _FileData = _FileData.Replace("[LabTechQualification]", System.Web.HttpUtility.HtmlEncode(_ClabTechQualification))
+                _FileData = _FileData.Replace("[LabTechDesig]", System.Web.HttpUtility.HtmlEncode(_ClabTechDesig))
 
             Else
                 ' When there are no rows, [TestGroup], [TestName] and the technician placeholders
@@ -939,10 +935,10 @@ Partial Class LabResult_ResultPrintPreview
 
             ' Runs for both branches, so the template always receives either the findings or the
             ' "No Result Found" table.
-            _FileData = _FileData.Replace("[LabresultData]", _TestResult.ToString)
+            _FileData = _FileData.Replace("[LabresultData]", _TestResult)
             ' String.Replace swaps every [Result] in the combined document; if the marker is
             ' missing, the combined text is left unchanged.
-            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString)
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData)
 
 
         Catch ex As Exception

@@ -54,7 +54,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' (PrintStat = "D"), and ShowDuplicate is 1. In every other case the plain
                         ' group description is used.
                         If PrintStat = "D" Then
-                            Dim showduplicate As Integer = 0
+                            Dim showduplicate As Integer
                             ' The setting is converted implicitly to Integer. A missing key
                             ' converts to 0, so the duplicate suffix stays off. A non-numeric
                             ' value throws InvalidCastException, which lands in the Catch below
@@ -427,10 +427,10 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' The signature and technician tables are each fetched once per call, not once per
                 ' technician.
-                Dim dsLabtechSignature As DataTable
-                dsLabtechSignature = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnicianSignatures("L"c)
-                Dim dsLabTech As DataTable
-                dsLabTech = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnician("", "")
+                Dim dtLabTechSignature As DataTable
+                dtLabTechSignature = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnicianSignatures("L"c)
+                Dim dtLabTech As DataTable
+                dtLabTech = New Cylaza.Mediware.CAS.Domain.LabResultBLL().GetLabTechnician("", "")
                 Dim strLabTechnician As String = ""
                 Dim strLabTechQualification As String = ""
                 Dim strLabTechName As String = ""
@@ -443,10 +443,10 @@ Partial Class LabResult_ResultPrintPreview
                 ' designation are overwritten on each match, so only the last matched technician's
                 ' values reach the template.
                 For i As Integer = 0 To dt.Rows.Count - 1
-                    ' A technician whose code has no row in dsLabTech adds nothing: no name and no
+                    ' A technician whose code has no row in dtLabTech adds nothing: no name and no
                     ' signature.
-                    If Not IsNothing(dsLabTech) Then
-                        RowSng = dsLabTech.Select("[LT_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
+                    If Not IsNothing(dtLabTech) Then
+                        RowSng = dtLabTech.Select("[LT_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
 
                         If Not IsNothing(RowSng) AndAlso RowSng.Count > 0 Then
                             strLabTechName = RowSng(0)("LTC_DESC")
@@ -456,15 +456,14 @@ Partial Class LabResult_ResultPrintPreview
                                 strLabTechnician = strLabTechnician + " <br/>"
                                 strLabTechNames = strLabTechNames + " <br/>"
                             End If
-                            If Not IsNothing(dsLabtechSignature) AndAlso dsLabtechSignature.Rows.Count > 0 Then
+                            If Not IsNothing(dtLabTechSignature) AndAlso dtLabTechSignature.Rows.Count > 0 Then
                                 ' Signatures are keyed by DO_CODE but are looked up with the
                                 ' technician's LT_CODE. The codes must share one value space for
                                 ' an image to be found. Without a match, only the name is printed.
-                                RowSng = dsLabtechSignature.Select("[DO_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
+                                RowSng = dtLabTechSignature.Select("[DO_CODE]='" + dt.Rows(i)("LT_CODE").ToString() + "'")
                                 If Not IsNothing(RowSng) AndAlso RowSng.Count > 0 Then
                                     Dim bytes As Byte() = RowSng(0)("SIG")
                                     Dim ms As New MemoryStream(bytes)
-                                    Dim userImage As New HtmlControls.HtmlImage()
                                     Dim strBase64 As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     ' The fixed 50px height keeps every signature the same size
                                     ' whatever its stored resolution. The <br/> puts the name on
@@ -480,16 +479,16 @@ Partial Class LabResult_ResultPrintPreview
                 Next
                 ' The menu lookup uses the current session's HoCode, UserCode and UserName, so
                 ' whether signatures appear depends on who is printing, not on the result.
-                Dim dsMenu As DataTable
-                dsMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                Dim dtMenu As DataTable
+                dtMenu = New Cylaza.Mediware.CAS.Domain.MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 ' A user whose menu data has no 'SIGNATURE' entry, or whose menu table is Nothing,
                 ' gets plain text instead of the signature markup. The text is strLabTechNames,
                 ' the names of every technician matched in the loop above. A menu table with
                 ' zero rows gets the same plain text.
-                If Not IsNothing(dsMenu) Then
-                    If dsMenu.Rows.Count > 0 Then
-                        Dim Rws As Integer = dsMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
-                        If Rws <= 0 Then
+                If Not IsNothing(dtMenu) Then
+                    If dtMenu.Rows.Count > 0 Then
+                        Dim SignatureCount As Integer = dtMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        If SignatureCount <= 0 Then
                             strLabTechnician = strLabTechNames
                         End If
                     Else
@@ -501,9 +500,9 @@ Partial Class LabResult_ResultPrintPreview
 
 
 
-                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString())
-                _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification.ToString())
-                _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig.ToString())
+                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician)
+                _FileData = _FileData.Replace("[LabTechQualification]", strLabTechQualification)
+                _FileData = _FileData.Replace("[LabTechDesig]", strLabTechDesig)
 
             Else
                 ' With no rows, the heading, test name, clinical details, dates and technician
@@ -515,9 +514,9 @@ Partial Class LabResult_ResultPrintPreview
                 stritem = "<table><tr><td>No Result Found</td></tr></table>"
             End If
             ' This runs for both branches: the built result tables or the no-result message.
-            _FileData = _FileData.Replace("[LabresultData]", stritem.ToString())
+            _FileData = _FileData.Replace("[LabresultData]", stritem)
             ' The section goes into the combined page only once its result data is in place.
-            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData.ToString())
+            _FileDataCombined = _FileDataCombined.Replace("[Result]", _FileData)
         Catch ex As Exception
             ' Errors are logged and then shown to the user through a client script. The method
             ' does not rethrow, so the caller continues with whatever state the templates were

@@ -49,7 +49,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim i, j, k As Integer
                 Dim strTestName As String
                 Dim newbyte() As Byte
-                Dim imgscr As System.Web.UI.HtmlControls.HtmlImage
                 Dim ms As MemoryStream
                 Dim imageSrc As String
                 Dim IdentifyPrintDuplicate As Integer
@@ -67,7 +66,6 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' PrintStat is "D". It takes its name from TESTGROUPNAME, while every other
                     ' branch uses PGC_DESC.
                     If PrintStat = "D" Then
-                        IdentifyPrintDuplicate = 0
                         ' Only a ShowDuplicate setting of 1 adds the "(DUPLICATE)" suffix. A
                         ' non-numeric setting makes CInt throw, which lands in the Catch below.
                         IdentifyPrintDuplicate = CInt(ConfigurationManager.AppSettings("ShowDuplicate"))
@@ -802,8 +800,8 @@ Partial Public Class LabResult_ResultPrintPreview
                 strLabs = ""
                 strQualification = ""
                 strDesig = ""
-                Dim filteredNewlines As DataRow()
-                Dim filteredSignNewlines As DataRow()
+                Dim filteredTechnicians As DataRow()
+                Dim filteredSignatures As DataRow()
 
                 ' One pass per distinct LT_CODE found in the result rows. strQualification and
                 ' strDesig are overwritten on each match, so the template receives the values of
@@ -814,14 +812,14 @@ Partial Public Class LabResult_ResultPrintPreview
                         ' Single quotes are doubled so a code containing an apostrophe does not
                         ' break the DataTable.Select filter expression. Only the first matching
                         ' row is used.
-                        filteredNewlines = dtTechnician.Select("[LT_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
-                        If Not IsNothing(filteredNewlines) Then
-                            If filteredNewlines.Count > 0 Then
-                                strLab = filteredNewlines(0)("LTC_DESC")
+                        filteredTechnicians = dtTechnician.Select("[LT_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
+                        If Not IsNothing(filteredTechnicians) Then
+                            If filteredTechnicians.Count > 0 Then
+                                strLab = filteredTechnicians(0)("LTC_DESC")
                                 ' DBNull qualification or designation becomes an empty string so
                                 ' the placeholder is cleared rather than left in the template.
-                                strQualification = If(IsDBNull(filteredNewlines(0)("LTC_QUALIFICATION")), "", filteredNewlines(0)("LTC_QUALIFICATION").ToString)
-                                strDesig = If(IsDBNull(filteredNewlines(0)("LTC_DESG")), "", filteredNewlines(0)("LTC_DESG").ToString)
+                                strQualification = If(IsDBNull(filteredTechnicians(0)("LTC_QUALIFICATION")), "", filteredTechnicians(0)("LTC_QUALIFICATION").ToString)
+                                strDesig = If(IsDBNull(filteredTechnicians(0)("LTC_DESG")), "", filteredTechnicians(0)("LTC_DESG").ToString)
                                 If strLabs <> "" Then
                                     strLabTechnician = strLabTechnician & " <br/>"
                                     strLabs = strLabs & " <br/>"
@@ -832,12 +830,11 @@ Partial Public Class LabResult_ResultPrintPreview
                                         ' matched here against the lab technician's LT_CODE. A
                                         ' technician with no signature row still gets the
                                         ' description appended below.
-                                        filteredSignNewlines = TechnicianSigndtData.Select("[DO_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
-                                        If Not IsNothing(filteredSignNewlines) Then
-                                            If filteredSignNewlines.Count > 0 Then
-                                                newbyte = filteredSignNewlines(0)("SIG")
+                                        filteredSignatures = TechnicianSigndtData.Select("[DO_CODE]='" & dtLabTechnician.Rows(i)("LT_CODE").ToString.Replace("'", "''") & "'")
+                                        If Not IsNothing(filteredSignatures) Then
+                                            If filteredSignatures.Count > 0 Then
+                                                newbyte = filteredSignatures(0)("SIG")
                                                 ms = New MemoryStream(newbyte)
-                                                imgscr = New System.Web.UI.HtmlControls.HtmlImage
                                                 ' The signature bytes are embedded inline as a
                                                 ' base64 data URI, so the printed page needs no
                                                 ' separate image request. Height is fixed at 50 and
@@ -887,9 +884,9 @@ Partial Public Class LabResult_ResultPrintPreview
                 End If
                 ' The technician placeholders are replaced only when result rows exist. See the
                 ' empty-result branch below.
-                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician.ToString)
-                _FileData = _FileData.Replace("[LabTechQualification]", strQualification.ToString)
-                _FileData = _FileData.Replace("[LabTechDesig]", strDesig.ToString)
+                _FileData = _FileData.Replace("[LabTechnician]", strLabTechnician)
+                _FileData = _FileData.Replace("[LabTechQualification]", strQualification)
+                _FileData = _FileData.Replace("[LabTechDesig]", strDesig)
             Else
                 ' With no rows, only [TestGroup] and [LabresultData] are replaced. [TestName] and
                 ' the technician placeholders stay in the template as they are.
@@ -899,7 +896,7 @@ Partial Public Class LabResult_ResultPrintPreview
             ' [LabresultData] is always replaced, either with the findings or with the "No Result
             ' Found" table. String.Replace changes every occurrence of the placeholder in the
             ' template.
-            _FileData = _FileData.Replace("[LabresultData]", strResult.ToString)
+            _FileData = _FileData.Replace("[LabresultData]", strResult)
 
         Catch ex As Exception
             ' Replacements made before the failure stay in _FileData, because it is updated in
