@@ -126,13 +126,12 @@ Partial Public Class LabResult_ResultPrintPreview
                                     drAcpt = dtLabTechSig.Select("[DO_CODE]='" + dtTestGroup.Rows(i)("LT_CODE").ToString() + "'")
                                     If Not IsNothing(drAcpt) Then
                                         If drAcpt.Count > 0 Then
-                                            Dim image As Byte() = DirectCast(drAcpt(0)("SIG"), Byte())
-                                            Dim stream As New MemoryStream(image)
-                                            Dim img As New System.Web.UI.HtmlControls.HtmlImage()
+                                            Dim signatureBytes As Byte() = DirectCast(drAcpt(0)("SIG"), Byte())
+                                            Dim stream As New MemoryStream(signatureBytes)
                                             ' The signature is inlined as a base64 data URI, so
                                             ' the report needs no separate image request.
-                                            Dim imageurl1 As String = "data:image/png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
-                                            SigText &= "<img src='" & imageurl1 & "'  height='50' /> <br/>"
+                                            Dim imageUrl As String = "data:image/png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
+                                            SigText &= "<img src='" & imageUrl & "'  height='50' /> <br/>"
                                         End If
                                     End If
                                 End If
