@@ -137,7 +137,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                 End If
                             End If
 
-                            SigText &= "" & HttpUtility.HtmlEncode(TechnicianName) & ""
+                            SigText &= HttpUtility.HtmlEncode(TechnicianName)
                             TechnicianNames &= HttpUtility.HtmlEncode(TechnicianName)
                         End If
                     End If
@@ -160,9 +160,9 @@ Partial Public Class LabResult_ResultPrintPreview
                 SigText = TechnicianNames
             End If
 
-            _FileData = _FileData.Replace("[LabTechnician]", SigText.ToString)
-            _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(LabQualf.ToString))
-            _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(LabDesg.ToString))
+            _FileData = _FileData.Replace("[LabTechnician]", SigText)
+            _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(LabQualf))
+            _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(LabDesg))
         Catch ex As Exception
             ' _FileData is ByRef, so any replacements made before the failure stay in the caller's
             ' template; the rest of the placeholders are left unfilled.
