@@ -57,10 +57,9 @@ Partial Public Class LabResult_ResultPrintPreview
                         ' The duplicate label needs both a reprint (PrintStat "D") and a row
                         ' already printed.
                         If PrintStat = "D" Then
-                            Dim VDup As Integer = 0
                             ' Only a ShowDuplicate setting of 1 adds the label; a value that is
                             ' not a number throws and ends up in the Catch below.
-                            VDup = ConfigurationManager.AppSettings.Item("ShowDuplicate")
+                            Dim VDup As Integer = ConfigurationManager.AppSettings.Item("ShowDuplicate")
                             If IsNothing(VDup) Then VDup = 0
                             If VDup = 1 Then
                                 _FileData = _FileData.Replace("[TestGroup]", EncodeCell(DcResult.Rows(iRow)("ResultGroup")) & "(DUPLICATE)")
