@@ -133,16 +133,16 @@ Partial Class LabResult_ResultPrintPreview
             ' The distinct bill list goes to the footer object, which is registered as the
             ' writer's page event. Each section's bill is added to it before that section's page
             ' is started.
-            Dim d2 As DataTable = dv.ToTable(True, "BmcSlno")
-            Dim aa As New PDFFooter(d2, "N")
-            writer.PageEvent = aa
+            Dim DtDistBmcSlno As DataTable = dv.ToTable(True, "BmcSlno")
+            Dim FooterEvent As New PDFFooter(DtDistBmcSlno, "N")
+            writer.PageEvent = FooterEvent
             Dim k As String = ""
             Dim ShowSlno As New ArrayList
             Dim PrintPgncode As New ArrayList
             Dim ShowbmcSno As New ArrayList
             Dim ShowBloodGrpSno As New ArrayList
             Dim filename As String
-            Dim temp As String
+            Dim BreakableProcedureGroups As String
             Dim reportcount As Integer = 0
             Dim PagePharcount, MicroPagecount As Integer
             Dim ActTabSlno As String = ""
@@ -156,12 +156,12 @@ Partial Class LabResult_ResultPrintPreview
                 IsBloodSugNrm = True
             End If
 
-            temp = ""
+            BreakableProcedureGroups = ""
             ' Lists procedure codes whose child tests each print as a separate section. A missing
             ' setting means none.
-            temp = ConfigurationManager.AppSettings("BreakableProcedureGroups")
-            If IsNothing(temp) Then
-                temp = ""
+            BreakableProcedureGroups = ConfigurationManager.AppSettings("BreakableProcedureGroups")
+            If IsNothing(BreakableProcedureGroups) Then
+                BreakableProcedureGroups = ""
             End If
 
             ' PDCODE is added only when DT1 lacked it, so the pdcode assignments below always find
@@ -184,13 +184,13 @@ Partial Class LabResult_ResultPrintPreview
                     dr2("pdcode") = ""
                 End If
 
-                Dim obj As New LabResultBLL
+                Dim ResultBLL As New LabResultBLL
                 dr2("REPTYPE") = dr("REPTYPE")
                 If Pagebrk = "Y" Then
                     dr2("PGCODE") = dr("PGCODE")
                     ' PGN_ORDER is an Integer column, so the later sort is numeric. A group with
                     ' no order keeps DBNull. The lookup runs once per row.
-                    Dim Pgnord As String = obj.GetPgnorder(dr("PGCODE").ToString)
+                    Dim Pgnord As String = ResultBLL.GetPgnorder(dr("PGCODE").ToString)
                     If Not IsNothing(Pgnord) Then
                         dr2("PGN_ORDER") = Pgnord
                     End If
@@ -204,7 +204,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' child row gets its own copy of dr2 carrying its PdSubCode. dr2 itself is
                     ' never added, so a listed code with no child rows in Dt drops out of the
                     ' print.
-                    If temp.Contains(pdcode) Then
+                    If BreakableProcedureGroups.Contains(pdcode) Then
                         GetChildPD = Dt.Select("[PDCODE]='" & pdcode & "' AND [REPTYPE]='" & dr2("REPTYPE") & "'")
                         For Each cpd As DataRow In GetChildPD
                             dr1 = DTDetails.NewRow
@@ -247,7 +247,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim interpretnDt As DataTable
                 ' CurBmcSlno is overwritten for each section, so after the loop it holds the last
                 ' bill printed.
-                aa.AddBmcSlnos(DT1.Rows(Cnt)("BMCSLNO"))
+                FooterEvent.AddBmcSlnos(DT1.Rows(Cnt)("BMCSLNO"))
                 Session("CurBmcSlno") = DT1.Rows(Cnt)("BMCSLNO")
                 ' Report types not listed fall to Case Else and are skipped without a page.
                 Select Case DT1.Rows(Cnt)("REPTYPE")
@@ -376,14 +376,13 @@ Partial Class LabResult_ResultPrintPreview
                         If CStr(LabwisePara.ShowInterpretation) = "Y" Then
                             If showIntprtn = "Y" Then
                                 ' Only the first entry of each list is used, so the group
-                                ' interpretation comes from the first test of the section. bmcSlno
-                                ' here is split from ConnectionStr, so it holds bmccnt values.
-                                Dim bmcSlno() As String = ConnectionStr.Replace("'", "").Split(",")
+                                ' interpretation comes from the first test of the section.
+                                Dim bmccnt() As String = ConnectionStr.Replace("'", "").Split(",")
                                 Dim pdcode() As String = pdcodes.Replace("'", "").Split(",")
                                 Dim CheckIsPrintOptionEnable As String = New LabResultBLL().LoadInterpretationStatus(pdcode(0), Session("HoCode"))
                                 If CheckIsPrintOptionEnable = "Y" Then
                                     interpretnDt = New DataTable
-                                    interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmcSlno(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
+                                    interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmccnt(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
                                     If interpretnDt.Rows.Count > 0 Then
                                         If Not IsDBNull(interpretnDt.Rows(0)("interepretation")) Then
                                             k = k.Replace("[GroupInterpretation]", interpretnDt.Rows(0)("interepretation"))
@@ -999,7 +998,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Reached only by sections not skipped above, so skipped rows add no page. The first
                 ' section opens the document, so every section begins on a page of its own.
-                If document.IsOpen() Then aa.newPage(document) Else document.Open()
+                If document.IsOpen() Then FooterEvent.newPage(document) Else document.Open()
                 reportcount = 1
 
                 ' Templates point to images as "../Img/". These are rewritten to physical paths
@@ -1033,7 +1032,7 @@ Partial Class LabResult_ResultPrintPreview
                 ' the PDF stage writes them into document.
                 Dim pipeline As IPipeline = New CssResolverPipeline(cssResolver, New HtmlPipeline(htmlContext, New PdfWriterPipeline(document, writer)))
                 Dim worker As XMLWorker = New XMLWorker(pipeline, True)
-                Dim p1 As XMLParser = New XMLParser(True, worker)
+                Dim htmlParser As XMLParser = New XMLParser(True, worker)
 
                 Dim LogGenFile As Integer = 0
                 ' A missing setting converts to 0 and disables the dump. A non-numeric value
@@ -1062,8 +1061,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Each section is parsed and flushed, and its worker closed, before the next
                 ' section's HTML is built.
-                p1.Parse(New StringReader(sw_sr.ToString()))
-                p1.Flush()
+                htmlParser.Parse(New StringReader(sw_sr.ToString()))
+                htmlParser.Flush()
                 worker.Close()
                 cssResolver.Clear()
 
