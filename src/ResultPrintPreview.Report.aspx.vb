@@ -53,8 +53,7 @@ Partial Class LabResult_ResultPrintPreview
             ' The order is left, right, top, bottom, in points, as the setting name says. The
             ' default is used only when the key is missing. A value with fewer than four comma
             ' parts throws and ends the print. 30 points is about 10.6 mm.
-            Dim margin As String = "30,30,10,70"
-            margin = ConfigurationManager.AppSettings("LabResultPrintMarginLeftRightTopBottom")
+            Dim margin As String = ConfigurationManager.AppSettings("LabResultPrintMarginLeftRightTopBottom")
             If IsNothing(margin) Then
                 margin = "30,30,10,70"
             End If
@@ -86,7 +85,6 @@ Partial Class LabResult_ResultPrintPreview
             Else
                 Labcode = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString().Trim).Trim()
             End If
-            LabwisePara = New LABParameterSettingDTO
             LabwisePara = New LabResultBLL().GetLabParameter(Session("HoCode"), Labcode)
             Me.ViewState("ServiceNoWiseSearch") = LabwisePara.EnableSrvceNosearch
             ' With Pagebrk "Y", sections are grouped by PGCODE and pages follow each group's
@@ -156,7 +154,6 @@ Partial Class LabResult_ResultPrintPreview
                 IsBloodSugNrm = True
             End If
 
-            BreakableProcedureGroups = ""
             ' Lists procedure codes whose child tests each print as a separate section. A missing
             ' setting means none.
             BreakableProcedureGroups = ConfigurationManager.AppSettings("BreakableProcedureGroups")
@@ -323,7 +320,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' but not yet viewed by a doctor has its print status updated with "N" and
                         ' the error label shown, and its section is held back: no page is added.
                         If LabwisePara.PanicResultAfterDRview.ToString().Contains("Y") Then
-                            Dim dt_Req As New DataTable
+                            Dim dt_Req As DataTable
                             dt_Req = New LabResultBLL().ConfirmPanicResultDoctorViewed(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
                             If dt_Req.Rows.Count > 0 Then
                                 If dt_Req.Rows(0)("TSC_PANIC").ToString().ToUpper() = "Y" Then
@@ -381,7 +378,6 @@ Partial Class LabResult_ResultPrintPreview
                                 Dim pdcode() As String = pdcodes.Replace("'", "").Split(",")
                                 Dim CheckIsPrintOptionEnable As String = New LabResultBLL().LoadInterpretationStatus(pdcode(0), Session("HoCode"))
                                 If CheckIsPrintOptionEnable = "Y" Then
-                                    interpretnDt = New DataTable
                                     interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmccnt(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
                                     If interpretnDt.Rows.Count > 0 Then
                                         If Not IsDBNull(interpretnDt.Rows(0)("interepretation")) Then
@@ -779,7 +775,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' The hospital's MultiStaticIP is the base of the QR link. With no row or
                         ' an empty value the QR placeholder is removed and no code is drawn.
                         Dim IP As String = "" ' configured URL of the hospital
-                        Dim DtRec As New DataTable
+                        Dim DtRec As DataTable
                         Dim Criteria As New Criteria
                         Criteria.Add("MH_Code", "=", Session("HoCode"), " ")
                         DtRec = New MultiHospitalBLL().RetrieveAsDt(Criteria)
