@@ -120,7 +120,6 @@ Partial Class LabResult_ResultPrintPreview
             ' block with no PDF produced.
             DT1 = DT1.Select("", "[REPTYPE] ASC").CopyToDataTable()
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, Response.OutputStream)
-            Dim encoding As New UTF8Encoding
             document.AddAuthor("Cylaza Info Solutions")
             document.AddCreationDate()
             document.AddProducer()
@@ -135,15 +134,12 @@ Partial Class LabResult_ResultPrintPreview
             Dim FooterEvent As New PDFFooter(DtDistBmcSlno, "N")
             writer.PageEvent = FooterEvent
             Dim k As String = ""
-            Dim ShowSlno As New ArrayList
             Dim PrintPgncode As New ArrayList
             Dim ShowbmcSno As New ArrayList
             Dim ShowBloodGrpSno As New ArrayList
             Dim filename As String
             Dim BreakableProcedureGroups As String
-            Dim reportcount As Integer = 0
             Dim PagePharcount, MicroPagecount As Integer
-            Dim ActTabSlno As String = ""
             Dim IsBloodSugNrm As Boolean = False
             Dim DTDetails As DataTable = DT1.Clone
             Dim colms As DataColumnCollection = DT1.Columns
@@ -235,7 +231,6 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim litarr As New Literal
                 Dim PdSubcodes As String = ""
-                Dim BmcCnts As String = ""
                 Dim pdcodes As String = ""
                 Dim ConnectionStr As String = ""
 
@@ -995,7 +990,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' Reached only by sections not skipped above, so skipped rows add no page. The first
                 ' section opens the document, so every section begins on a page of its own.
                 If document.IsOpen() Then FooterEvent.newPage(document) Else document.Open()
-                reportcount = 1
 
                 ' Templates point to images as "../Img/". These are rewritten to physical paths
                 ' under LabResult/Img so the images are read from disk.
@@ -1005,7 +999,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' Rendering the Literal returns its Text unchanged, which gives the HTML string
                 ' parsed below.
                 litarr.RenderControl(hw_sr)
-                Dim sr As New StringReader(sw_sr.ToString())
                 Dim cssResolver As New iTextSharp.tool.xml.css.StyleAttrCSSResolver()
                 ' Inline style attributes are resolved along with CommonStyles.css. The resolver
                 ' is cleared after each section and reloaded here.
