@@ -365,7 +365,7 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             showIntprtn = "Y"
                         End If
-                        If CStr(LabwisePara.ShowInterpretation) = "Y" Then
+                        If LabwisePara.ShowInterpretation = "Y" Then
                             If showIntprtn = "Y" Then
                                 ' Only the first entry of each list is used, so the group
                                 ' interpretation comes from the first test of the section.
