@@ -54,13 +54,13 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
             Dim Pat As String = (Request("ptno") & "").Trim
-            Dim PatDob As String = ""
+            Dim PdfPassword As String = ""
             If ((Not IsNothing(Pat)) AndAlso (Pat.Trim.Length > 0)) Then
-                PatDob = Right(Pat, 5)
+                PdfPassword = Right(Pat, 5)
             End If
             Dim UTF As New UTF8Encoding()
 
-            mPdfWriter.SetEncryption(UTF.GetBytes(PatDob), UTF.GetBytes("PDF_OWNER_PASSWORD_PLACEHOLDER"), PdfWriter.ALLOW_ASSEMBLY, PdfWriter.STRENGTH128BITS)
+            mPdfWriter.SetEncryption(UTF.GetBytes(PdfPassword), UTF.GetBytes("PDF_OWNER_PASSWORD_PLACEHOLDER"), PdfWriter.ALLOW_ASSEMBLY, PdfWriter.STRENGTH128BITS)
 
             doc.AddAuthor("Example Lab Systems")
             doc.AddCreationDate()
@@ -196,11 +196,11 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim ResultData As DataTable = New LabResultBLL().GetResult(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode, "N")
                         Dim ResultView As New DataView(ResultData)
-                        Dim FullrsltDt As DataRow() = ResultView.ToTable(True, "PDC_RESULTREMARK").Select("", "PDC_RESULTREMARK ASC")
+                        Dim RemarkRows As DataRow() = ResultView.ToTable(True, "PDC_RESULTREMARK").Select("", "PDC_RESULTREMARK ASC")
 
-                        If FullrsltDt.Count > 0 Then
+                        If RemarkRows.Count > 0 Then
                             FileHTML = FileHTML.Replace("[Remarks:]", "Remarks:")
-                            FileHTML = FileHTML.Replace("[ProcedureRemarks]", FullrsltDt(0)("PDC_RESULTREMARK").ToString())
+                            FileHTML = FileHTML.Replace("[ProcedureRemarks]", RemarkRows(0)("PDC_RESULTREMARK").ToString())
                         Else
                             FileHTML = FileHTML.Replace("[Remarks:]", "")
                             FileHTML = FileHTML.Replace("[ProcedureRemarks]", "")
