@@ -94,7 +94,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim bmcsubcode As String = ""
                 Dim bmccnt As String = ""
                 Dim pdcode As String = ""
-                Dim ResultRemarks As String = ""
                 Dim LabCode As String = ""
 
                 If Not IsNothing(Session("LbCode")) Then
@@ -102,7 +101,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Else
                     LabCode = New LabResultBLL().GetLabOutLet(Session("HoCode"))
                 End If
-                Dim ParameterDetails As New LABParameterSettingDTO
+                Dim ParameterDetails As LABParameterSettingDTO
                 ParameterDetails = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
 
 
@@ -143,7 +142,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         PatientInformation(DtDistinct.Rows(i)("bmcslno"), DtDistinct.Rows(i)("SMC_SLNO") & "", FileHTML, "")
                         _genFun.RunScript(Me, "$('.ui-dialog-titlebar', window.parent.document).css('display','block');", True)
                         If ParameterDetails.PanicResultAfterDRview.ToString().Contains("Y") Then
-                            Dim PanicResultDetails As New DataTable
+                            Dim PanicResultDetails As DataTable
                             PanicResultDetails = New LabResultBLL().ConfirmPanicResultDoctorViewed(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode)
                             If PanicResultDetails.Rows.Count > 0 Then
                                 If PanicResultDetails.Rows(0)("TSC_PANIC").ToString.ToUpper() = "Y" AndAlso PanicResultDetails.Rows(0)("TDC_DOCTORVIEW").ToString().ToUpper = "N" AndAlso PanicResultDetails.Rows(0)("TSC_CHECKED").ToString().ToUpper = "Y" Then
@@ -183,7 +182,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             Dim pdcode1 = pdcode.Replace("'", "")
                             Dim pdcodesSpt As String() = pdcode1.Split(",")
                             If New LabResultBLL().LoadInterpretationStatus(pdcodesSpt(0), Session("HoCode")) = "Y" Then
-                                Dim InterpretData As New DataTable
+                                Dim InterpretData As DataTable
                                 InterpretData = New LabResultBLL().GetInterPretation(DtDistinct.Rows(i)("bmcslno"), bmcsCntSpt(0), pdcodesSpt(0), pdcodesSpt(0), "Y", "Y", "N")
                                 If InterpretData.Rows.Count > 0 Then
                                     If Not IsDBNull(InterpretData.Rows(0)("interepretation")) Then
@@ -705,7 +704,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim htmlWrite As New StringWriter()
                 Dim htmlTextWriter As New HtmlTextWriter(htmlWrite)
                 LabelPDF.RenderControl(htmlTextWriter)
-                Dim strHtml As New StringReader(htmlWrite.ToString())
 
                 Dim cssResolver As StyleAttrCSSResolver = New StyleAttrCSSResolver()
                 Dim css As ICssFile = XMLWorkerHelper.GetCSS(New FileStream(Server.MapPath("~") & "/LabResult/css/CommonStyles.css", FileMode.Open))
@@ -775,7 +773,6 @@ Partial Public Class LabResult_ResultPrintPreview
             Response.Clear()
             Response.Write("S")
         Catch ex As Exception
-            Dim msg As String = ex.Message
             If ex.Message.Trim = "Thread was being aborted." Then
                 Response.Write("S")
             Else
