@@ -712,7 +712,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim htmlPipelineContext As iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext = New iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext(Nothing)
                 htmlPipelineContext.SetTagFactory(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory())
-                Dim tagProcessors As DefaultTagProcessorFactory = CType(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory(), DefaultTagProcessorFactory)
+                Dim tagProcessors As DefaultTagProcessorFactory = iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory()
                 tagProcessors.RemoveProcessor("img")
                 tagProcessors.AddProcessor("img", New CustomImageTagProcessor)
                 htmlPipelineContext.SetAcceptUnknown(True).AutoBookmark(True).SetTagFactory(tagProcessors)
@@ -767,7 +767,7 @@ Partial Public Class LabResult_ResultPrintPreview
             End If
             FileHTML = FileHTML.Replace("[Modulename]", " Lab ")
             FileHTML = FileHTML.Replace("../Img/", Server.MapPath("~") & "/Labresult/Img/")
-            If Not _genFun.SendAttachedMail(Mailid, "Lab Results", FileHTML.ToString(), "", "", True, mstream, "Lab_Result.pdf") Then
+            If Not _genFun.SendAttachedMail(Mailid, "Lab Results", FileHTML, "", "", True, mstream, "Lab_Result.pdf") Then
                 Throw New System.Exception("Error on mail sending method.Mail Not Send")
             End If
             Response.Clear()
