@@ -57,10 +57,9 @@ Partial Public Class LabResult_ResultPrintPreview
                         ' The duplicate label needs both a reprint (PrintStat "D") and a row
                         ' already printed.
                         If PrintStat = "D" Then
-                            Dim VDup As Integer = 0
                             ' Only a ShowDuplicate setting of 1 adds the label; a value that is
                             ' not a number throws and ends up in the Catch below.
-                            VDup = ConfigurationManager.AppSettings.Item("ShowDuplicate")
+                            Dim VDup As Integer = ConfigurationManager.AppSettings.Item("ShowDuplicate")
                             If IsNothing(VDup) Then VDup = 0
                             If VDup = 1 Then
                                 _FileData = _FileData.Replace("[TestGroup]", EncodeCell(DcResult.Rows(iRow)("ResultGroup")) & "(DUPLICATE)")
@@ -126,19 +125,18 @@ Partial Public Class LabResult_ResultPrintPreview
                                     drAcpt = dtLabTechSig.Select("[DO_CODE]='" + dtTestGroup.Rows(i)("LT_CODE").ToString() + "'")
                                     If Not IsNothing(drAcpt) Then
                                         If drAcpt.Count > 0 Then
-                                            Dim image As Byte() = DirectCast(drAcpt(0)("SIG"), Byte())
-                                            Dim stream As New MemoryStream(image)
-                                            Dim img As New System.Web.UI.HtmlControls.HtmlImage()
+                                            Dim signatureBytes As Byte() = DirectCast(drAcpt(0)("SIG"), Byte())
+                                            Dim stream As New MemoryStream(signatureBytes)
                                             ' The signature is inlined as a base64 data URI, so
                                             ' the report needs no separate image request.
-                                            Dim imageurl1 As String = "data:image/png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
-                                            SigText &= "<img src='" & imageurl1 & "'  height='50' /> <br/>"
+                                            Dim imageUrl As String = "data:image/png;base64," & Convert.ToBase64String(stream.ToArray, 0, stream.ToArray.Length)
+                                            SigText &= "<img src='" & imageUrl & "'  height='50' /> <br/>"
                                         End If
                                     End If
                                 End If
                             End If
 
-                            SigText &= "" & HttpUtility.HtmlEncode(TechnicianName) & ""
+                            SigText &= HttpUtility.HtmlEncode(TechnicianName)
                             TechnicianNames &= HttpUtility.HtmlEncode(TechnicianName)
                         End If
                     End If
@@ -161,9 +159,9 @@ Partial Public Class LabResult_ResultPrintPreview
                 SigText = TechnicianNames
             End If
 
-            _FileData = _FileData.Replace("[LabTechnician]", SigText.ToString)
-            _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(LabQualf.ToString))
-            _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(LabDesg.ToString))
+            _FileData = _FileData.Replace("[LabTechnician]", SigText)
+            _FileData = _FileData.Replace("[LabTechQualification]", HttpUtility.HtmlEncode(LabQualf))
+            _FileData = _FileData.Replace("[LabTechDesig]", HttpUtility.HtmlEncode(LabDesg))
         Catch ex As Exception
             ' _FileData is ByRef, so any replacements made before the failure stay in the caller's
             ' template; the rest of the placeholders are left unfilled.

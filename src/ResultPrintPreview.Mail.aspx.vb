@@ -54,13 +54,13 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
             Dim Pat As String = (Request("ptno") & "").Trim
-            Dim PatDob As String = ""
+            Dim PdfPassword As String = ""
             If ((Not IsNothing(Pat)) AndAlso (Pat.Trim.Length > 0)) Then
-                PatDob = Right(Pat, 5)
+                PdfPassword = Right(Pat, 5)
             End If
             Dim UTF As New UTF8Encoding()
 
-            mPdfWriter.SetEncryption(UTF.GetBytes(PatDob), UTF.GetBytes("PDF_OWNER_PASSWORD_PLACEHOLDER"), PdfWriter.ALLOW_ASSEMBLY, PdfWriter.STRENGTH128BITS)
+            mPdfWriter.SetEncryption(UTF.GetBytes(PdfPassword), UTF.GetBytes("PDF_OWNER_PASSWORD_PLACEHOLDER"), PdfWriter.ALLOW_ASSEMBLY, PdfWriter.STRENGTH128BITS)
 
             doc.AddAuthor("Example Lab Systems")
             doc.AddCreationDate()
@@ -94,7 +94,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim bmcsubcode As String = ""
                 Dim bmccnt As String = ""
                 Dim pdcode As String = ""
-                Dim ResultRemarks As String = ""
                 Dim LabCode As String = ""
 
                 If Not IsNothing(Session("LbCode")) Then
@@ -102,7 +101,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Else
                     LabCode = New LabResultBLL().GetLabOutLet(Session("HoCode"))
                 End If
-                Dim ParameterDetails As New LABParameterSettingDTO
+                Dim ParameterDetails As LABParameterSettingDTO
                 ParameterDetails = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
 
 
@@ -143,7 +142,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         PatientInformation(DtDistinct.Rows(i)("bmcslno"), DtDistinct.Rows(i)("SMC_SLNO") & "", FileHTML, "")
                         _genFun.RunScript(Me, "$('.ui-dialog-titlebar', window.parent.document).css('display','block');", True)
                         If ParameterDetails.PanicResultAfterDRview.ToString().Contains("Y") Then
-                            Dim PanicResultDetails As New DataTable
+                            Dim PanicResultDetails As DataTable
                             PanicResultDetails = New LabResultBLL().ConfirmPanicResultDoctorViewed(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode)
                             If PanicResultDetails.Rows.Count > 0 Then
                                 If PanicResultDetails.Rows(0)("TSC_PANIC").ToString.ToUpper() = "Y" AndAlso PanicResultDetails.Rows(0)("TDC_DOCTORVIEW").ToString().ToUpper = "N" AndAlso PanicResultDetails.Rows(0)("TSC_CHECKED").ToString().ToUpper = "Y" Then
@@ -183,7 +182,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             Dim pdcode1 = pdcode.Replace("'", "")
                             Dim pdcodesSpt As String() = pdcode1.Split(",")
                             If New LabResultBLL().LoadInterpretationStatus(pdcodesSpt(0), Session("HoCode")) = "Y" Then
-                                Dim InterpretData As New DataTable
+                                Dim InterpretData As DataTable
                                 InterpretData = New LabResultBLL().GetInterPretation(DtDistinct.Rows(i)("bmcslno"), bmcsCntSpt(0), pdcodesSpt(0), pdcodesSpt(0), "Y", "Y", "N")
                                 If InterpretData.Rows.Count > 0 Then
                                     If Not IsDBNull(InterpretData.Rows(0)("interepretation")) Then
@@ -196,11 +195,11 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         Dim ResultData As DataTable = New LabResultBLL().GetResult(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode, "N")
                         Dim ResultView As New DataView(ResultData)
-                        Dim FullrsltDt As DataRow() = ResultView.ToTable(True, "PDC_RESULTREMARK").Select("", "PDC_RESULTREMARK ASC")
+                        Dim RemarkRows As DataRow() = ResultView.ToTable(True, "PDC_RESULTREMARK").Select("", "PDC_RESULTREMARK ASC")
 
-                        If FullrsltDt.Count > 0 Then
+                        If RemarkRows.Count > 0 Then
                             FileHTML = FileHTML.Replace("[Remarks:]", "Remarks:")
-                            FileHTML = FileHTML.Replace("[ProcedureRemarks]", FullrsltDt(0)("PDC_RESULTREMARK").ToString())
+                            FileHTML = FileHTML.Replace("[ProcedureRemarks]", RemarkRows(0)("PDC_RESULTREMARK").ToString())
                         Else
                             FileHTML = FileHTML.Replace("[Remarks:]", "")
                             FileHTML = FileHTML.Replace("[ProcedureRemarks]", "")
@@ -705,7 +704,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim htmlWrite As New StringWriter()
                 Dim htmlTextWriter As New HtmlTextWriter(htmlWrite)
                 LabelPDF.RenderControl(htmlTextWriter)
-                Dim strHtml As New StringReader(htmlWrite.ToString())
 
                 Dim cssResolver As StyleAttrCSSResolver = New StyleAttrCSSResolver()
                 Dim css As ICssFile = XMLWorkerHelper.GetCSS(New FileStream(Server.MapPath("~") & "/LabResult/css/CommonStyles.css", FileMode.Open))
@@ -714,7 +712,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim htmlPipelineContext As iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext = New iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext(Nothing)
                 htmlPipelineContext.SetTagFactory(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory())
-                Dim tagProcessors As DefaultTagProcessorFactory = CType(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory(), DefaultTagProcessorFactory)
+                Dim tagProcessors As DefaultTagProcessorFactory = iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory()
                 tagProcessors.RemoveProcessor("img")
                 tagProcessors.AddProcessor("img", New CustomImageTagProcessor)
                 htmlPipelineContext.SetAcceptUnknown(True).AutoBookmark(True).SetTagFactory(tagProcessors)
@@ -769,13 +767,12 @@ Partial Public Class LabResult_ResultPrintPreview
             End If
             FileHTML = FileHTML.Replace("[Modulename]", " Lab ")
             FileHTML = FileHTML.Replace("../Img/", Server.MapPath("~") & "/Labresult/Img/")
-            If Not _genFun.SendAttachedMail(Mailid, "Lab Results", FileHTML.ToString(), "", "", True, mstream, "Lab_Result.pdf") Then
+            If Not _genFun.SendAttachedMail(Mailid, "Lab Results", FileHTML, "", "", True, mstream, "Lab_Result.pdf") Then
                 Throw New System.Exception("Error on mail sending method.Mail Not Send")
             End If
             Response.Clear()
             Response.Write("S")
         Catch ex As Exception
-            Dim msg As String = ex.Message
             If ex.Message.Trim = "Thread was being aborted." Then
                 Response.Write("S")
             Else

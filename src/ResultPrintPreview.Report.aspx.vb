@@ -53,8 +53,7 @@ Partial Class LabResult_ResultPrintPreview
             ' The order is left, right, top, bottom, in points, as the setting name says. The
             ' default is used only when the key is missing. A value with fewer than four comma
             ' parts throws and ends the print. 30 points is about 10.6 mm.
-            Dim margin As String = "30,30,10,70"
-            margin = ConfigurationManager.AppSettings("LabResultPrintMarginLeftRightTopBottom")
+            Dim margin As String = ConfigurationManager.AppSettings("LabResultPrintMarginLeftRightTopBottom")
             If IsNothing(margin) Then
                 margin = "30,30,10,70"
             End If
@@ -86,7 +85,6 @@ Partial Class LabResult_ResultPrintPreview
             Else
                 Labcode = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString().Trim).Trim()
             End If
-            LabwisePara = New LABParameterSettingDTO
             LabwisePara = New LabResultBLL().GetLabParameter(Session("HoCode"), Labcode)
             Me.ViewState("ServiceNoWiseSearch") = LabwisePara.EnableSrvceNosearch
             ' With Pagebrk "Y", sections are grouped by PGCODE and pages follow each group's
@@ -122,7 +120,6 @@ Partial Class LabResult_ResultPrintPreview
             ' block with no PDF produced.
             DT1 = DT1.Select("", "[REPTYPE] ASC").CopyToDataTable()
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, Response.OutputStream)
-            Dim encoding As New UTF8Encoding
             document.AddAuthor("Cylaza Info Solutions")
             document.AddCreationDate()
             document.AddProducer()
@@ -133,19 +130,16 @@ Partial Class LabResult_ResultPrintPreview
             ' The distinct bill list goes to the footer object, which is registered as the
             ' writer's page event. Each section's bill is added to it before that section's page
             ' is started.
-            Dim d2 As DataTable = dv.ToTable(True, "BmcSlno")
-            Dim aa As New PDFFooter(d2, "N")
-            writer.PageEvent = aa
+            Dim DtDistBmcSlno As DataTable = dv.ToTable(True, "BmcSlno")
+            Dim FooterEvent As New PDFFooter(DtDistBmcSlno, "N")
+            writer.PageEvent = FooterEvent
             Dim k As String = ""
-            Dim ShowSlno As New ArrayList
             Dim PrintPgncode As New ArrayList
             Dim ShowbmcSno As New ArrayList
             Dim ShowBloodGrpSno As New ArrayList
             Dim filename As String
-            Dim temp As String
-            Dim reportcount As Integer = 0
+            Dim BreakableProcedureGroups As String
             Dim PagePharcount, MicroPagecount As Integer
-            Dim ActTabSlno As String = ""
             Dim IsBloodSugNrm As Boolean = False
             Dim DTDetails As DataTable = DT1.Clone
             Dim colms As DataColumnCollection = DT1.Columns
@@ -156,12 +150,11 @@ Partial Class LabResult_ResultPrintPreview
                 IsBloodSugNrm = True
             End If
 
-            temp = ""
             ' Lists procedure codes whose child tests each print as a separate section. A missing
             ' setting means none.
-            temp = ConfigurationManager.AppSettings("BreakableProcedureGroups")
-            If IsNothing(temp) Then
-                temp = ""
+            BreakableProcedureGroups = ConfigurationManager.AppSettings("BreakableProcedureGroups")
+            If IsNothing(BreakableProcedureGroups) Then
+                BreakableProcedureGroups = ""
             End If
 
             ' PDCODE is added only when DT1 lacked it, so the pdcode assignments below always find
@@ -184,13 +177,13 @@ Partial Class LabResult_ResultPrintPreview
                     dr2("pdcode") = ""
                 End If
 
-                Dim obj As New LabResultBLL
+                Dim ResultBLL As New LabResultBLL
                 dr2("REPTYPE") = dr("REPTYPE")
                 If Pagebrk = "Y" Then
                     dr2("PGCODE") = dr("PGCODE")
                     ' PGN_ORDER is an Integer column, so the later sort is numeric. A group with
                     ' no order keeps DBNull. The lookup runs once per row.
-                    Dim Pgnord As String = obj.GetPgnorder(dr("PGCODE").ToString)
+                    Dim Pgnord As String = ResultBLL.GetPgnorder(dr("PGCODE").ToString)
                     If Not IsNothing(Pgnord) Then
                         dr2("PGN_ORDER") = Pgnord
                     End If
@@ -204,7 +197,7 @@ Partial Class LabResult_ResultPrintPreview
                     ' child row gets its own copy of dr2 carrying its PdSubCode. dr2 itself is
                     ' never added, so a listed code with no child rows in Dt drops out of the
                     ' print.
-                    If temp.Contains(pdcode) Then
+                    If BreakableProcedureGroups.Contains(pdcode) Then
                         GetChildPD = Dt.Select("[PDCODE]='" & pdcode & "' AND [REPTYPE]='" & dr2("REPTYPE") & "'")
                         For Each cpd As DataRow In GetChildPD
                             dr1 = DTDetails.NewRow
@@ -238,7 +231,6 @@ Partial Class LabResult_ResultPrintPreview
 
                 Dim litarr As New Literal
                 Dim PdSubcodes As String = ""
-                Dim BmcCnts As String = ""
                 Dim pdcodes As String = ""
                 Dim ConnectionStr As String = ""
 
@@ -247,7 +239,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim interpretnDt As DataTable
                 ' CurBmcSlno is overwritten for each section, so after the loop it holds the last
                 ' bill printed.
-                aa.AddBmcSlnos(DT1.Rows(Cnt)("BMCSLNO"))
+                FooterEvent.AddBmcSlnos(DT1.Rows(Cnt)("BMCSLNO"))
                 Session("CurBmcSlno") = DT1.Rows(Cnt)("BMCSLNO")
                 ' Report types not listed fall to Case Else and are skipped without a page.
                 Select Case DT1.Rows(Cnt)("REPTYPE")
@@ -323,7 +315,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' but not yet viewed by a doctor has its print status updated with "N" and
                         ' the error label shown, and its section is held back: no page is added.
                         If LabwisePara.PanicResultAfterDRview.ToString().Contains("Y") Then
-                            Dim dt_Req As New DataTable
+                            Dim dt_Req As DataTable
                             dt_Req = New LabResultBLL().ConfirmPanicResultDoctorViewed(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
                             If dt_Req.Rows.Count > 0 Then
                                 If dt_Req.Rows(0)("TSC_PANIC").ToString().ToUpper() = "Y" Then
@@ -373,17 +365,15 @@ Partial Class LabResult_ResultPrintPreview
                         Else
                             showIntprtn = "Y"
                         End If
-                        If CStr(LabwisePara.ShowInterpretation) = "Y" Then
+                        If LabwisePara.ShowInterpretation = "Y" Then
                             If showIntprtn = "Y" Then
                                 ' Only the first entry of each list is used, so the group
-                                ' interpretation comes from the first test of the section. bmcSlno
-                                ' here is split from ConnectionStr, so it holds bmccnt values.
-                                Dim bmcSlno() As String = ConnectionStr.Replace("'", "").Split(",")
+                                ' interpretation comes from the first test of the section.
+                                Dim bmccnt() As String = ConnectionStr.Replace("'", "").Split(",")
                                 Dim pdcode() As String = pdcodes.Replace("'", "").Split(",")
                                 Dim CheckIsPrintOptionEnable As String = New LabResultBLL().LoadInterpretationStatus(pdcode(0), Session("HoCode"))
                                 If CheckIsPrintOptionEnable = "Y" Then
-                                    interpretnDt = New DataTable
-                                    interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmcSlno(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
+                                    interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmccnt(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
                                     If interpretnDt.Rows.Count > 0 Then
                                         If Not IsDBNull(interpretnDt.Rows(0)("interepretation")) Then
                                             k = k.Replace("[GroupInterpretation]", interpretnDt.Rows(0)("interepretation"))
@@ -780,7 +770,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' The hospital's MultiStaticIP is the base of the QR link. With no row or
                         ' an empty value the QR placeholder is removed and no code is drawn.
                         Dim IP As String = "" ' configured URL of the hospital
-                        Dim DtRec As New DataTable
+                        Dim DtRec As DataTable
                         Dim Criteria As New Criteria
                         Criteria.Add("MH_Code", "=", Session("HoCode"), " ")
                         DtRec = New MultiHospitalBLL().RetrieveAsDt(Criteria)
@@ -999,8 +989,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Reached only by sections not skipped above, so skipped rows add no page. The first
                 ' section opens the document, so every section begins on a page of its own.
-                If document.IsOpen() Then aa.newPage(document) Else document.Open()
-                reportcount = 1
+                If document.IsOpen() Then FooterEvent.newPage(document) Else document.Open()
 
                 ' Templates point to images as "../Img/". These are rewritten to physical paths
                 ' under LabResult/Img so the images are read from disk.
@@ -1010,7 +999,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' Rendering the Literal returns its Text unchanged, which gives the HTML string
                 ' parsed below.
                 litarr.RenderControl(hw_sr)
-                Dim sr As New StringReader(sw_sr.ToString())
                 Dim cssResolver As New iTextSharp.tool.xml.css.StyleAttrCSSResolver()
                 ' Inline style attributes are resolved along with CommonStyles.css. The resolver
                 ' is cleared after each section and reloaded here.
@@ -1033,7 +1021,7 @@ Partial Class LabResult_ResultPrintPreview
                 ' the PDF stage writes them into document.
                 Dim pipeline As IPipeline = New CssResolverPipeline(cssResolver, New HtmlPipeline(htmlContext, New PdfWriterPipeline(document, writer)))
                 Dim worker As XMLWorker = New XMLWorker(pipeline, True)
-                Dim p1 As XMLParser = New XMLParser(True, worker)
+                Dim htmlParser As XMLParser = New XMLParser(True, worker)
 
                 Dim LogGenFile As Integer = 0
                 ' A missing setting converts to 0 and disables the dump. A non-numeric value
@@ -1062,8 +1050,8 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' Each section is parsed and flushed, and its worker closed, before the next
                 ' section's HTML is built.
-                p1.Parse(New StringReader(sw_sr.ToString()))
-                p1.Flush()
+                htmlParser.Parse(New StringReader(sw_sr.ToString()))
+                htmlParser.Flush()
                 worker.Close()
                 cssResolver.Clear()
 
