@@ -712,7 +712,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim htmlPipelineContext As iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext = New iTextSharp.tool.xml.pipeline.html.HtmlPipelineContext(Nothing)
                 htmlPipelineContext.SetTagFactory(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory())
-                Dim tagProcessors As DefaultTagProcessorFactory = iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory()
+                Dim tagProcessors As DefaultTagProcessorFactory = CType(iTextSharp.tool.xml.html.Tags.GetHtmlTagProcessorFactory(), DefaultTagProcessorFactory)
                 tagProcessors.RemoveProcessor("img")
                 tagProcessors.AddProcessor("img", New CustomImageTagProcessor)
                 htmlPipelineContext.SetAcceptUnknown(True).AutoBookmark(True).SetTagFactory(tagProcessors)
