@@ -733,7 +733,7 @@ Public Class PDFFooter
         End If
 
 
-        _FileData = _FileData.Replace("[Address]", CType(HospitalAdd, String))
+        _FileData = _FileData.Replace("[Address]", HospitalAdd)
         Return True
 
     End Function
@@ -848,8 +848,8 @@ Public Class PDFFooter
                     ' Trailing dots on the alias are trimmed and one dot is added, so "Mr" and
                     ' "Mr." both print as "Mr.".
                     _FileData = _FileData.Replace("[Name]", CType(Reader("SAC_ALIAS").ToString.TrimEnd("."c) + "." & Reader("PTC_NAME"), String))
-                    _FileData = _FileData.Replace("[InvoiceDate]", CType(objGen.GetDateString(CType(Reader("BMD_DATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
-                    _FileData = _FileData.Replace("[PatAddress]", CType(Reader("Address").ToString.TrimEnd(","c), String))
+                    _FileData = _FileData.Replace("[InvoiceDate]", objGen.GetDateString(CType(Reader("BMD_DATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
+                    _FileData = _FileData.Replace("[PatAddress]", Reader("Address").ToString.TrimEnd(","c))
                     Select Case Reader("PTC_SEX")
                         Case "F"
                             genderdisplay = "Female"
@@ -879,12 +879,12 @@ Public Class PDFFooter
                     'displaying fields for other than treeview bills
                     If Not HttpContext.Current.Request("TreeView") = "Y" Then
                         If Not IsDBNull(Reader("SECSAMDATE")) Then
-                            _FileData = _FileData.Replace("[SampleDate]", CType(objGen.GetDateString(CType(Reader("SECSAMDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[SampleDate]", objGen.GetDateString(CType(Reader("SECSAMDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[SampleDate]", "")
                         End If
                         If Not IsDBNull(Reader("SAMACCEPTDATE")) Then
-                            _FileData = _FileData.Replace("[AcceptDate]", CType(objGen.GetDateString(CType(Reader("SAMACCEPTDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[AcceptDate]", objGen.GetDateString(CType(Reader("SAMACCEPTDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                             _FileData = _FileData.Replace("[AcceptDate:]", ":")
                         Else
                             _FileData = _FileData.Replace("[AcceptDate]", "")
@@ -897,23 +897,23 @@ Public Class PDFFooter
                         ' to change. In this case [ReceivedDate] and [ReportDate] are left as
                         ' written.
                         If RepTypeFinal.Contains("H") And _parameterDto.ReceiveddateInsteadofEntryDate = "Y" Then
-                            _FileData = _FileData.Replace("[ResultReady]", CType(ReceivedDate, String))
-                            _FileData = _FileData.Replace("[ResultVerified]", CType(ReportedDate, String))
+                            _FileData = _FileData.Replace("[ResultReady]", ReceivedDate)
+                            _FileData = _FileData.Replace("[ResultVerified]", ReportedDate)
                         ElseIf RepTypeFinal.Contains("H") Then
-                            _FileData = _FileData.Replace("[ReceivedDate]", CType(ReceivedDate, String))
-                            _FileData = _FileData.Replace("[ReportDate]", CType(ReportedDate, String))
+                            _FileData = _FileData.Replace("[ReceivedDate]", ReceivedDate)
+                            _FileData = _FileData.Replace("[ReportDate]", ReportedDate)
                         Else
                             _FileData = _FileData.Replace("[ReceivedDate]", "")
                             _FileData = _FileData.Replace("[ReportDate]", "")
                         End If
 
                         If Not IsDBNull(Reader("RSLTEDT")) Then
-                            _FileData = _FileData.Replace("[ResultReady]", CType(objGen.GetDateString(CType(Reader("RSLTEDT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[ResultReady]", objGen.GetDateString(CType(Reader("RSLTEDT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[ResultReady]", "")
                         End If
                         If Not IsDBNull(Reader("RSLTCKT")) Then
-                            _FileData = _FileData.Replace("[ResultVerified]", CType(objGen.GetDateString(CType(Reader("RSLTCKT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[ResultVerified]", objGen.GetDateString(CType(Reader("RSLTCKT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[ResultVerified]", "")
                         End If
@@ -985,7 +985,7 @@ Public Class PDFFooter
                         If Not IsDBNull(Reader("PTD_DOB")) Then
                             _FileData = _FileData.Replace("[DOB]", "DOB")
                             _FileData = _FileData.Replace("[dob:]", ":")
-                            _FileData = _FileData.Replace("[dob]", CType(objGen.GetDateString(CType(Reader("PTD_DOB"), DateTime), "dd/MM/yyyy"), String))
+                            _FileData = _FileData.Replace("[dob]", objGen.GetDateString(CType(Reader("PTD_DOB"), DateTime), "dd/MM/yyyy"))
                         Else
                             _FileData = _FileData.Replace("[DOB]", "")
                             _FileData = _FileData.Replace("[dob:]", "")
@@ -1005,7 +1005,7 @@ Public Class PDFFooter
                         If RepTypeFinal.Contains("H") And Not HPDLABNO = "" Then
                             _FileData = _FileData.Replace("[tdLabNo]", "Lab No")
                             _FileData = _FileData.Replace("[LabNo:]", ":")
-                            _FileData = _FileData.Replace("[LabNo]", CType((HPDLABNO), String))
+                            _FileData = _FileData.Replace("[LabNo]", HPDLABNO)
                         Else
                             _FileData = _FileData.Replace("[tdLabNo]", "")
                             _FileData = _FileData.Replace("[LabNo:]", "")
