@@ -924,7 +924,7 @@ Public Class PDFFooter
                             ' every "[:]" becomes ":" here, and the later Bed, Ward and Token
                             ' branches find no "[:]" to blank.
                             _FileData = _FileData.Replace("[:]", ":")
-                            _FileData = _FileData.Replace("[IpNo]", CType(((Reader("IP_NO"))), String))
+                            _FileData = _FileData.Replace("[IpNo]", CType(Reader("IP_NO"), String))
                             _FileData = _FileData.Replace("[IPOPDIND]", "IPD")
                         Else
                             _FileData = _FileData.Replace("[IP #]", "")
@@ -939,7 +939,7 @@ Public Class PDFFooter
                             If Not IsDBNull(Reader("BDC_NO")) Then
                                 _FileData = _FileData.Replace("[Bed #]", "Bed #")
                                 _FileData = _FileData.Replace("[:]", ":")
-                                _FileData = _FileData.Replace("[BedNo]", CType(((Reader("BDC_NO"))), String))
+                                _FileData = _FileData.Replace("[BedNo]", CType(Reader("BDC_NO"), String))
                             Else
                                 _FileData = _FileData.Replace("[Bed #]", " ")
                                 _FileData = _FileData.Replace("[:]", "")
@@ -948,7 +948,7 @@ Public Class PDFFooter
                             If Not IsDBNull(Reader("NSC_DESC")) Then
                                 _FileData = _FileData.Replace("[Ward]", "Ward")
                                 _FileData = _FileData.Replace("[:]", ":")
-                                _FileData = _FileData.Replace("[WardName]", CType(((Reader("NSC_DESC"))), String))
+                                _FileData = _FileData.Replace("[WardName]", CType(Reader("NSC_DESC"), String))
                             Else
                                 _FileData = _FileData.Replace("[Ward]", "")
                                 _FileData = _FileData.Replace("[:]", "")
@@ -973,12 +973,12 @@ Public Class PDFFooter
                             _FileData = _FileData.Replace("[PatientType]", "")
                         End If
                         If Not IsDBNull(Reader("DPC_DESC")) Then
-                            _FileData = _FileData.Replace("[Dept]", CType(((Reader("DPC_DESC"))), String))
+                            _FileData = _FileData.Replace("[Dept]", CType(Reader("DPC_DESC"), String))
                         Else
                             _FileData = _FileData.Replace("[Dept]", "")
                         End If
                         If Not IsDBNull(Reader("SMC_SLNO")) Then
-                            _FileData = _FileData.Replace("[SampleNo]", CType(((Reader("SMC_SLNO"))), String))
+                            _FileData = _FileData.Replace("[SampleNo]", CType(Reader("SMC_SLNO"), String))
                         Else
                             _FileData = _FileData.Replace("[SampleNo]", "")
                         End If
@@ -1048,7 +1048,7 @@ Public Class PDFFooter
                         _FileData = _FileData.Replace("[displayvalue]", "none")
 
                         If Not IsDBNull(Reader("OPN_TOKEN")) Then
-                            Dim Tokenno As String = CType((Reader("OPN_TOKEN")), String)
+                            Dim Tokenno As String = CType(Reader("OPN_TOKEN"), String)
                             _FileData = _FileData.Replace("[PatientSid]", "Patient SID")
                             _FileData = _FileData.Replace("[:]", ":")
                             _FileData = _FileData.Replace("[TokenNo]", Tokenno)
