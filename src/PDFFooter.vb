@@ -258,7 +258,6 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     ' One file per client IP and UserCode, so each new header overwrites the
                     ' previous image for that pair.
@@ -387,7 +386,6 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
@@ -526,7 +524,6 @@ Public Class PDFFooter
             Dim qrcode As New Base64QRCode(QRCodeAPI)
 
             Dim QrcodeImg As String = qrcode.GetGraphic(2)
-            Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
             Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
             Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
             If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
@@ -657,17 +654,11 @@ Public Class PDFFooter
     ''' </summary>
     Public Shared Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
 
-        Dim objOpBill As New OpConsultDto
-        Dim objOpBLL As New OpConsultBLL
-        Dim Dtoph As DataTable
         Dim dtHospita As New DataTable
         Dim objHsostal As New HospitalBLL
         dtHospita = objHsostal.RetrieveAsDt()
 
-        Dim objpAT As New PatientBLL
-        Dim Dtpat As New DataTable
         Dim HospitalAdd As String = ""
-        Dim HospitalAdd2 As String = ""
 
 
         _FileData = _FileData.Replace("[HospitalName]", CType(dtHospita.Rows(0)("HospitalName"), String))
@@ -935,7 +926,6 @@ Public Class PDFFooter
                         ' IP_NO is tested again so that Bed and Ward are shown only for
                         ' inpatients.
                         If Not IsDBNull(Reader("IP_NO")) Then
-                            Dim IPno As String = Reader("IP_NO")
                             If Not IsDBNull(Reader("BDC_NO")) Then
                                 _FileData = _FileData.Replace("[Bed #]", "Bed #")
                                 _FileData = _FileData.Replace("[:]", ":")

@@ -1,6 +1,6 @@
 Namespace Cylaza.Mediware.CAS.Core
 
-    ''' <summary>Out-patient consultation; the print only creates it.</summary>
+    ''' <summary>Out-patient consultation.</summary>
     Public Class OpConsultDto
     End Class
 

@@ -1,6 +1,6 @@
 Namespace Cylaza.Mediware.CAS.Domain
 
-    ''' <summary>Out-patient consultations; the print only creates it.</summary>
+    ''' <summary>Out-patient consultations.</summary>
     Public Class OpConsultBLL
     End Class
 
