@@ -587,10 +587,9 @@ Public Class PDFFooter
         ' within that space.
         Hpasrer.WriteSelectedRows(0, -1, document.Left, document.Bottom + 10, writer.DirectContent)
 
-        Dim pageN As Integer = pagecount
         ' Only the current number is drawn here; the total is drawn at close into the template
         ' placed just to the right of it.
-        Dim pageT As String = "Page " & pageN & " of  "
+        Dim pageT As String = "Page " & pagecount & " of  "
         Dim len As Single = bf.GetWidthPoint(pageT, 10)
         Dim pageSize As Rectangle = document.PageSize
         cb.SetRGBColorFill(0, 0, 0)
@@ -654,7 +653,7 @@ Public Class PDFFooter
     ''' </summary>
     Public Shared Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
 
-        Dim dtHospita As New DataTable
+        Dim dtHospita As DataTable
         Dim objHsostal As New HospitalBLL
         dtHospita = objHsostal.RetrieveAsDt()
 
