@@ -132,7 +132,7 @@ Public Class PDFFooter
     ''' as content at the top of the page rather than at a fixed position.
     ''' </summary>
     Public Overrides Sub OnStartPage(ByVal writer As PdfWriter, ByVal document As Document)
-        Dim obj As New GenFunction
+        Dim objGen As New GenFunction
         MyBase.OnStartPage(writer, document)
         Try
             TotPagno = TotPagno + 1
@@ -416,7 +416,7 @@ Public Class PDFFooter
                 hw_parser.Parse(sr)
             End If
         Catch e As Exception
-            obj.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + e.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, e, "", "")
+            objGen.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + e.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, e, "", "")
         End Try
     End Sub
     ''' <summary>
@@ -642,8 +642,8 @@ Public Class PDFFooter
             End If
 
         Catch ex As Exception
-            Dim obj As New GenFunction
-            obj.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            Dim objGen As New GenFunction
+            objGen.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 
