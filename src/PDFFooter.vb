@@ -566,12 +566,12 @@ Public Class PDFFooter
         Dim hw2 As New HtmlTextWriter(sw)
         hw1.RenderControl(hw2)
         Dim sr As New System.IO.StringReader(sw.ToString())
-        Dim Hpasrer As New PdfPTable(1)
+        Dim footerTable As New PdfPTable(1)
         Dim cell As New PdfPCell()
         cell.Border = 1
         ' The single cell spans the content width between the left and right margins. Its border
         ' ends up 0.
-        Hpasrer.TotalWidth = document.Right - document.Left
+        footerTable.TotalWidth = document.Right - document.Left
         cell.Border = 0
         ' Loop through all the parsed and formatted data
         Dim list As List(Of IElement) = HTMLWorker.ParseToList(sr, Nothing)
@@ -581,11 +581,11 @@ Public Class PDFFooter
             ' Add the HTML data to the PDF footer
             cell.AddElement(element)
         Next
-        Hpasrer.AddCell(cell)
+        footerTable.AddCell(cell)
         ' WriteSelectedRows takes the y value as the top of the table. The footer therefore starts
         ' 10 points above the bottom margin line and grows downward, so its height has to fit
         ' within that space.
-        Hpasrer.WriteSelectedRows(0, -1, document.Left, document.Bottom + 10, writer.DirectContent)
+        footerTable.WriteSelectedRows(0, -1, document.Left, document.Bottom + 10, writer.DirectContent)
 
         ' Only the current number is drawn here; the total is drawn at close into the template
         ' placed just to the right of it.
