@@ -654,8 +654,8 @@ Public Class PDFFooter
     Public Shared Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
 
         Dim dtHospita As DataTable
-        Dim objHsostal As New HospitalBLL
-        dtHospita = objHsostal.RetrieveAsDt()
+        Dim objHospital As New HospitalBLL
+        dtHospita = objHospital.RetrieveAsDt()
 
         Dim HospitalAdd As String = ""
 
