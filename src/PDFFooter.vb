@@ -742,8 +742,8 @@ Public Class PDFFooter
         ' CopyToDataTable throws when no PrintData row has this Bmcslno. The error reaches the
         ' caller, and OnStartPage logs it.
         Dim dtPrint = dt.Select("[Bmcslno] = '" + bmcslno + "'").CopyToDataTable()
-        Dim BmcP_Slno, BmcP_cnt As String
-        Dim BmcP_SlnoFinal As String = ""
+        Dim PdSubCodes, BmcP_cnt As String
+        Dim PdSubCodesFinal As String = ""
         Dim BmcP_cntFinal As String = ""
         Dim RepTypeFinal As String
         RepTypeFinal = ""
@@ -757,7 +757,7 @@ Public Class PDFFooter
         ' comma is trimmed. RepTypeFinal has no separators, for example "'L''H'", and is only
         ' tested with Contains("H").
         For i = 0 To dtPrint.Rows.Count - 1
-            BmcP_SlnoFinal = BmcP_SlnoFinal + "'" + dtPrint.Rows(i).Item("PdSubCode").ToString + "',"
+            PdSubCodesFinal = PdSubCodesFinal + "'" + dtPrint.Rows(i).Item("PdSubCode").ToString + "',"
             BmcP_cntFinal = BmcP_cntFinal + "'" + dtPrint.Rows(i).Item("bmccnt").ToString + "',"
             RepTypeFinal = RepTypeFinal + "'" + dtPrint.Rows(i).Item("RepType").ToString + "'"
             If dtPrint.Rows(i).Item("RepType").ToString = "H" Then
@@ -773,7 +773,7 @@ Public Class PDFFooter
             End If
         Next
         Dim charsec() As Char = {","c}
-        BmcP_Slno = BmcP_SlnoFinal.TrimEnd(charsec)
+        PdSubCodes = PdSubCodesFinal.TrimEnd(charsec)
         BmcP_cnt = BmcP_cntFinal.TrimEnd(charsec)
         Dim labLoc As String = ""
         If Not IsNothing(HttpContext.Current.Session("LbCode")) Then
@@ -795,14 +795,14 @@ Public Class PDFFooter
                 If Not IsNothing(HttpContext.Current.Session("PreviousData")) Then
                     dtpatinfo = CType(HttpContext.Current.Session("PreviousData"), DataTable)
                 Else
-                    dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+                    dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
                 End If
 
             Else
-                dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+                dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
             End If
         Else
-            dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+            dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
         End If
 
         ' With no pdcodesub the filter stays empty, and Select("") returns every row.
