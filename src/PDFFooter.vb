@@ -568,11 +568,11 @@ Public Class PDFFooter
         Dim sr As New System.IO.StringReader(sw.ToString())
         Dim footerTable As New PdfPTable(1)
         Dim cell As New PdfPCell()
-        cell.Border = 1
+        cell.Border = Rectangle.TOP_BORDER
         ' The single cell spans the content width between the left and right margins. Its border
         ' ends up 0.
         footerTable.TotalWidth = document.Right - document.Left
-        cell.Border = 0
+        cell.Border = Rectangle.NO_BORDER
         ' Loop through all the parsed and formatted data
         Dim list As List(Of IElement) = HTMLWorker.ParseToList(sr, Nothing)
 
