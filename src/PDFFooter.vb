@@ -267,10 +267,10 @@ Public Class PDFFooter
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                         File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
                     End If
-                    Dim strWritePDF As FileStream
-                    strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-                    strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-                    strWritePDF.Close()
+                    Dim qrFileStream As FileStream
+                    qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+                    qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+                    qrFileStream.Close()
                     firstTablefinal = firstTablefinal.Replace("[QRCODE]", "<img class=clslabQrCode' width='110' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
                 Else
@@ -391,10 +391,10 @@ Public Class PDFFooter
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                         File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
                     End If
-                    Dim strWritePDF As FileStream
-                    strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-                    strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-                    strWritePDF.Close()
+                    Dim qrFileStream As FileStream
+                    qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+                    qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+                    qrFileStream.Close()
                     firstTablefinal = firstTablefinal.Replace("[QRCODE]", "<img class=clslabQrCode' width='110' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
                 Else
@@ -529,10 +529,10 @@ Public Class PDFFooter
             If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                 File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
             End If
-            Dim strWritePDF As FileStream
-            strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-            strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-            strWritePDF.Close()
+            Dim qrFileStream As FileStream
+            qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+            qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+            qrFileStream.Close()
             Footertablefinal = Footertablefinal.Replace("[QRCODE]", "<img width='110' class=clslabQrCode' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
         Else
