@@ -465,7 +465,6 @@ Public Class PDFFooter
         Footertablefinal = HttpContext.Current.Server.HtmlDecode(fs.ReadToEnd())
         fs.Close()
 
-        Dim imgPath As String = HttpContext.Current.Server.MapPath("~") + "/LabResult/Img/"
 
         Footertablefinal = Footertablefinal.Replace("../Img/", HttpContext.Current.Server.MapPath("~") + "/LabResult/Img/")
         ' pagecount counts OnEndPage calls, so it is the number of the page being finished.
@@ -543,7 +542,6 @@ Public Class PDFFooter
         ' 12-hour clock with AM/PM marker.
         Footertablefinal = Footertablefinal.Replace("[PrintedTime]", objGen.GetDateString(Date.Now, "dd/MM/yyyy hh:mm tt"))
 
-        Dim JciImg As String
         If Index = "F" Then
             Dim objLabfactory As New LabResultBLL()
             Dim dtFooterNotes As DataTable = objLabfactory.GetDeliveryRemarksFooterNotes(HttpContext.Current.Session("HoCode"))
@@ -556,7 +554,6 @@ Public Class PDFFooter
         Else
             Footertablefinal = Footertablefinal.Replace("[DeliveryRemarks]", " ")
             Footertablefinal = Footertablefinal.Replace("[FooterNotes]", " ")
-            JciImg = imgPath + "JCI.jpg"
         End If
 
 
