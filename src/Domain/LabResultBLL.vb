@@ -162,12 +162,12 @@ Namespace Cylaza.Mediware.CAS.Domain
         ''' Sets TSC_PRINTED to status on the lines of each row of dt (BmcSlno, BmcCnt, PdCode, PdSubCode; lists
         ''' with or without quotes). True when a line was changed.
         ''' </summary>
-        Public Function UpdatePrintStatus(ByVal rows As DataTable, ByVal flag As String) As Boolean
+        Public Function UpdatePrintStatus(ByVal dt As DataTable, ByVal status As String) As Boolean
             Dim count As Integer = 0
-            For Each row As DataRow In rows.Rows
+            For Each row As DataRow In dt.Rows
                 count += Execute("UPDATE test_result SET tsc_printed = @p0 WHERE bmc_slno = ANY(@p1) AND bmc_cnt = ANY(@p2) " &
                                  "AND pd_code = ANY(@p3) AND tsc_pdcodesub = ANY(@p4)",
-                                 flag, CodeList(row("BmcSlno")), CodeList(row("BmcCnt")), CodeList(row("PdCode")), CodeList(row("PdSubCode")))
+                                 status, CodeList(row("BmcSlno")), CodeList(row("BmcCnt")), CodeList(row("PdCode")), CodeList(row("PdSubCode")))
             Next
             Return count > 0
         End Function
