@@ -132,7 +132,7 @@ Public Class PDFFooter
     ''' as content at the top of the page rather than at a fixed position.
     ''' </summary>
     Public Overrides Sub OnStartPage(ByVal writer As PdfWriter, ByVal document As Document)
-        Dim obj As New GenFunction
+        Dim objGen As New GenFunction
         MyBase.OnStartPage(writer, document)
         Try
             TotPagno = TotPagno + 1
@@ -258,7 +258,6 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     ' One file per client IP and UserCode, so each new header overwrites the
                     ' previous image for that pair.
@@ -268,10 +267,10 @@ Public Class PDFFooter
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                         File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
                     End If
-                    Dim strWritePDF As FileStream
-                    strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-                    strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-                    strWritePDF.Close()
+                    Dim qrFileStream As FileStream
+                    qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+                    qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+                    qrFileStream.Close()
                     firstTablefinal = firstTablefinal.Replace("[QRCODE]", "<img class=clslabQrCode' width='110' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
                 Else
@@ -387,16 +386,15 @@ Public Class PDFFooter
                     Dim qrcode As New Base64QRCode(QRCodeAPI)
 
                     Dim QrcodeImg As String = qrcode.GetGraphic(2)
-                    Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
                     Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
                     Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
                     If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                         File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
                     End If
-                    Dim strWritePDF As FileStream
-                    strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-                    strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-                    strWritePDF.Close()
+                    Dim qrFileStream As FileStream
+                    qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+                    qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+                    qrFileStream.Close()
                     firstTablefinal = firstTablefinal.Replace("[QRCODE]", "<img class=clslabQrCode' width='110' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
                 Else
@@ -418,7 +416,7 @@ Public Class PDFFooter
                 hw_parser.Parse(sr)
             End If
         Catch e As Exception
-            obj.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + e.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, e, "", "")
+            objGen.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + e.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, e, "", "")
         End Try
     End Sub
     ''' <summary>
@@ -467,7 +465,6 @@ Public Class PDFFooter
         Footertablefinal = HttpContext.Current.Server.HtmlDecode(fs.ReadToEnd())
         fs.Close()
 
-        Dim imgPath As String = HttpContext.Current.Server.MapPath("~") + "/LabResult/Img/"
 
         Footertablefinal = Footertablefinal.Replace("../Img/", HttpContext.Current.Server.MapPath("~") + "/LabResult/Img/")
         ' pagecount counts OnEndPage calls, so it is the number of the page being finished.
@@ -526,16 +523,15 @@ Public Class PDFFooter
             Dim qrcode As New Base64QRCode(QRCodeAPI)
 
             Dim QrcodeImg As String = qrcode.GetGraphic(2)
-            Dim strImagesrc As String = "data:image/png;base64," & QrcodeImg
             Dim ByteArr As Byte() = Convert.FromBase64String(QrcodeImg)
             Dim fileName As String = "QR_" & genfunc.GetClientIPAddress & "_" & HttpContext.Current.Session("UserCode")
             If System.IO.File.Exists(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png") Then
                 File.Delete(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png")
             End If
-            Dim strWritePDF As FileStream
-            strWritePDF = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
-            strWritePDF.Write(ByteArr, 0, ByteArr.Length)
-            strWritePDF.Close()
+            Dim qrFileStream As FileStream
+            qrFileStream = New FileStream(HttpContext.Current.Server.MapPath("..") & "/Documents/Temp/" + fileName + ".png", FileMode.CreateNew)
+            qrFileStream.Write(ByteArr, 0, ByteArr.Length)
+            qrFileStream.Close()
             Footertablefinal = Footertablefinal.Replace("[QRCODE]", "<img width='110' class=clslabQrCode' src='" & HttpContext.Current.Server.MapPath("~") & "/Documents/Temp/" + fileName + ".png' />")
 
         Else
@@ -546,7 +542,6 @@ Public Class PDFFooter
         ' 12-hour clock with AM/PM marker.
         Footertablefinal = Footertablefinal.Replace("[PrintedTime]", objGen.GetDateString(Date.Now, "dd/MM/yyyy hh:mm tt"))
 
-        Dim JciImg As String
         If Index = "F" Then
             Dim objLabfactory As New LabResultBLL()
             Dim dtFooterNotes As DataTable = objLabfactory.GetDeliveryRemarksFooterNotes(HttpContext.Current.Session("HoCode"))
@@ -559,7 +554,6 @@ Public Class PDFFooter
         Else
             Footertablefinal = Footertablefinal.Replace("[DeliveryRemarks]", " ")
             Footertablefinal = Footertablefinal.Replace("[FooterNotes]", " ")
-            JciImg = imgPath + "JCI.jpg"
         End If
 
 
@@ -569,13 +563,13 @@ Public Class PDFFooter
         Dim hw2 As New HtmlTextWriter(sw)
         hw1.RenderControl(hw2)
         Dim sr As New System.IO.StringReader(sw.ToString())
-        Dim Hpasrer As New PdfPTable(1)
+        Dim footerTable As New PdfPTable(1)
         Dim cell As New PdfPCell()
-        cell.Border = 1
+        cell.Border = Rectangle.TOP_BORDER
         ' The single cell spans the content width between the left and right margins. Its border
         ' ends up 0.
-        Hpasrer.TotalWidth = document.Right - document.Left
-        cell.Border = 0
+        footerTable.TotalWidth = document.Right - document.Left
+        cell.Border = Rectangle.NO_BORDER
         ' Loop through all the parsed and formatted data
         Dim list As List(Of IElement) = HTMLWorker.ParseToList(sr, Nothing)
 
@@ -584,16 +578,15 @@ Public Class PDFFooter
             ' Add the HTML data to the PDF footer
             cell.AddElement(element)
         Next
-        Hpasrer.AddCell(cell)
+        footerTable.AddCell(cell)
         ' WriteSelectedRows takes the y value as the top of the table. The footer therefore starts
         ' 10 points above the bottom margin line and grows downward, so its height has to fit
         ' within that space.
-        Hpasrer.WriteSelectedRows(0, -1, document.Left, document.Bottom + 10, writer.DirectContent)
+        footerTable.WriteSelectedRows(0, -1, document.Left, document.Bottom + 10, writer.DirectContent)
 
-        Dim pageN As Integer = pagecount
         ' Only the current number is drawn here; the total is drawn at close into the template
         ' placed just to the right of it.
-        Dim pageT As String = "Page " & pageN & " of  "
+        Dim pageT As String = "Page " & pagecount & " of  "
         Dim len As Single = bf.GetWidthPoint(pageT, 10)
         Dim pageSize As Rectangle = document.PageSize
         cb.SetRGBColorFill(0, 0, 0)
@@ -646,8 +639,8 @@ Public Class PDFFooter
             End If
 
         Catch ex As Exception
-            Dim obj As New GenFunction
-            obj.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
+            Dim objGen As New GenFunction
+            objGen.AddToLogFile("Method : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 
@@ -657,17 +650,11 @@ Public Class PDFFooter
     ''' </summary>
     Public Shared Function HospitalInformationIncReport(ByRef _FileData As String) As Boolean
 
-        Dim objOpBill As New OpConsultDto
-        Dim objOpBLL As New OpConsultBLL
-        Dim Dtoph As DataTable
-        Dim dtHospita As New DataTable
-        Dim objHsostal As New HospitalBLL
-        dtHospita = objHsostal.RetrieveAsDt()
+        Dim dtHospita As DataTable
+        Dim objHospital As New HospitalBLL
+        dtHospita = objHospital.RetrieveAsDt()
 
-        Dim objpAT As New PatientBLL
-        Dim Dtpat As New DataTable
         Dim HospitalAdd As String = ""
-        Dim HospitalAdd2 As String = ""
 
 
         _FileData = _FileData.Replace("[HospitalName]", CType(dtHospita.Rows(0)("HospitalName"), String))
@@ -733,7 +720,7 @@ Public Class PDFFooter
         End If
 
 
-        _FileData = _FileData.Replace("[Address]", CType(HospitalAdd, String))
+        _FileData = _FileData.Replace("[Address]", HospitalAdd)
         Return True
 
     End Function
@@ -752,8 +739,8 @@ Public Class PDFFooter
         ' CopyToDataTable throws when no PrintData row has this Bmcslno. The error reaches the
         ' caller, and OnStartPage logs it.
         Dim dtPrint = dt.Select("[Bmcslno] = '" + bmcslno + "'").CopyToDataTable()
-        Dim BmcP_Slno, BmcP_cnt As String
-        Dim BmcP_SlnoFinal As String = ""
+        Dim PdSubCodes, BmcP_cnt As String
+        Dim PdSubCodesFinal As String = ""
         Dim BmcP_cntFinal As String = ""
         Dim RepTypeFinal As String
         RepTypeFinal = ""
@@ -767,7 +754,7 @@ Public Class PDFFooter
         ' comma is trimmed. RepTypeFinal has no separators, for example "'L''H'", and is only
         ' tested with Contains("H").
         For i = 0 To dtPrint.Rows.Count - 1
-            BmcP_SlnoFinal = BmcP_SlnoFinal + "'" + dtPrint.Rows(i).Item("PdSubCode").ToString + "',"
+            PdSubCodesFinal = PdSubCodesFinal + "'" + dtPrint.Rows(i).Item("PdSubCode").ToString + "',"
             BmcP_cntFinal = BmcP_cntFinal + "'" + dtPrint.Rows(i).Item("bmccnt").ToString + "',"
             RepTypeFinal = RepTypeFinal + "'" + dtPrint.Rows(i).Item("RepType").ToString + "'"
             If dtPrint.Rows(i).Item("RepType").ToString = "H" Then
@@ -783,7 +770,7 @@ Public Class PDFFooter
             End If
         Next
         Dim charsec() As Char = {","c}
-        BmcP_Slno = BmcP_SlnoFinal.TrimEnd(charsec)
+        PdSubCodes = PdSubCodesFinal.TrimEnd(charsec)
         BmcP_cnt = BmcP_cntFinal.TrimEnd(charsec)
         Dim labLoc As String = ""
         If Not IsNothing(HttpContext.Current.Session("LbCode")) Then
@@ -805,14 +792,14 @@ Public Class PDFFooter
                 If Not IsNothing(HttpContext.Current.Session("PreviousData")) Then
                     dtpatinfo = CType(HttpContext.Current.Session("PreviousData"), DataTable)
                 Else
-                    dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+                    dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
                 End If
 
             Else
-                dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+                dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
             End If
         Else
-            dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), BmcP_Slno)
+            dtpatinfo = New LabResultBLL().GetPatientInfoInPrint(bmcslno, BmcP_cnt, dtPrint.Rows(0).Item("bmno"), PdSubCodes)
         End If
 
         ' With no pdcodesub the filter stays empty, and Select("") returns every row.
@@ -848,8 +835,8 @@ Public Class PDFFooter
                     ' Trailing dots on the alias are trimmed and one dot is added, so "Mr" and
                     ' "Mr." both print as "Mr.".
                     _FileData = _FileData.Replace("[Name]", CType(Reader("SAC_ALIAS").ToString.TrimEnd("."c) + "." & Reader("PTC_NAME"), String))
-                    _FileData = _FileData.Replace("[InvoiceDate]", CType(objGen.GetDateString(CType(Reader("BMD_DATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
-                    _FileData = _FileData.Replace("[PatAddress]", CType(Reader("Address").ToString.TrimEnd(","c), String))
+                    _FileData = _FileData.Replace("[InvoiceDate]", objGen.GetDateString(CType(Reader("BMD_DATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
+                    _FileData = _FileData.Replace("[PatAddress]", Reader("Address").ToString.TrimEnd(","c))
                     Select Case Reader("PTC_SEX")
                         Case "F"
                             genderdisplay = "Female"
@@ -879,12 +866,12 @@ Public Class PDFFooter
                     'displaying fields for other than treeview bills
                     If Not HttpContext.Current.Request("TreeView") = "Y" Then
                         If Not IsDBNull(Reader("SECSAMDATE")) Then
-                            _FileData = _FileData.Replace("[SampleDate]", CType(objGen.GetDateString(CType(Reader("SECSAMDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[SampleDate]", objGen.GetDateString(CType(Reader("SECSAMDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[SampleDate]", "")
                         End If
                         If Not IsDBNull(Reader("SAMACCEPTDATE")) Then
-                            _FileData = _FileData.Replace("[AcceptDate]", CType(objGen.GetDateString(CType(Reader("SAMACCEPTDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[AcceptDate]", objGen.GetDateString(CType(Reader("SAMACCEPTDATE"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                             _FileData = _FileData.Replace("[AcceptDate:]", ":")
                         Else
                             _FileData = _FileData.Replace("[AcceptDate]", "")
@@ -897,23 +884,23 @@ Public Class PDFFooter
                         ' to change. In this case [ReceivedDate] and [ReportDate] are left as
                         ' written.
                         If RepTypeFinal.Contains("H") And _parameterDto.ReceiveddateInsteadofEntryDate = "Y" Then
-                            _FileData = _FileData.Replace("[ResultReady]", CType(ReceivedDate, String))
-                            _FileData = _FileData.Replace("[ResultVerified]", CType(ReportedDate, String))
+                            _FileData = _FileData.Replace("[ResultReady]", ReceivedDate)
+                            _FileData = _FileData.Replace("[ResultVerified]", ReportedDate)
                         ElseIf RepTypeFinal.Contains("H") Then
-                            _FileData = _FileData.Replace("[ReceivedDate]", CType(ReceivedDate, String))
-                            _FileData = _FileData.Replace("[ReportDate]", CType(ReportedDate, String))
+                            _FileData = _FileData.Replace("[ReceivedDate]", ReceivedDate)
+                            _FileData = _FileData.Replace("[ReportDate]", ReportedDate)
                         Else
                             _FileData = _FileData.Replace("[ReceivedDate]", "")
                             _FileData = _FileData.Replace("[ReportDate]", "")
                         End If
 
                         If Not IsDBNull(Reader("RSLTEDT")) Then
-                            _FileData = _FileData.Replace("[ResultReady]", CType(objGen.GetDateString(CType(Reader("RSLTEDT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[ResultReady]", objGen.GetDateString(CType(Reader("RSLTEDT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[ResultReady]", "")
                         End If
                         If Not IsDBNull(Reader("RSLTCKT")) Then
-                            _FileData = _FileData.Replace("[ResultVerified]", CType(objGen.GetDateString(CType(Reader("RSLTCKT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"), String))
+                            _FileData = _FileData.Replace("[ResultVerified]", objGen.GetDateString(CType(Reader("RSLTCKT"), DateTime), "dd/MM/yyyy hh:mm:ss tt"))
                         Else
                             _FileData = _FileData.Replace("[ResultVerified]", "")
                         End If
@@ -924,7 +911,7 @@ Public Class PDFFooter
                             ' every "[:]" becomes ":" here, and the later Bed, Ward and Token
                             ' branches find no "[:]" to blank.
                             _FileData = _FileData.Replace("[:]", ":")
-                            _FileData = _FileData.Replace("[IpNo]", CType(((Reader("IP_NO"))), String))
+                            _FileData = _FileData.Replace("[IpNo]", CType(Reader("IP_NO"), String))
                             _FileData = _FileData.Replace("[IPOPDIND]", "IPD")
                         Else
                             _FileData = _FileData.Replace("[IP #]", "")
@@ -935,11 +922,10 @@ Public Class PDFFooter
                         ' IP_NO is tested again so that Bed and Ward are shown only for
                         ' inpatients.
                         If Not IsDBNull(Reader("IP_NO")) Then
-                            Dim IPno As String = Reader("IP_NO")
                             If Not IsDBNull(Reader("BDC_NO")) Then
                                 _FileData = _FileData.Replace("[Bed #]", "Bed #")
                                 _FileData = _FileData.Replace("[:]", ":")
-                                _FileData = _FileData.Replace("[BedNo]", CType(((Reader("BDC_NO"))), String))
+                                _FileData = _FileData.Replace("[BedNo]", CType(Reader("BDC_NO"), String))
                             Else
                                 _FileData = _FileData.Replace("[Bed #]", " ")
                                 _FileData = _FileData.Replace("[:]", "")
@@ -948,7 +934,7 @@ Public Class PDFFooter
                             If Not IsDBNull(Reader("NSC_DESC")) Then
                                 _FileData = _FileData.Replace("[Ward]", "Ward")
                                 _FileData = _FileData.Replace("[:]", ":")
-                                _FileData = _FileData.Replace("[WardName]", CType(((Reader("NSC_DESC"))), String))
+                                _FileData = _FileData.Replace("[WardName]", CType(Reader("NSC_DESC"), String))
                             Else
                                 _FileData = _FileData.Replace("[Ward]", "")
                                 _FileData = _FileData.Replace("[:]", "")
@@ -973,19 +959,19 @@ Public Class PDFFooter
                             _FileData = _FileData.Replace("[PatientType]", "")
                         End If
                         If Not IsDBNull(Reader("DPC_DESC")) Then
-                            _FileData = _FileData.Replace("[Dept]", CType(((Reader("DPC_DESC"))), String))
+                            _FileData = _FileData.Replace("[Dept]", CType(Reader("DPC_DESC"), String))
                         Else
                             _FileData = _FileData.Replace("[Dept]", "")
                         End If
                         If Not IsDBNull(Reader("SMC_SLNO")) Then
-                            _FileData = _FileData.Replace("[SampleNo]", CType(((Reader("SMC_SLNO"))), String))
+                            _FileData = _FileData.Replace("[SampleNo]", CType(Reader("SMC_SLNO"), String))
                         Else
                             _FileData = _FileData.Replace("[SampleNo]", "")
                         End If
                         If Not IsDBNull(Reader("PTD_DOB")) Then
                             _FileData = _FileData.Replace("[DOB]", "DOB")
                             _FileData = _FileData.Replace("[dob:]", ":")
-                            _FileData = _FileData.Replace("[dob]", CType(objGen.GetDateString(CType(Reader("PTD_DOB"), DateTime), "dd/MM/yyyy"), String))
+                            _FileData = _FileData.Replace("[dob]", objGen.GetDateString(CType(Reader("PTD_DOB"), DateTime), "dd/MM/yyyy"))
                         Else
                             _FileData = _FileData.Replace("[DOB]", "")
                             _FileData = _FileData.Replace("[dob:]", "")
@@ -1005,7 +991,7 @@ Public Class PDFFooter
                         If RepTypeFinal.Contains("H") And Not HPDLABNO = "" Then
                             _FileData = _FileData.Replace("[tdLabNo]", "Lab No")
                             _FileData = _FileData.Replace("[LabNo:]", ":")
-                            _FileData = _FileData.Replace("[LabNo]", CType((HPDLABNO), String))
+                            _FileData = _FileData.Replace("[LabNo]", HPDLABNO)
                         Else
                             _FileData = _FileData.Replace("[tdLabNo]", "")
                             _FileData = _FileData.Replace("[LabNo:]", "")
@@ -1048,7 +1034,7 @@ Public Class PDFFooter
                         _FileData = _FileData.Replace("[displayvalue]", "none")
 
                         If Not IsDBNull(Reader("OPN_TOKEN")) Then
-                            Dim Tokenno As String = CType((Reader("OPN_TOKEN")), String)
+                            Dim Tokenno As String = CType(Reader("OPN_TOKEN"), String)
                             _FileData = _FileData.Replace("[PatientSid]", "Patient SID")
                             _FileData = _FileData.Replace("[:]", ":")
                             _FileData = _FileData.Replace("[TokenNo]", Tokenno)
