@@ -20,9 +20,6 @@ Partial Class LabResult_ResultPrintPreview
     Private Function DrawImmunologyTest(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal pdcodesub As String) As String
         Dim strTblLbbc As New System.Text.StringBuilder
         Dim results As DataTable
-        Dim maincategory As Boolean
-        Dim subCategory As Boolean
-        Dim generalTest As Boolean
         Dim groupcode As String
         Dim testname As String
 
@@ -48,15 +45,9 @@ Partial Class LabResult_ResultPrintPreview
             strTblLbbc.AppendLine("</tr>")
 
             'Initialize
-            maincategory = False
-            subCategory = False
-            generalTest = False
             groupcode = ""
             results = New LabResultBLL().GetResult(bmcslno, bmccnt, pdcode, pdcodesub, "N")
-            Dim lolim As Decimal = 0.0
-            Dim hilim As Decimal = 0.0
             testname = ""
-            Dim showtestname As String = ""
 
             ' When GetResult returns Nothing or no rows, the loop is skipped and no Replace runs.
             ' The title is then written with the literal [ResultGroup] token, followed by a table
@@ -107,7 +98,6 @@ Partial Class LabResult_ResultPrintPreview
 
                         Dim predsub As String = ""
                         Dim subtests As String = ""
-                        Dim ctr As Integer = 0
                         ' Test groups are matched to the current result group by PG_CODE in a
                         ' DataTable filter expression, with the code placed between single quotes
                         ' as a string literal.
@@ -761,7 +751,6 @@ Partial Class LabResult_ResultPrintPreview
 
                         Dim predsub As String = ""
                         Dim subtests As String = ""
-                        Dim ctr As Integer = 0
                         ' Every distinct subgroup of the current group is visited here.
                         For Each rwtestsub As DataRow In dtlTestSubGroupResults.Select("[PG_CODE]='" & row("PG_CODE") & "'")
 
