@@ -23,8 +23,8 @@ Partial Class LabResult_ResultPrintPreview
         Dim groupcode As String
         Dim testname As String
 
-        Dim objsetBllS As LABParameterSettingDTO
-        objsetBllS = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
+        Dim labParameters As LABParameterSettingDTO
+        labParameters = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
 
         Dim objresultBLL As New LabResultBLL
         Try
@@ -443,7 +443,7 @@ Partial Class LabResult_ResultPrintPreview
                                     ' An interpretation row needs all three switches to be "Y":
                                     ' the ShowInterpretation setting, the request flag and the
                                     ' test's own PDC_INTERPRETATIONSTATUS.
-                                    If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                    If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
                                         Dim dtlinpt As New DataTable()
                                         ' Interpretations are fetched through the single
                                         ' objresultBLL created at the top, while result and range
@@ -697,7 +697,7 @@ Partial Class LabResult_ResultPrintPreview
                                     Else
                                         showIntprtn = "Y"
                                     End If
-                                    If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                    If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
                                         Dim dtlinpt As New DataTable()
                                         dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                         If dtlinpt.Rows.Count > 0 Then
@@ -1009,7 +1009,7 @@ Partial Class LabResult_ResultPrintPreview
                                 Else
                                     showIntprtn = "Y"
                                 End If
-                                If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
                                     Dim dtlinpt As New DataTable()
                                     dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
@@ -1249,7 +1249,7 @@ Partial Class LabResult_ResultPrintPreview
                                 Else
                                     showIntprtn = "Y"
                                 End If
-                                If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
                                     Dim dtlinpt As New DataTable()
                                     dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
