@@ -444,11 +444,10 @@ Partial Class LabResult_ResultPrintPreview
                                     ' the ShowInterpretation setting, the request flag and the
                                     ' test's own PDC_INTERPRETATIONSTATUS.
                                     If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                        Dim dtlinpt As New DataTable()
                                         ' Interpretations are fetched through the single
                                         ' objresultBLL created at the top, while result and range
                                         ' lookups each create a new LabResultBLL.
-                                        dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                        Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                         ' Only the first interpretation row is printed. An empty
                                         ' table prints nothing, and the next test follows
                                         ' directly.
@@ -698,8 +697,7 @@ Partial Class LabResult_ResultPrintPreview
                                         showIntprtn = "Y"
                                     End If
                                     If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                        Dim dtlinpt As New DataTable()
-                                        dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                        Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                         If dtlinpt.Rows.Count > 0 Then
                                             strTblLbbc.AppendLine("<tr>")
                                             strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
@@ -1010,8 +1008,7 @@ Partial Class LabResult_ResultPrintPreview
                                     showIntprtn = "Y"
                                 End If
                                 If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                    Dim dtlinpt As New DataTable()
-                                    dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                    Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
                                         strTblLbbc.AppendLine("<tr>")
                                         strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
@@ -1250,8 +1247,7 @@ Partial Class LabResult_ResultPrintPreview
                                     showIntprtn = "Y"
                                 End If
                                 If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                    Dim dtlinpt As New DataTable()
-                                    dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                    Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
                                         strTblLbbc.AppendLine("<tr>")
                                         strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
