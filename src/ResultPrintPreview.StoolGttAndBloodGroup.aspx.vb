@@ -122,7 +122,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(drs) AndAlso drs.Count > 0 Then
                                     Dim data As Byte() = drs(0)("SIG")
                                     Dim imageStream As New MemoryStream(data)
-                                    Dim imageControl As New HtmlImage()
                                     ' The signature bytes are embedded inline as base64, so the
                                     ' preview needs no separate image request.
                                     Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
@@ -265,7 +264,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(drs) AndAlso drs.Count > 0 Then
                                     Dim data As Byte() = drs(0)("SIG")
                                     Dim imageStream As New MemoryStream(data)
-                                    Dim imageControl As New HtmlImage()
                                     Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
                                     strImg += "<img src='" & dataUrl & "'  height='50' /> <br/>"
                                 End If
@@ -416,7 +414,6 @@ Partial Class LabResult_ResultPrintPreview
                                     If Not IsNothing(drs) AndAlso drs.Count > 0 Then
                                         Dim data As Byte() = drs(0)("SIG")
                                         Dim imageStream As New MemoryStream(data)
-                                        Dim imageControl As New HtmlImage()
                                         Dim dataUrl As String = "data:image/png;base64," & System.Convert.ToBase64String(imageStream.ToArray(), 0, imageStream.ToArray().Length)
                                         strImg += "<img src='" & dataUrl & "' height='50' /> <br/>"
                                     End If
