@@ -213,7 +213,6 @@ Partial Class LabResult_ResultPrintPreview
                                                 ' no separate image request.
                                                 Dim StrSig As Byte() = SignRow(0)("SIG")
                                                 Dim ms As New MemoryStream(StrSig)
-                                                Dim url As New HtmlImage
                                                 Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
 
                                                 strSign += "<img src='" + imageString + "' height='50' /> <br/>"
@@ -243,9 +242,7 @@ Partial Class LabResult_ResultPrintPreview
                 If Not IsNothing(dtLeftOverMenuPer) Then
                     If dtLeftOverMenuPer.Rows.Count > 0 Then
 
-                        Dim dt As Integer
-                        dt = dtLeftOverMenuPer.Select("[CMENU_UNIQUEID]='" + "SIGNATURE" + "'").Count
-                        If dt > 0 Then
+                        If dtLeftOverMenuPer.Select("[CMENU_UNIQUEID]='" + "SIGNATURE" + "'").Count > 0 Then
 
                         Else
                             strSign = ltcDescs
