@@ -33,20 +33,20 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawSerologyTest(ByRef FileData As String, ByVal BmcSlno As String, ByVal Bmccnt As String, ByVal MastPdCode As String, ByVal pd_Code As String)
 
         Dim gFun As New GenFunction
-        Dim lsnCillBll As New LabResultBLL
+        Dim resultBll As New LabResultBLL
 
 
         Dim dtSeromaste As New DataTable
-        Dim dtpatMaster As New DataTable
+        Dim dtAntibiotics As New DataTable
 
         Try
-            dtSeromaste = lsnCillBll.GetMicroscopyMaster(BmcSlno.Trim, Bmccnt.Trim, pd_Code.Trim, "P"c)
+            dtSeromaste = resultBll.GetMicroscopyMaster(BmcSlno.Trim, Bmccnt.Trim, pd_Code.Trim, "P"c)
 
-            dtpatMaster = lsnCillBll.GetAntibioticsForResult(BmcSlno, Bmccnt, pd_Code, "P"c)
+            dtAntibiotics = resultBll.GetAntibioticsForResult(BmcSlno, Bmccnt, pd_Code, "P"c)
 
             If dtSeromaste.Rows.Count > 0 Then
 
-                Dim dtLabec As DataTable
+                Dim dtLabTech As DataTable
                 Dim dtLTSign As DataTable
                 Dim dtLT As DataTable
 
@@ -115,7 +115,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 ' The table markup is built unencoded, while each cell value is HTML-encoded so
                 ' that stored text cannot change the table structure.
-                If dtpatMaster.Rows.Count > 0 Then
+                If dtAntibiotics.Rows.Count > 0 Then
                     Antibiotics += "<table   style='border: solid 1px black;width:80%;' rules='rows' >" & _
                               "<tr>"
                     Antibiotics += "<th ><b>Name</b></th>"
@@ -123,7 +123,7 @@ Partial Class LabResult_ResultPrintPreview
                     Antibiotics += "<th  ><b>Duration</b></th>" & _
                             "</tr>"
 
-                    For Each dtRow1 As DataRow In dtpatMaster.Rows
+                    For Each dtRow1 As DataRow In dtAntibiotics.Rows
 
                         Antibiotics += "<tr>"
                         Antibiotics = Antibiotics & "<td>" & HttpUtility.HtmlEncode(Convert.ToString(dtRow1.Item("AntbioticsName"))) & "</td>"
@@ -176,7 +176,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 dtLTSign = New LabResultBLL().GetLabTechnicianSignatures("L"c)
 
-                dtLabec = New LabResultBLL().GetLabTechnician("", "")
+                dtLabTech = New LabResultBLL().GetLabTechnician("", "")
                 Dim strSign As String = ""
                 Dim ltcCode As String = ""
                 Dim ltcDesc As String = ""
@@ -190,9 +190,9 @@ Partial Class LabResult_ResultPrintPreview
                 ' ltcDiseg are overwritten, so the qualification and designation always come from
                 ' the last technician matched. ltcDescs gathers every matched name.
                 For i As Integer = 0 To dtLT.Rows.Count - 1
-                    If Not IsNothing(dtLabec) Then
+                    If Not IsNothing(dtLabTech) Then
 
-                        Dim Row1() As DataRow = dtLabec.Select("[LT_CODE]='" + dtLT.Rows(i)("LT_CODE").ToString + "'")
+                        Dim Row1() As DataRow = dtLabTech.Select("[LT_CODE]='" + dtLT.Rows(i)("LT_CODE").ToString + "'")
 
                         If Not IsNothing(Row1) Then
                             If (Row1.Count > 0) Then
@@ -235,14 +235,14 @@ Partial Class LabResult_ResultPrintPreview
                 ' The SIGNATURE menu permission decides the signature block. With it, every
                 ' technician's image and name stays; without it, or with no or an empty
                 ' permission table, the block becomes the matched technicians' names only.
-                Dim dtLeftOverMenuPer As DataTable
+                Dim dtMenu As DataTable
                 Dim menuBll As New MenuBLL
-                dtLeftOverMenuPer = menuBll.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                dtMenu = menuBll.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
 
-                If Not IsNothing(dtLeftOverMenuPer) Then
-                    If dtLeftOverMenuPer.Rows.Count > 0 Then
+                If Not IsNothing(dtMenu) Then
+                    If dtMenu.Rows.Count > 0 Then
 
-                        If dtLeftOverMenuPer.Select("[CMENU_UNIQUEID]='" + "SIGNATURE" + "'").Count > 0 Then
+                        If dtMenu.Select("[CMENU_UNIQUEID]='" + "SIGNATURE" + "'").Count > 0 Then
 
                         Else
                             strSign = ltcDescs
