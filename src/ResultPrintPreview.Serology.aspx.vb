@@ -211,8 +211,8 @@ Partial Class LabResult_ResultPrintPreview
                                                 ' The stored signature bytes are written inline as a
                                                 ' base64 data URI at 50 px height, so the HTML needs
                                                 ' no separate image request.
-                                                Dim StrSig As Byte() = SignRow(0)("SIG")
-                                                Dim ms As New MemoryStream(StrSig)
+                                                Dim SigBytes As Byte() = SignRow(0)("SIG")
+                                                Dim ms As New MemoryStream(SigBytes)
                                                 Dim imageString As String = "data:image/png;base64," + Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
 
                                                 strSign += "<img src='" + imageString + "' height='50' /> <br/>"
