@@ -423,12 +423,10 @@ Partial Public Class LabResult_ResultPrintPreview
                                 If Not (IsNothing(findrow2)) AndAlso (findrow2.Count > 0) Then
                                     Dim bytes As Byte()
                                     bytes = DirectCast(findrow2(0)("SIG"), Byte())
-                                    Dim img As System.Web.UI.HtmlControls.HtmlImage
 
                                     Dim base64String As String
                                     Dim ms As System.IO.MemoryStream
                                     ms = New System.IO.MemoryStream(bytes)
-                                    img = New System.Web.UI.HtmlControls.HtmlImage()
 
 
                                     ' The stored signature bytes are inlined as a base64 data URI,
