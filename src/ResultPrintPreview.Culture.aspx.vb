@@ -444,11 +444,10 @@ Partial Public Class LabResult_ResultPrintPreview
                 ' The signature images are kept only when the user's menu data has a SIGNATURE
                 ' entry. Otherwise, or when the menu table is missing or has no rows, the text
                 ' becomes the matched technicians' names alone.
-                Dim FormVeri As DataTable = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
-                If Not IsNothing(FormVeri) Then
-                    If FormVeri.Rows.Count > 0 Then
-                        Dim FormVerifyRows As Integer = FormVeri.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If FormVerifyRows > 0 Then
+                Dim UserMenu As DataTable = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                If Not IsNothing(UserMenu) Then
+                    If UserMenu.Rows.Count > 0 Then
+                        If UserMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count > 0 Then
 
                         Else
                             NewDrSignature = LabTechNames
