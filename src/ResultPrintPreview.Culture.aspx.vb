@@ -44,7 +44,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim UniqueLTCcode As DataTable = New DataView(GenInfo).ToTable(True, "LT_CODE")
                 Dim TestGroup As String
                 Dim AntibioticsDet As String
-                Dim TestList As String
+                Dim SensitivityLegend As String
                 Dim AntiHead As String
 
                 Dim Growth1 As String
@@ -275,7 +275,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Growth4]", Growth4)
 
                 AntibioticsDet = ""
-                TestList = ""
+                SensitivityLegend = ""
                 AntiHead = ""
 
                 ' The sensitivity table comes from its own query. It is independent of the
@@ -372,11 +372,11 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' opened. The two strings are only well formed when joined in that order. The
                     ' colspan of 12 matches the header: Antibiotic, four organism columns and
                     ' Min.Zone, twice over.
-                    TestList &= "<tr><td colspan='12'><b>Sensitivity Code:</b>&nbsp;&nbsp;&nbsp;<b>S=Sensitive</b>&nbsp;&nbsp;<b>MS=Moderately Sensitive</b>&nbsp;&nbsp;<b>R=Resistant</b></td></tr></tbody></table>"
+                    SensitivityLegend &= "<tr><td colspan='12'><b>Sensitivity Code:</b>&nbsp;&nbsp;&nbsp;<b>S=Sensitive</b>&nbsp;&nbsp;<b>MS=Moderately Sensitive</b>&nbsp;&nbsp;<b>R=Resistant</b></td></tr></tbody></table>"
 
                 End If
                 FileData = FileData.Replace("[AntiHead]", AntiHead)
-                FileData = FileData.Replace("[AntibioticRanges]", AntibioticsDet + TestList)
+                FileData = FileData.Replace("[AntibioticRanges]", AntibioticsDet + SensitivityLegend)
 
                 Dim Cmnts As String
                 Cmnts = ""
