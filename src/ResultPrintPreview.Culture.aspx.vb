@@ -24,8 +24,8 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawCultureResultTest(bmcSlno As String, bmccnt As String, mastpdcode As String, pdcode As String, ByRef FileData As String)
         Dim objGen As GenFunction = New GenFunction()
         Dim objlabresult As New LabResultBLL()
-        Dim GenInfo As DataTable = New DataTable
-        Dim DtAntibiotics As DataTable = New DataTable
+        Dim GenInfo As DataTable
+        Dim DtAntibiotics As DataTable
 
         Try
 
