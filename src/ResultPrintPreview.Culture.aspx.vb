@@ -388,13 +388,13 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Comments]", HtmlText(Cmnts))
                 Dim LabTech As String
                 Dim LabTechNames As String
-                Dim LabTechRole As String
+                Dim LabTechQualification As String
                 Dim Desig As String
                 Dim Signaturelist As DataTable
                 Dim LabTechList As DataTable
                 Dim NewDrSignature As String
                 NewDrSignature = ""
-                LabTechRole = ""
+                LabTechQualification = ""
 
                 LabTech = ""
                 LabTechNames = ""
@@ -416,7 +416,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         findrow = LabTechList.Select("[LT_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
                         If Not (IsNothing(findrow)) AndAlso (findrow.Count > 0) Then
                             LabTech = HtmlText(findrow(0)("LTC_DESC"))
-                            LabTechRole = HtmlText(findrow(0)("LTC_QUALIFICATION"))
+                            LabTechQualification = HtmlText(findrow(0)("LTC_QUALIFICATION"))
                             Desig = HtmlText(findrow(0)("LTC_DESG"))
                             If Not IsNothing(Signaturelist) AndAlso Signaturelist.Rows.Count > 0 Then
                                 findrow2 = Signaturelist.Select("[DO_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
@@ -463,7 +463,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
                 FileData = FileData.Replace("[LabTechnician]", NewDrSignature.ToString())
-                FileData = FileData.Replace("[LabTechQualification]", LabTechRole.ToString())
+                FileData = FileData.Replace("[LabTechQualification]", LabTechQualification.ToString())
                 FileData = FileData.Replace("[LabTechDesig]", Desig.ToString())
 
             Else
