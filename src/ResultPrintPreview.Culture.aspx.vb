@@ -24,8 +24,8 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawCultureResultTest(bmcSlno As String, bmccnt As String, mastpdcode As String, pdcode As String, ByRef FileData As String)
         Dim objGen As GenFunction = New GenFunction()
         Dim objlabresult As New LabResultBLL()
-        Dim GenInfo As DataTable = New DataTable
-        Dim DtAntibiotics As DataTable = New DataTable
+        Dim GenInfo As DataTable
+        Dim DtAntibiotics As DataTable
 
         Try
 
@@ -44,7 +44,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 Dim UniqueLTCcode As DataTable = New DataView(GenInfo).ToTable(True, "LT_CODE")
                 Dim TestGroup As String
                 Dim AntibioticsDet As String
-                Dim TestList As String
+                Dim SensitivityLegend As String
                 Dim AntiHead As String
 
                 Dim Growth1 As String
@@ -275,7 +275,7 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Growth4]", Growth4)
 
                 AntibioticsDet = ""
-                TestList = ""
+                SensitivityLegend = ""
                 AntiHead = ""
 
                 ' The sensitivity table comes from its own query. It is independent of the
@@ -372,11 +372,11 @@ Partial Public Class LabResult_ResultPrintPreview
                     ' opened. The two strings are only well formed when joined in that order. The
                     ' colspan of 12 matches the header: Antibiotic, four organism columns and
                     ' Min.Zone, twice over.
-                    TestList &= "<tr><td colspan='12'><b>Sensitivity Code:</b>&nbsp;&nbsp;&nbsp;<b>S=Sensitive</b>&nbsp;&nbsp;<b>MS=Moderately Sensitive</b>&nbsp;&nbsp;<b>R=Resistant</b></td></tr></tbody></table>"
+                    SensitivityLegend &= "<tr><td colspan='12'><b>Sensitivity Code:</b>&nbsp;&nbsp;&nbsp;<b>S=Sensitive</b>&nbsp;&nbsp;<b>MS=Moderately Sensitive</b>&nbsp;&nbsp;<b>R=Resistant</b></td></tr></tbody></table>"
 
                 End If
                 FileData = FileData.Replace("[AntiHead]", AntiHead)
-                FileData = FileData.Replace("[AntibioticRanges]", AntibioticsDet + TestList)
+                FileData = FileData.Replace("[AntibioticRanges]", AntibioticsDet + SensitivityLegend)
 
                 Dim Cmnts As String
                 Cmnts = ""
@@ -388,13 +388,13 @@ Partial Public Class LabResult_ResultPrintPreview
                 FileData = FileData.Replace("[Comments]", HtmlText(Cmnts))
                 Dim LabTech As String
                 Dim LabTechNames As String
-                Dim LabTechRole As String
+                Dim LabTechQualification As String
                 Dim Desig As String
                 Dim Signaturelist As DataTable
                 Dim LabTechList As DataTable
                 Dim NewDrSignature As String
                 NewDrSignature = ""
-                LabTechRole = ""
+                LabTechQualification = ""
 
                 LabTech = ""
                 LabTechNames = ""
@@ -416,19 +416,17 @@ Partial Public Class LabResult_ResultPrintPreview
                         findrow = LabTechList.Select("[LT_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
                         If Not (IsNothing(findrow)) AndAlso (findrow.Count > 0) Then
                             LabTech = HtmlText(findrow(0)("LTC_DESC"))
-                            LabTechRole = HtmlText(findrow(0)("LTC_QUALIFICATION"))
+                            LabTechQualification = HtmlText(findrow(0)("LTC_QUALIFICATION"))
                             Desig = HtmlText(findrow(0)("LTC_DESG"))
                             If Not IsNothing(Signaturelist) AndAlso Signaturelist.Rows.Count > 0 Then
                                 findrow2 = Signaturelist.Select("[DO_CODE]='" & UniqueLTCcode.Rows(i)("LT_CODE").ToString() & "'")
                                 If Not (IsNothing(findrow2)) AndAlso (findrow2.Count > 0) Then
                                     Dim bytes As Byte()
                                     bytes = DirectCast(findrow2(0)("SIG"), Byte())
-                                    Dim img As System.Web.UI.HtmlControls.HtmlImage
 
                                     Dim base64String As String
                                     Dim ms As System.IO.MemoryStream
                                     ms = New System.IO.MemoryStream(bytes)
-                                    img = New System.Web.UI.HtmlControls.HtmlImage()
 
 
                                     ' The stored signature bytes are inlined as a base64 data URI,
@@ -446,11 +444,10 @@ Partial Public Class LabResult_ResultPrintPreview
                 ' The signature images are kept only when the user's menu data has a SIGNATURE
                 ' entry. Otherwise, or when the menu table is missing or has no rows, the text
                 ' becomes the matched technicians' names alone.
-                Dim FormVeri As DataTable = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
-                If Not IsNothing(FormVeri) Then
-                    If FormVeri.Rows.Count > 0 Then
-                        Dim FormVerifyRows As Integer = FormVeri.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count
-                        If FormVerifyRows > 0 Then
+                Dim UserMenu As DataTable = New MenuBLL().GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
+                If Not IsNothing(UserMenu) Then
+                    If UserMenu.Rows.Count > 0 Then
+                        If UserMenu.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count > 0 Then
 
                         Else
                             NewDrSignature = LabTechNames
@@ -466,7 +463,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
                 FileData = FileData.Replace("[LabTechnician]", NewDrSignature.ToString())
-                FileData = FileData.Replace("[LabTechQualification]", LabTechRole.ToString())
+                FileData = FileData.Replace("[LabTechQualification]", LabTechQualification.ToString())
                 FileData = FileData.Replace("[LabTechDesig]", Desig.ToString())
 
             Else

@@ -20,14 +20,11 @@ Partial Class LabResult_ResultPrintPreview
     Private Function DrawImmunologyTest(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal pdcodesub As String) As String
         Dim strTblLbbc As New System.Text.StringBuilder
         Dim results As DataTable
-        Dim maincategory As Boolean
-        Dim subCategory As Boolean
-        Dim generalTest As Boolean
         Dim groupcode As String
         Dim testname As String
 
-        Dim objsetBllS As LABParameterSettingDTO
-        objsetBllS = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
+        Dim labParameters As LABParameterSettingDTO
+        labParameters = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
 
         Dim objresultBLL As New LabResultBLL
         Try
@@ -48,15 +45,9 @@ Partial Class LabResult_ResultPrintPreview
             strTblLbbc.AppendLine("</tr>")
 
             'Initialize
-            maincategory = False
-            subCategory = False
-            generalTest = False
             groupcode = ""
             results = New LabResultBLL().GetResult(bmcslno, bmccnt, pdcode, pdcodesub, "N")
-            Dim lolim As Decimal = 0.0
-            Dim hilim As Decimal = 0.0
             testname = ""
-            Dim showtestname As String = ""
 
             ' When GetResult returns Nothing or no rows, the loop is skipped and no Replace runs.
             ' The title is then written with the literal [ResultGroup] token, followed by a table
@@ -107,7 +98,6 @@ Partial Class LabResult_ResultPrintPreview
 
                         Dim predsub As String = ""
                         Dim subtests As String = ""
-                        Dim ctr As Integer = 0
                         ' Test groups are matched to the current result group by PG_CODE in a
                         ' DataTable filter expression, with the code placed between single quotes
                         ' as a string literal.
@@ -453,12 +443,11 @@ Partial Class LabResult_ResultPrintPreview
                                     ' An interpretation row needs all three switches to be "Y":
                                     ' the ShowInterpretation setting, the request flag and the
                                     ' test's own PDC_INTERPRETATIONSTATUS.
-                                    If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                        Dim dtlinpt As New DataTable()
+                                    If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
                                         ' Interpretations are fetched through the single
                                         ' objresultBLL created at the top, while result and range
                                         ' lookups each create a new LabResultBLL.
-                                        dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                        Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                         ' Only the first interpretation row is printed. An empty
                                         ' table prints nothing, and the next test follows
                                         ' directly.
@@ -707,9 +696,8 @@ Partial Class LabResult_ResultPrintPreview
                                     Else
                                         showIntprtn = "Y"
                                     End If
-                                    If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                        Dim dtlinpt As New DataTable()
-                                        dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                    If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                        Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                         If dtlinpt.Rows.Count > 0 Then
                                             strTblLbbc.AppendLine("<tr>")
                                             strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
@@ -761,7 +749,6 @@ Partial Class LabResult_ResultPrintPreview
 
                         Dim predsub As String = ""
                         Dim subtests As String = ""
-                        Dim ctr As Integer = 0
                         ' Every distinct subgroup of the current group is visited here.
                         For Each rwtestsub As DataRow In dtlTestSubGroupResults.Select("[PG_CODE]='" & row("PG_CODE") & "'")
 
@@ -1020,9 +1007,8 @@ Partial Class LabResult_ResultPrintPreview
                                 Else
                                     showIntprtn = "Y"
                                 End If
-                                If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                    Dim dtlinpt As New DataTable()
-                                    dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                    Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
                                         strTblLbbc.AppendLine("<tr>")
                                         strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
@@ -1260,9 +1246,8 @@ Partial Class LabResult_ResultPrintPreview
                                 Else
                                     showIntprtn = "Y"
                                 End If
-                                If objsetBllS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
-                                    Dim dtlinpt As New DataTable()
-                                    dtlinpt = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
+                                If labParameters.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" AndAlso rows("PDC_INTERPRETATIONSTATUS") = "Y" Then
+                                    Dim dtlinpt As DataTable = objresultBLL.GetInterPretation(rows("bmc_slno"), rows("bmc_cnt"), rows("pd_code"), rows("tsc_pdcodesub"), "N", "Y", "N")
                                     If dtlinpt.Rows.Count > 0 Then
                                         strTblLbbc.AppendLine("<tr>")
                                         strTblLbbc.AppendLine("<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>")
