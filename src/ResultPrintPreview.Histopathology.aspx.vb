@@ -445,8 +445,7 @@ Partial Class LabResult_ResultPrintPreview
                     End If
 
                 Next
-                Dim BoolFlagDoc As String = ""
-                Dim strVerCnt As String = ""
+                Dim VerifiedDoctors As String = ""
                 Dim VeriQuali As String = ""
                 Dim VeriDesg As String = ""
                 If Not dtDoccode Is Nothing Then
@@ -466,26 +465,25 @@ Partial Class LabResult_ResultPrintPreview
                                 Dim VerifiedBy As String = Server.HtmlEncode(docRow("FCHECKDOCTOR").ToString)
                                 VeriQuali = Server.HtmlEncode(docRow("DOC_QUAL").ToString)
                                 VeriDesg = Server.HtmlEncode(docRow("DTC_DESC").ToString)
-                                Dim VeriGoPhone As String = docRow("ALIASNAME").ToString
                                 If Not IsNothing(foundRows) AndAlso foundRows.Count > 0 Then
                                     Dim data As Byte() = foundRows(0)("SIG")
                                     Dim ms As MemoryStream = New MemoryStream(data)
                                     Dim DocSign As HtmlImage = New HtmlImage
                                     Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
-                                    BoolFlagDoc = BoolFlagDoc & "<img src='" & Signature & "'  height='50' /> <br/>"
-                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & " <br/>"
+                                    VerifiedDoctors = VerifiedDoctors & "<img src='" & Signature & "'  height='50' /> <br/>"
+                                    VerifiedDoctors = VerifiedDoctors & "" & VerifiedBy & " <br/>"
                                 Else
-                                    BoolFlagDoc = BoolFlagDoc & "" & VerifiedBy & " <br/>"
+                                    VerifiedDoctors = VerifiedDoctors & "" & VerifiedBy & " <br/>"
                                 End If
                             End If
                         Next
-                        If BoolFlagDoc.Length = 0 Then
+                        If VerifiedDoctors.Length = 0 Then
                             FileData = FileData.Replace("[VerifiedDoctor]", "")
                             FileData = FileData.Replace("[VerifiedDocQual]", "")
                             FileData = FileData.Replace("[VerifiedDocDesig]", "")
 
                         Else
-                            FileData = FileData.Replace("[VerifiedDoctor]", BoolFlagDoc.ToString)
+                            FileData = FileData.Replace("[VerifiedDoctor]", VerifiedDoctors)
                             FileData = FileData.Replace("[VerifiedDocQual]", VeriQuali)
                             FileData = FileData.Replace("[VerifiedDocDesig]", VeriDesg)
                         End If
