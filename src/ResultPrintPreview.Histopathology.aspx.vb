@@ -21,7 +21,7 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawHistopathologyresult(ByRef FileData As String, ByVal BmcSlno As String, ByVal Bmccnt As String, ByVal MastPdCode As String, ByVal pd_Code As String)
         Dim objGenFun As New GenFunction
         Dim _lab As New Cylaza.Mediware.CAS.Domain.LabResultBLL
-        Dim ds As New DataTable()
+        Dim ds As DataTable
         Try
 
             ds = _lab.GetHistoPathologyResult(BmcSlno.Trim, pd_Code.Trim, Bmccnt, "P")
@@ -63,7 +63,7 @@ Partial Class LabResult_ResultPrintPreview
 
                 FileData = FileData.Replace("[TestGroup]", TestGroup)
                 'For Print Status
-                Dim dtSettings As New DataTable
+                Dim dtSettings As DataTable
                 dtSettings = _lab.GetHistopathologySettings()
 
                 If IsDBNull(ds.Rows(0)("HPD_COLLECT")) Then
