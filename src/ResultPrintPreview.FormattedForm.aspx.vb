@@ -34,7 +34,7 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawFormattedFormTest(ByVal BmcSlno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef FileData As String)
 
         Dim objResult As New LabResultBLL
-        Dim dtmain As New DataTable
+        Dim dtmain As DataTable
         Dim dtTestList As DataTable
         Dim dtLabSignList As DataTable
         Dim dtinterpretation As DataTable

@@ -380,9 +380,8 @@ Partial Public Class LabResult_ResultPrintPreview
     ''' [LabTechDesig] stay.
     ''' </summary>
     Private Sub DrawFreeFormResult(ByVal Bmc_Slno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String)
-        Dim genFun As New GenFunction
         Dim labbll As New Cylaza.Mediware.CAS.Domain.LabResultBLL()
-        Dim dtResult As New DataTable
+        Dim dtResult As DataTable
         Dim raa As New Cylaza.Mediware.CAS.Core.FreeFormDTO
 
         Try
