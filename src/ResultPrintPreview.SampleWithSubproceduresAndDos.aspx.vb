@@ -11,12 +11,12 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawSamplewithsubprocedures(ByVal DtData As DataTable, ByRef _FileData As String, ByVal PgCode As String)
         Dim dv As DataView = New DataView(DtData)
         Dim DISTINCTbmcslno As Boolean = True
-        Dim temp2 As String
+        Dim bmcslnoList As String
         Dim tempbmcslno As DataTable
         Dim temppdcode As DataTable
         Dim tmpscpdcode As DataTable
         Dim delimeters() As Char
-        Dim tmpslno As String
+        Dim pdcodeList As String
         Dim tmppdcode As String
         Dim tmpscpdcdoe As String
         Dim strbuild As StringBuilder
@@ -35,22 +35,22 @@ Partial Class LabResult_ResultPrintPreview
         ' "'T1','T2'". The same value can repeat in a single list.
         tempbmcslno = dv.ToTable(DISTINCTbmcslno, "BMC_SLNO", "PD_CODE", "SMC_TSCPDCODE")
 
-        temp2 = ""
-        tmpslno = ""
+        bmcslnoList = ""
+        pdcodeList = ""
         tmppdcode = ""
 
         Dim arow As DataRow
         For Each arow In tempbmcslno.Rows
-            temp2 = temp2 & "'" & arow("BMC_SLNO") & "',"
-            tmpslno = tmpslno & "'" & arow("PD_CODE") & "',"
+            bmcslnoList = bmcslnoList & "'" & arow("BMC_SLNO") & "',"
+            pdcodeList = pdcodeList & "'" & arow("PD_CODE") & "',"
             tmpscpdcdoe = tmpscpdcdoe & "'" & arow("SMC_TSCPDCODE") & "',"
         Next
         delimeters = New Char() {","}
-        temp2 = temp2.TrimEnd(delimeters)
-        tmpslno = tmpslno.TrimEnd(delimeters)
+        bmcslnoList = bmcslnoList.TrimEnd(delimeters)
+        pdcodeList = pdcodeList.TrimEnd(delimeters)
         tmpscpdcdoe = tmpscpdcdoe.TrimEnd(delimeters)
 
-        Dim dtbl As DataTable = New LabResultBLL().GetSampleCollectionDataForPrint(temp2, tmpslno, tmpscpdcdoe)
+        Dim dtbl As DataTable = New LabResultBLL().GetSampleCollectionDataForPrint(bmcslnoList, pdcodeList, tmpscpdcdoe)
         strbuild = New StringBuilder()
 
         strbuild.AppendLine("<table width='100%' style='font-size: 50px !important;' class='LBBTable sampletbl' cellpadding='2' cellspacing='2'>")
@@ -364,10 +364,10 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawSampleforDos(ByVal DtData As DataTable, ByRef _FileData As String)
         Dim dv As DataView = New DataView(DtData)
         Dim DISTINCTbmcslno As Boolean = True
-        Dim temp2 As String
+        Dim bmcslnoList As String
         Dim tempbmcslno As DataTable
         Dim delimeters() As Char
-        Dim tmpslno As String
+        Dim pdcodeList As String
         Dim tmppdcode As String
         Dim tmpscpdcdoe As String
         Dim strbuild As StringBuilder
@@ -382,22 +382,22 @@ Partial Class LabResult_ResultPrintPreview
 
         tempbmcslno = dv.ToTable(DISTINCTbmcslno, "BMC_SLNO", "PD_CODE", "SMC_TSCPDCODE")
 
-        temp2 = ""
-        tmpslno = ""
+        bmcslnoList = ""
+        pdcodeList = ""
         tmppdcode = ""
 
         Dim arow As DataRow
         For Each arow In tempbmcslno.Rows
-            temp2 = temp2 & "'" & arow("BMC_SLNO") & "',"
-            tmpslno = tmpslno & "'" & arow("PD_CODE") & "',"
+            bmcslnoList = bmcslnoList & "'" & arow("BMC_SLNO") & "',"
+            pdcodeList = pdcodeList & "'" & arow("PD_CODE") & "',"
             tmpscpdcdoe = tmpscpdcdoe & "'" & arow("SMC_TSCPDCODE") & "',"
         Next
         delimeters = New Char() {","}
-        temp2 = temp2.TrimEnd(delimeters)
-        tmpslno = tmpslno.TrimEnd(delimeters)
+        bmcslnoList = bmcslnoList.TrimEnd(delimeters)
+        pdcodeList = pdcodeList.TrimEnd(delimeters)
         tmpscpdcdoe = tmpscpdcdoe.TrimEnd(delimeters)
 
-        Dim dtbl As DataTable = New LabResultBLL().GetSampleCollectionDataForPrint(temp2, tmpslno, tmpscpdcdoe)
+        Dim dtbl As DataTable = New LabResultBLL().GetSampleCollectionDataForPrint(bmcslnoList, pdcodeList, tmpscpdcdoe)
         strbuild = New StringBuilder()
 
         strbuild.AppendLine("<table width='100%' class='LBBTable' cellpadding='2' cellspacing='0'>")
