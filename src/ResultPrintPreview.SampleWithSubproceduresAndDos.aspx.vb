@@ -264,12 +264,12 @@ Partial Class LabResult_ResultPrintPreview
                                 _FileData = _FileData.Replace("[Bed #]", "Bed #")
                                 _FileData = _FileData.Replace("[:]", ":")
                                 _FileData = _FileData.Replace("[BedNo]", HttpUtility.HtmlEncode(CStr(ptno.Rows(p)("BDC_NO"))))
-                                Dim tmpInBedIngoBLL As DataTable = New InPatientBLL().GetPatientBedInfoById(ipcode, "")
-                                If IsNothing(tmpInBedIngoBLL) = False Then
-                                    If tmpInBedIngoBLL.Rows.Count > 0 Then
+                                Dim dtBedInfo As DataTable = New InPatientBLL().GetPatientBedInfoById(ipcode, "")
+                                If IsNothing(dtBedInfo) = False Then
+                                    If dtBedInfo.Rows.Count > 0 Then
                                         _FileData = _FileData.Replace("[NURSTATION]", "Nursing Station ")
                                         _FileData = _FileData.Replace("[:]", ":")
-                                        _FileData = _FileData.Replace("[NURSINGSTATION]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(tmpInBedIngoBLL.Rows(0).Item("Nursing_Station")) = False, tmpInBedIngoBLL.Rows(0).Item("Nursing_Station"), ""))))
+                                        _FileData = _FileData.Replace("[NURSINGSTATION]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(dtBedInfo.Rows(0).Item("Nursing_Station")) = False, dtBedInfo.Rows(0).Item("Nursing_Station"), ""))))
                                     Else
                                         _FileData = _FileData.Replace("[NURSTATION]", " ")
                                         _FileData = _FileData.Replace("[:]", "")
