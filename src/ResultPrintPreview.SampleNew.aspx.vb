@@ -65,7 +65,6 @@ Partial Public Class LabResult_ResultPrintPreview
                     Dim Sw As New System.IO.StringWriter
                     Dim Hw As New HtmlTextWriter(Sw)
                     _page.RenderControl(Hw)
-                    Dim sr As New StringReader(Sw.ToString())
                     Dim cssResolver As New iTextSharp.tool.xml.css.StyleAttrCSSResolver()
                     Dim cssFile As [Object] = New [Object]()
 
@@ -96,9 +95,9 @@ Partial Public Class LabResult_ResultPrintPreview
                     Dim pipeln As IPipeline = New CssResolverPipeline(cssResolver, New HtmlPipeline(htmlContext, New PdfWriterPipeline(MyDocument, writer)))
                     Dim worker As New XMLWorker(pipeln, True)
 
-                    Dim MyPage As XMLParser = New XMLParser(True, worker)
-                    MyPage.Parse(New StringReader(Sw.ToString()))
-                    MyPage.Flush()
+                    Dim parser As XMLParser = New XMLParser(True, worker)
+                    parser.Parse(New StringReader(Sw.ToString()))
+                    parser.Flush()
                 End If
             Next
             ' The comparison is exact and case-sensitive. The open action has to be set before
