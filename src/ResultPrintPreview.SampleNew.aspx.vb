@@ -135,26 +135,26 @@ Partial Public Class LabResult_ResultPrintPreview
         Dim DtSampleData As DataTable = DtDistinctColumns.AsEnumerable().Where(Function(r) r.Field(Of String)("BMC_SLNO") = bill).CopyToDataTable
 
         Dim _bill As String = ""
-        Dim _tsc As String = ""
-        Dim _part As String = ""
+        Dim _pdcode As String = ""
+        Dim _sampleCode As String = ""
 
         For Each _row As DataRow In DtSampleData.Rows
             ' Builds quoted, comma-separated lists. For example, rows (B1,T1,P1) and (B1,T2,P2)
-            ' give _bill "'B1','B1'" and _tsc "'T1','T2'".
+            ' give _bill "'B1','B1'" and _pdcode "'T1','T2'".
             _bill += "'" & _row.Item("BMC_SLNO") & "',"
-            _tsc += "'" & _row.Item("PD_CODE") & "',"
-            _part += "'" & _row.Item("SMC_TSCPDCODE") & "',"
+            _pdcode += "'" & _row.Item("PD_CODE") & "',"
+            _sampleCode += "'" & _row.Item("SMC_TSCPDCODE") & "',"
         Next
 
         Dim pattern() As Char = {","}
         ' Removes only the trailing comma left by the loop above.
         _bill = _bill.TrimEnd(pattern)
-        _tsc = _tsc.TrimEnd(pattern)
-        _part = _part.TrimEnd(pattern)
+        _pdcode = _pdcode.TrimEnd(pattern)
+        _sampleCode = _sampleCode.TrimEnd(pattern)
 
-        Dim bllview As New LabResultBLL()
+        Dim labbll As New LabResultBLL()
 
-        Dim tableresult As DataTable = bllview.GetSampleCollectionDataForPrint(_bill, _tsc, _part)
+        Dim tableresult As DataTable = labbll.GetSampleCollectionDataForPrint(_bill, _pdcode, _sampleCode)
 
         Dim _Samplehtml As New StringBuilder()
         _Samplehtml.AppendLine("<table width='100%' class='LBBTable' cellpadding='2' cellspacing='2'>")
