@@ -103,11 +103,11 @@ sCheckedUserMachineResult = "Y" Then
                 End If
             End If
         Next
-        Dim dtCount As Integer = New LabResultBLL().GetUserRightsCount(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "SIGNATURE")
-        If Not IsNothing(dtCount) Then
+        Dim signatureRightCount As Integer = New LabResultBLL().GetUserRightsCount(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "SIGNATURE")
+        If Not IsNothing(signatureRightCount) Then
             ' Without the SIGNATURE right, all collected images and earlier names are dropped.
             ' Only the last user name found in the loop is printed.
-            If dtCount <= 0 Then
+            If signatureRightCount <= 0 Then
                 _Signature = _User
             End If
         Else
