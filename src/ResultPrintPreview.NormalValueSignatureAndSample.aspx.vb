@@ -125,7 +125,7 @@ sCheckedUserMachineResult = "Y" Then
 
             Dim pdfDoc As New Document(PageSize.A4, 30, 30, 10, 70)
             Dim writer As PdfWriter = PdfWriter.GetInstance(pdfDoc, Response.OutputStream)
-            Dim Watermark As Object
+            Dim pageEvent As Object
 
             Dim samplebackgroundprint As Integer = 0
             samplebackgroundprint = ConfigurationManager.AppSettings("sampleprintwithsubprocedures")
@@ -157,12 +157,12 @@ sCheckedUserMachineResult = "Y" Then
             pdfDoc.AddTitle("Sample Print")
 
             If samplebackgroundprint = 1 Then
-                Watermark = New PDFFooter("F")
+                pageEvent = New PDFFooter("F")
             Else
-                Watermark = New PDFFooter("T")
+                pageEvent = New PDFFooter("T")
             End If
             ' The page event is attached before the document is opened so it runs on every page.
-            writer.PageEvent = Watermark
+            writer.PageEvent = pageEvent
 
             If samplebackgroundprint = 1 Then
                 For i = 0 To dtlabresult.Rows.Count - 1
@@ -182,7 +182,7 @@ sCheckedUserMachineResult = "Y" Then
 
                     DrawSamplewithsubprocedures(DtData, _FileData, dtlabresult.Rows(i)("PG_CODE"))
                     div.Text = _FileData
-                    If pdfDoc.IsOpen() Then Watermark.newPage(pdfDoc) Else pdfDoc.Open()
+                    If pdfDoc.IsOpen() Then pageEvent.newPage(pdfDoc) Else pdfDoc.Open()
                     ' Relative image paths become physical paths under the site root so images
                     ' load from disk while the PDF is built.
                     div.Text = div.Text.Replace("../Img/", System.Web.HttpContext.Current.Server.MapPath("~") & "/LabResult/Img/")
