@@ -190,7 +190,6 @@ sCheckedUserMachineResult = "Y" Then
                     Dim sw As New StringWriter()
                     Dim hw As New HtmlTextWriter(sw)
                     div.RenderControl(hw)
-                    Dim reader As New StringReader(sw.ToString())
                     Dim cssResolver As New StyleAttrCSSResolver()
                     Dim css As Object = New Object
                     ' Print.css wins when present and CommonStyles.css is the fallback. If neither
@@ -260,7 +259,6 @@ sCheckedUserMachineResult = "Y" Then
                 Dim sw As New StringWriter()
                 Dim hw As New HtmlTextWriter(sw)
                 div.RenderControl(hw)
-                Dim reader As New StringReader(sw.ToString())
                 Dim cssResolver As New StyleAttrCSSResolver()
                 Dim css As Object = New Object
                 If File.Exists(Server.MapPath("~") & "/LabResult/css/Print.css") Then
