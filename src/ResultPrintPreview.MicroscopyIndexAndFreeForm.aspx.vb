@@ -278,8 +278,6 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim Doc As New Document(iTextSharp.text.PageSize.A4, 30.0F, 30.0F, 10.0F, 70.0F)
             Dim instance As pdf.PdfWriter = pdf.PdfWriter.GetInstance(Doc, Response.OutputStream)
             instance.PageEvent = New PDFFooter("T")
-            Dim textEncoding As New UTF8Encoding()
-            Dim htmlContent As String = "abcd"
 
             Dim ModuleName As String
             Dim objStreamReader As StreamReader
@@ -330,8 +328,6 @@ Partial Public Class LabResult_ResultPrintPreview
             ' Rendering the Literal yields its text as-is, and this string is what the parser
             ' reads.
             ltDestPath.RenderControl(htmlWrite)
-
-            Dim stringReader = New StringReader(stringWrite.ToString())
 
             Dim cssResolver = New StyleAttrCSSResolver()
             ' Styles from CommonStyles.css are applied by the CSS stage, which runs before the
