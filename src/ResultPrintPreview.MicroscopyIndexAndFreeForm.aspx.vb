@@ -378,16 +378,16 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawFreeFormResult(ByVal Bmc_Slno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String)
         Dim labbll As New Cylaza.Mediware.CAS.Domain.LabResultBLL()
         Dim dtResult As DataTable
-        Dim raa As New Cylaza.Mediware.CAS.Core.FreeFormDTO
+        Dim freeFormRequest As New Cylaza.Mediware.CAS.Core.FreeFormDTO
 
         Try
 
-            raa.BMC_CNT = bmccnt.Trim
-            raa.BMC_SLNO = Bmc_Slno.Trim
-            raa.PD_CODE = pdcode.Trim
+            freeFormRequest.BMC_CNT = bmccnt.Trim
+            freeFormRequest.BMC_SLNO = Bmc_Slno.Trim
+            freeFormRequest.PD_CODE = pdcode.Trim
             ' Fprint "P" is passed with every request from this page.
-            raa.Fprint = "P"c
-            dtResult = labbll.GetFreeFormResult(raa)
+            freeFormRequest.Fprint = "P"c
+            dtResult = labbll.GetFreeFormResult(freeFormRequest)
 
             If dtResult.Rows.Count > 0 Then
                 Dim testGroupName = ""
