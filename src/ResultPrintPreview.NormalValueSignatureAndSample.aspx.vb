@@ -191,7 +191,7 @@ sCheckedUserMachineResult = "Y" Then
                     Dim hw As New HtmlTextWriter(sw)
                     div.RenderControl(hw)
                     Dim cssResolver As New StyleAttrCSSResolver()
-                    Dim css As Object = New Object
+                    Dim css As Object
                     ' Print.css wins when present and CommonStyles.css is the fallback. If neither
                     ' exists, FileStream throws and the exception ends in the log below.
                     If File.Exists(Server.MapPath("~") & "/LabResult/css/Print.css") Then
@@ -260,7 +260,7 @@ sCheckedUserMachineResult = "Y" Then
                 Dim hw As New HtmlTextWriter(sw)
                 div.RenderControl(hw)
                 Dim cssResolver As New StyleAttrCSSResolver()
-                Dim css As Object = New Object
+                Dim css As Object
                 If File.Exists(Server.MapPath("~") & "/LabResult/css/Print.css") Then
                     css = XMLWorkerHelper.GetCSS(New FileStream(Server.MapPath("~") & "/LabResult/css/Print.css", FileMode.Open))
                 Else

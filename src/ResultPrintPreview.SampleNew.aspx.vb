@@ -66,7 +66,7 @@ Partial Public Class LabResult_ResultPrintPreview
                     Dim Hw As New HtmlTextWriter(Sw)
                     _page.RenderControl(Hw)
                     Dim cssResolver As New iTextSharp.tool.xml.css.StyleAttrCSSResolver()
-                    Dim cssFile As [Object] = New [Object]()
+                    Dim cssFile As [Object]
 
                     ' Print.css takes precedence, and CommonStyles.css is used only when it is
                     ' absent.
