@@ -35,11 +35,11 @@ Partial Public Class LabResult_ResultPrintPreview
             If Not IsNothing(interpretations) Then
                 For Each test As InterpretationList In interpretations
                     If test.IntrPrtnStatus <> "Y" Then
-                        Dim dtlinpt As DataTable = New LabResultBLL().GetInterPretation(test.BmcSlno, test.BmcCnt, test.MainTestName, test.TestName, "N", "Y", "N")
-                        If dtlinpt.Rows.Count > 0 Then
+                        Dim dtInterpretation As DataTable = New LabResultBLL().GetInterPretation(test.BmcSlno, test.BmcCnt, test.MainTestName, test.TestName, "N", "Y", "N")
+                        If dtInterpretation.Rows.Count > 0 Then
                             ' The row as DrawImmunologyTest appends it (AppendLine ends each line with
                             ' Environment.NewLine).
-                            LabResult = LabResult.Replace("<tr>" & Environment.NewLine & "<td colspan='4'>" & dtlinpt.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>" & Environment.NewLine & "</tr>" & Environment.NewLine, "")
+                            LabResult = LabResult.Replace("<tr>" & Environment.NewLine & "<td colspan='4'>" & dtInterpretation.Rows(0)("interepretation").ToString.Replace("<", "&lt;").Replace(">", "&gt;") & "</td>" & Environment.NewLine & "</tr>" & Environment.NewLine, "")
                         End If
                     End If
                 Next
@@ -119,9 +119,9 @@ Partial Public Class LabResult_ResultPrintPreview
     Private Sub DrawAddendumData(ByRef FileData As String, ByVal BmcSlno As String, ByVal Bmccnt As String, ByVal MastPdCode As String, ByVal pd_Code As String)
         Dim AddendumEntry As String = ""
         Try
-            Dim ds As DataTable = New LabResultBLL().GetHistoPathologyResult(BmcSlno.Trim, pd_Code.Trim, Bmccnt, "P")
-            If ds.Rows.Count > 0 AndAlso Not IsDBNull(ds.Rows(0)("HPD_ADDENDUMDATE")) Then
-                AddendumEntry = "Addendum entered on " & _genFun.GetDateString(ds.Rows(0)("HPD_ADDENDUMDATE"), "dd/MM/yyyy hh:mm tt")
+            Dim dt As DataTable = New LabResultBLL().GetHistoPathologyResult(BmcSlno.Trim, pd_Code.Trim, Bmccnt, "P")
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("HPD_ADDENDUMDATE")) Then
+                AddendumEntry = "Addendum entered on " & _genFun.GetDateString(dt.Rows(0)("HPD_ADDENDUMDATE"), "dd/MM/yyyy hh:mm tt")
             End If
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
