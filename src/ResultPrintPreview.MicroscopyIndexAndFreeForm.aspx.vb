@@ -278,8 +278,6 @@ Partial Public Class LabResult_ResultPrintPreview
             Dim Doc As New Document(iTextSharp.text.PageSize.A4, 30.0F, 30.0F, 10.0F, 70.0F)
             Dim instance As pdf.PdfWriter = pdf.PdfWriter.GetInstance(Doc, Response.OutputStream)
             instance.PageEvent = New PDFFooter("T")
-            Dim textEncoding As New UTF8Encoding()
-            Dim htmlContent As String = "abcd"
 
             Dim ModuleName As String
             Dim objStreamReader As StreamReader
@@ -331,8 +329,6 @@ Partial Public Class LabResult_ResultPrintPreview
             ' reads.
             ltDestPath.RenderControl(htmlWrite)
 
-            Dim stringReader = New StringReader(stringWrite.ToString())
-
             Dim cssResolver = New StyleAttrCSSResolver()
             ' Styles from CommonStyles.css are applied by the CSS stage, which runs before the
             ' HTML and PDF stages in the pipeline below.
@@ -380,19 +376,18 @@ Partial Public Class LabResult_ResultPrintPreview
     ''' [LabTechDesig] stay.
     ''' </summary>
     Private Sub DrawFreeFormResult(ByVal Bmc_Slno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String)
-        Dim genFun As New GenFunction
         Dim labbll As New Cylaza.Mediware.CAS.Domain.LabResultBLL()
-        Dim dtResult As New DataTable
-        Dim raa As New Cylaza.Mediware.CAS.Core.FreeFormDTO
+        Dim dtResult As DataTable
+        Dim freeFormRequest As New Cylaza.Mediware.CAS.Core.FreeFormDTO
 
         Try
 
-            raa.BMC_CNT = bmccnt.Trim
-            raa.BMC_SLNO = Bmc_Slno.Trim
-            raa.PD_CODE = pdcode.Trim
+            freeFormRequest.BMC_CNT = bmccnt.Trim
+            freeFormRequest.BMC_SLNO = Bmc_Slno.Trim
+            freeFormRequest.PD_CODE = pdcode.Trim
             ' Fprint "P" is passed with every request from this page.
-            raa.Fprint = "P"c
-            dtResult = labbll.GetFreeFormResult(raa)
+            freeFormRequest.Fprint = "P"c
+            dtResult = labbll.GetFreeFormResult(freeFormRequest)
 
             If dtResult.Rows.Count > 0 Then
                 Dim testGroupName = ""
