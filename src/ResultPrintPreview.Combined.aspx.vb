@@ -39,19 +39,19 @@ Partial Class LabResult_ResultPrintPreview
             ' A4 with margins in points: 30 left and right, 10 top, 70 bottom. On 595 x 842 that
             ' leaves a 535 x 762 text area; rotated to 842 x 595, it leaves 782 x 515.
             Dim varmyDocument As Document = New Document(PageSize.A4, 30, 30, 10, 70)
-            Dim blnPortrait As Boolean
-            ' Mode=L turns the page to landscape through blnPortrait. Mode=P, any other value, or
+            Dim blnLandscape As Boolean
+            ' Mode=L turns the page to landscape through blnLandscape. Mode=P, any other value, or
             ' no Mode keeps A4 upright.
             If Not IsNothing(Request("Mode")) Then
                 If (Request("Mode") = "L") Then
-                    blnPortrait = True
+                    blnLandscape = True
                 ElseIf (Request("Mode") = "P") Then
-                    blnPortrait = False
+                    blnLandscape = False
                 End If
             Else
-                blnPortrait = False
+                blnLandscape = False
             End If
-            If blnPortrait Then
+            If blnLandscape Then
                 varmyDocument.SetPageSize(PageSize.A4.Rotate())
             End If
             Dim DV As DataView = New DataView(Dt)
