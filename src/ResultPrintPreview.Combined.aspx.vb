@@ -116,21 +116,21 @@ Partial Class LabResult_ResultPrintPreview
             Dim dtGTT As New ArrayList
             Dim DTstool As New ArrayList
             Dim DTTypeRH As New ArrayList
-            Dim Hosid As String
+            Dim LabCode As String
 
-            Hosid = ""
+            LabCode = ""
             ' The lab outlet comes from session when present and is otherwise looked up from the
             ' hospital code. It selects the lab parameters below.
             If Not IsNothing(Session("LbCode")) Then
-                Hosid = Session("LbCode").ToString.Trim
+                LabCode = Session("LbCode").ToString.Trim
             Else
-                Hosid = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString.Trim()).Trim()
+                LabCode = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString.Trim()).Trim()
             End If
 
             Dim LABPARMS As New LABParameterSettingDTO()
             ' These settings decide the panic-result hold, whether interpretation is printed, and
             ' which checked user signs machine results.
-            LABPARMS = New LabResultBLL().GetLabParameter(Session("HoCode"), Hosid)
+            LABPARMS = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
             ''---------- for print the Selected Row on Cheif complaint window
             For i As Integer = 0 To DTProcedure.Rows.Count - 1
 
