@@ -127,10 +127,9 @@ Partial Class LabResult_ResultPrintPreview
                 LabCode = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString.Trim()).Trim()
             End If
 
-            Dim LABPARMS As New LABParameterSettingDTO()
             ' These settings decide the panic-result hold, whether interpretation is printed, and
             ' which checked user signs machine results.
-            LABPARMS = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
+            Dim LABPARMS As LABParameterSettingDTO = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
             ''---------- for print the Selected Row on Cheif complaint window
             For i As Integer = 0 To DTProcedure.Rows.Count - 1
 
@@ -236,8 +235,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' The panic hold is on when the setting contains Y anywhere, not only
                             ' when it equals Y.
                             If LABPARMS.PanicResultAfterDRview.ToString.Contains("Y") Then
-                                Dim DTDRview As New DataTable
-                                DTDRview = New LabResultBLL().ConfirmPanicResultDoctorViewed(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes)
+                                Dim DTDRview As DataTable = New LabResultBLL().ConfirmPanicResultDoctorViewed(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes)
                                 ' Only the first returned row is checked. A panic result that was
                                 ' checked but not yet viewed by a doctor is held back.
                                 If DTDRview.Rows.Count > 0 AndAlso DTDRview.Rows(0).Item("TSC_PANIC").ToString.ToUpper() = "Y" AndAlso DTDRview.Rows(0).Item("TDC_DOCTORVIEW").ToString.ToUpper() = "N" AndAlso DTDRview.Rows(0).Item("TSC_CHECKED").ToString.ToUpper() = "Y" Then
@@ -284,8 +282,7 @@ Partial Class LabResult_ResultPrintPreview
                                 Dim DTSubcodes As String() = pbcNos.Replace("'", "").Split(New Char() {","c})
                                 Dim DTIntrprets As String() = pdCodes.Replace("'", "").Split(New Char() {","c})
                                 If New LabResultBLL().LoadInterpretationStatus(DTIntrprets(0), Session("HoCode")) = "Y" Then
-                                    Dim InterPretationDt As New DataTable
-                                    InterPretationDt = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), DTSubcodes(0), DTIntrprets(0), DTIntrprets(0), "Y"c, "Y"c, "N")
+                                    Dim InterPretationDt As DataTable = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), DTSubcodes(0), DTIntrprets(0), DTIntrprets(0), "Y"c, "Y"c, "N")
                                     If InterPretationDt.Rows.Count > 0 Then
                                         If Not IsDBNull(InterPretationDt.Rows(0).Item("interepretation")) Then
                                             strMISResult = strMISResult.Replace("[GroupInterpretation]", InterPretationDt.Rows(0).Item("interepretation"))
@@ -1281,10 +1278,9 @@ Partial Class LabResult_ResultPrintPreview
                 ' rather than strict XML.
                 Dim worker As XMLWorker = New XMLWorker(combined, True)
                 Dim xmlParser As XMLParser = New XMLParser(True, worker)
-                Dim logging As Integer = 0
                 ' With LogGenFile set to 1, each group's HTML is saved. A missing setting converts
                 ' to 0.
-                logging = ConfigurationManager.AppSettings("LogGenFile")
+                Dim logging As Integer = ConfigurationManager.AppSettings("LogGenFile")
 
                 If IsNothing(logging) Then logging = 0
                 If (logging = 1) Then
