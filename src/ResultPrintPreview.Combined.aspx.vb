@@ -276,13 +276,13 @@ Partial Class LabResult_ResultPrintPreview
                             End If
                             If LABPARMS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" Then
 
-                                ' DTSubcodes is split from pbcNos and DTIntrprets from pdCodes.
+                                ' bmcCntValues is split from pbcNos and pdCodeValues from pdCodes.
                                 ' Only the first entry of each is used, so a group prints at most
                                 ' one interpretation.
-                                Dim DTSubcodes As String() = pbcNos.Replace("'", "").Split(New Char() {","c})
-                                Dim DTIntrprets As String() = pdCodes.Replace("'", "").Split(New Char() {","c})
-                                If New LabResultBLL().LoadInterpretationStatus(DTIntrprets(0), Session("HoCode")) = "Y" Then
-                                    Dim InterPretationDt As DataTable = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), DTSubcodes(0), DTIntrprets(0), DTIntrprets(0), "Y"c, "Y"c, "N")
+                                Dim bmcCntValues As String() = pbcNos.Replace("'", "").Split(New Char() {","c})
+                                Dim pdCodeValues As String() = pdCodes.Replace("'", "").Split(New Char() {","c})
+                                If New LabResultBLL().LoadInterpretationStatus(pdCodeValues(0), Session("HoCode")) = "Y" Then
+                                    Dim InterPretationDt As DataTable = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), bmcCntValues(0), pdCodeValues(0), pdCodeValues(0), "Y"c, "Y"c, "N")
                                     If InterPretationDt.Rows.Count > 0 Then
                                         If Not IsDBNull(InterPretationDt.Rows(0).Item("interepretation")) Then
                                             strMISResult = strMISResult.Replace("[GroupInterpretation]", InterPretationDt.Rows(0).Item("interepretation"))
