@@ -1124,8 +1124,8 @@ Partial Class LabResult_ResultPrintPreview
                             delstartIndexTypr = strMISResult.IndexOf(delstartValueTypr)
                             delendIndexTypr = strMISResult.IndexOf(delendValueTypr)
                             If (delstartIndexTypr > -1 AndAlso delendIndexTypr > -1) Then
-                                Dim delvaluetyphoid As String = Mid(strMISResult, delstartIndexTypr + delstartValueTypr.Length + 1, delendIndexTypr - delstartIndexTypr - delstartValueTypr.Length)
-                                strMISResult = strMISResult.Replace(delvaluetyphoid, "")
+                                Dim delvalueTypr As String = Mid(strMISResult, delstartIndexTypr + delstartValueTypr.Length + 1, delendIndexTypr - delstartIndexTypr - delstartValueTypr.Length)
+                                strMISResult = strMISResult.Replace(delvalueTypr, "")
                             End If
                             strMISResult = strMISResult.Replace("[HeaderStart]", "")
                             strMISResult = strMISResult.Replace("[HeaderEnd]", "")
