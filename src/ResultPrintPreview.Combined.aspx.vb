@@ -84,7 +84,6 @@ Partial Class LabResult_ResultPrintPreview
             ' below are set. Those headers still reach the client only while the response is
             ' buffered.
             Dim writer As PdfWriter = PdfWriter.GetInstance(varmyDocument, Response.OutputStream)
-            Dim utf8 As UTF8Encoding = New UTF8Encoding()
             varmyDocument.AddAuthor("Cylaza Info Solutions")
             varmyDocument.AddCreationDate()
             varmyDocument.AddProducer()
@@ -100,16 +99,12 @@ Partial Class LabResult_ResultPrintPreview
             writer.PageEvent = FooterEvent
             Dim strMISResult As String = ""
             Dim Headinginfo As String = ""
-            Dim dtUrineBmno As New ArrayList
-            Dim dtLfk As New ArrayList
             Dim dthisBmno As New ArrayList
             Dim dtBloodhisBmno As New ArrayList
             Dim dtDchisBmno As New ArrayList
             Dim dtGTThisBmno As New ArrayList
             Dim dtStoolhisBmno As New ArrayList
             Dim dtTypeRHhisBmno As New ArrayList
-            Dim BmNloop As Integer = 0
-            Dim strcount As String = ""
             Dim dtNoBmno As New ArrayList
             Dim dtBloodBmno As New ArrayList
             Dim dtDcBmno As New ArrayList
@@ -1244,7 +1239,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' Each group starts on a new page through the footer event before its HTML is
                 ' parsed; the first group opens the document.
                 If varmyDocument.IsOpen() Then FooterEvent.newPage(varmyDocument, True) Else varmyDocument.Open()
-                BmNloop = 1
                 ' Relative image paths become physical paths under LabResult/Img, e.g.
                 ' "../Img/x.png" becomes "<app root>/LabResult/Img/x.png", so the image tag
                 ' processor can read the files from disk.
@@ -1254,8 +1248,6 @@ Partial Class LabResult_ResultPrintPreview
                 Dim hw As HtmlTextWriter = New HtmlTextWriter(sw)
                 ' Rendering the Literal gives the page HTML as it stands.
                 Combined_ucResultPrint.RenderControl(hw)
-
-                Dim sr As StringReader = New StringReader(sw.ToString())
 
                 Dim cssResolver1 As StyleAttrCSSResolver = New StyleAttrCSSResolver()
                 ' The same CommonStyles.css is applied to every group and is read again on each
