@@ -379,12 +379,11 @@ Partial Class LabResult_ResultPrintPreview
 
                             PatientInformationCombined(DTProcedure.Rows(i).Item("bmcslno"), Headinginfo)
 
-                            Dim BL_str As String = ""
                             DrawAuthorizedData(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes, strMISResult)
 
                             ' Along with the full BMCSLNO list, this gets the current row's
                             ' REPTYPE, which is A or B.
-                            BL_str = DrawBloodGroupTestCombined(Bmcslnos, pbcNos, pdCodes, subCodes, DTProcedure.Rows(i).Item("REPTYPE"), strMISResult, Headinginfo)
+                            DrawBloodGroupTestCombined(Bmcslnos, pbcNos, pdCodes, subCodes, DTProcedure.Rows(i).Item("REPTYPE"), strMISResult, Headinginfo)
                             Combined_ucResultPrint.Text = Headinginfo
                         End If
                     Case "C"
@@ -1290,9 +1289,8 @@ Partial Class LabResult_ResultPrintPreview
                     Else
                         fs = New FileStream(fileName, FileMode.Append)
                     End If
-                    Dim html As String = sw.ToString()
                     txtWriter = New StreamWriter(fs)
-                    txtWriter.Write(html)
+                    txtWriter.Write(sw.ToString())
                     txtWriter.Close()
                     fs.Dispose()
                 End If
