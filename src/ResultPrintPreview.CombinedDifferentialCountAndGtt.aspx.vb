@@ -152,8 +152,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
-                                Dim Image As Byte() = CType(drSign(0)("SIG"), Byte())
-                                Dim imagestream As New System.IO.MemoryStream(Image)
+                                Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
+                                Dim imagestream As New System.IO.MemoryStream(imageBytes)
                                 Dim img As New System.Web.UI.HtmlControls.HtmlImage()
                                 ' The signature bytes go inline as base64, which grows them by
                                 ' about a third. For example, a 3,000 byte image becomes 4,000
@@ -305,8 +305,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
-                                Dim Image As Byte() = CType(drSign(0)("SIG"), Byte())
-                                Dim imagestream As New System.IO.MemoryStream(Image)
+                                Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
+                                Dim imagestream As New System.IO.MemoryStream(imageBytes)
                                 Dim img As New System.Web.UI.HtmlControls.HtmlImage()
                                 Dim imageURL As String = "data:image/png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
                                 LabTechnician &= "<img src='" & imageURL & "'  height='50' /> <br/>"
