@@ -154,7 +154,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
                                 Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
                                 Dim imagestream As New System.IO.MemoryStream(imageBytes)
-                                Dim img As New System.Web.UI.HtmlControls.HtmlImage()
                                 ' The signature bytes go inline as base64, which grows them by
                                 ' about a third. For example, a 3,000 byte image becomes 4,000
                                 ' characters in the HTML.
@@ -307,7 +306,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
                                 Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
                                 Dim imagestream As New System.IO.MemoryStream(imageBytes)
-                                Dim img As New System.Web.UI.HtmlControls.HtmlImage()
                                 Dim imageURL As String = "data:image/png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
                                 LabTechnician &= "<img src='" & imageURL & "'  height='50' /> <br/>"
                             End If
