@@ -80,7 +80,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             ' String.Replace swaps every [TestGroup] at once, so only the first
                             ' row that reaches any of these branches sets the heading. Later rows
                             ' find no placeholder and change nothing.
-                            _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup") & "(PROVISIONAL RESULT)", String))
+                            _FileData = _FileData.Replace("[TestGroup]", data("ResultGroup") & "(PROVISIONAL RESULT)")
                         ElseIf (data("TSC_PRINTED")) = "Y" Then
                             If PrintStat = "D" Then
                                 Dim ShowDuplicate As Integer = 0
@@ -92,7 +92,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                     ShowDuplicate = 0
                                 End If
                                 If ShowDuplicate = 1 Then
-                                    _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup") & "(DUPLICATE)", String))
+                                    _FileData = _FileData.Replace("[TestGroup]", data("ResultGroup") & "(DUPLICATE)")
                                 Else
                                     _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup"), String))
                                 End If
