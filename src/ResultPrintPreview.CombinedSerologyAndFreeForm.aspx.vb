@@ -60,7 +60,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim sigrows() As DataRow
                 Dim imagebyte As Byte()
-                Dim dosignimg As HtmlImage
                 Dim strm As MemoryStream
                 Dim base64String As String
                 ' Holds the distinct LT_CODE values, so each technician on the result gets one
@@ -161,8 +160,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                                 imagebyte = sigrows(0)("SIG")
 
                                                 strm = New MemoryStream(imagebyte)
-
-                                                dosignimg = New HtmlImage()
                                                 ' The signature bytes go into a base64 data URI so
                                                 ' the image stays inside the HTML passed to the
                                                 ' report, scaled to 50 pixels high.
@@ -351,7 +348,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
                                             Dim strm As New MemoryStream(imagebyte)
 
-                                            Dim dosignimg As New HtmlImage()
                                             Dim base64String As String = "data:image/png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
 
                                             sign = sign & "<img src='" + base64String + "'  height='50' /> <br/>"
