@@ -74,7 +74,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Else
                     If dt.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            ShowDuplicate = 0
                             ' The ShowDuplicate setting must hold an integer; other text fails the
                             ' conversion and goes to the catch block.
                             ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
