@@ -189,8 +189,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     If smsdt.Rows.Count > 0 Then
                         Dim rows() As DataRow
                         rows = smsdt.Select("[CMENU_UNIQUEID]='SIGNATURE'")
-                        Dim hsStr = rows.Count()
-                        If hsStr > 0 Then
+                        Dim signatureCount = rows.Count()
+                        If signatureCount > 0 Then
                         Else
                             ' The images are dropped; every technician's name is kept.
                             str = ltnames
@@ -371,8 +371,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     If smsdt.Rows.Count > 0 Then
                         Dim rows() As DataRow
                         rows = smsdt.Select("[CMENU_UNIQUEID]='SIGNATURE'")
-                        Dim hsStr = rows.Count()
-                        If hsStr > 0 Then
+                        Dim signatureCount = rows.Count()
+                        If signatureCount > 0 Then
                         Else
                             sign = ltname
                         End If
