@@ -345,7 +345,6 @@ Partial Class LabResult_ResultPrintPreview
                                                 Dim bytes As Byte() = SignSeldect(0)("SIG")
                                                 Dim ms As New MemoryStream(bytes)
 
-                                                Dim img As New System.Web.UI.HtmlControls.HtmlImage
                                                 ' The stored signature bytes are embedded as a
                                                 ' base64 data URI, so the image renders without a
                                                 ' separate request.
