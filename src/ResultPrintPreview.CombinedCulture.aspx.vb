@@ -50,7 +50,6 @@ Partial Class LabResult_ResultPrintPreview
                 ElseIf GenData.Rows(0)("TSC_PRINTED") = "Y" Then
                     If PrintStat = "D" Then
                         Dim ShowDuplicate As Integer
-                        ShowDuplicate = 0
                         ' A missing ShowDuplicate setting converts to 0. A setting that is not a
                         ' number throws when converted, and the Catch below handles it.
                         ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
