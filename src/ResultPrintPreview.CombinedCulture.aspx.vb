@@ -373,10 +373,9 @@ Partial Class LabResult_ResultPrintPreview
                 dt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dt) Then
                     If dt.Rows.Count > 0 Then
-                        Dim Report As Integer = 0
-                        Report = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        Dim signatureCount As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
 
-                        If Report > 0 Then
+                        If signatureCount > 0 Then
 
                         Else
                             LabTechSig = LabTechNames
