@@ -27,8 +27,8 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawCultureResultTestCombined(bmcSlno As String, bmccnt As String, mastpdcode As String, pdcode As String, ByRef FileData As String, ByRef FileDataCombined As String)
         Dim gnfn As New GenFunction
         Dim BllLab As New Cylaza.Mediware.CAS.Domain.LabResultBLL
-        Dim GenData As New DataTable
-        Dim AntibioticsData As New DataTable
+        Dim GenData As DataTable
+        Dim AntibioticsData As DataTable
 
         Try
 
