@@ -606,10 +606,10 @@ Partial Class LabResult_ResultPrintPreview
 
                         histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
-                        Dim steam As New FileInfo(FolderName & "HistopathologyPrint.html")
-                        Dim Steamstreamreader As StreamReader = steam.OpenText()
-                        strMISResult = Server.HtmlDecode(Steamstreamreader.ReadToEnd())
-                        Steamstreamreader.Close()
+                        Dim histofileInfo As New FileInfo(FolderName & "HistopathologyPrint.html")
+                        Dim histoReadFile As StreamReader = histofileInfo.OpenText()
+                        strMISResult = Server.HtmlDecode(histoReadFile.ReadToEnd())
+                        histoReadFile.Close()
 
                         Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
@@ -644,10 +644,10 @@ Partial Class LabResult_ResultPrintPreview
                             subHeadinginfo = subHeadinginfo + strMISResult
 
                             FolderName = Server.MapPath("~") & "/LabResult/html/"
-                            Dim steam1 As New FileInfo(FolderName & "HistopathologyPrint.html")
-                            Dim Steamstreamreader1 As StreamReader = steam1.OpenText()
-                            strMISResult = Server.HtmlDecode(Steamstreamreader1.ReadToEnd())
-                            Steamstreamreader1.Close()
+                            Dim histofileInfo1 As New FileInfo(FolderName & "HistopathologyPrint.html")
+                            Dim histoReadFile1 As StreamReader = histofileInfo1.OpenText()
+                            strMISResult = Server.HtmlDecode(histoReadFile1.ReadToEnd())
+                            histoReadFile1.Close()
 
 
                             Dim delstartValue1 As String = "[HeaderStart]"
