@@ -39,19 +39,19 @@ Partial Class LabResult_ResultPrintPreview
             ' A4 with margins in points: 30 left and right, 10 top, 70 bottom. On 595 x 842 that
             ' leaves a 535 x 762 text area; rotated to 842 x 595, it leaves 782 x 515.
             Dim varmyDocument As Document = New Document(PageSize.A4, 30, 30, 10, 70)
-            Dim blnPortrait As Boolean
-            ' Mode=L turns the page to landscape through blnPortrait. Mode=P, any other value, or
+            Dim blnLandscape As Boolean
+            ' Mode=L turns the page to landscape through blnLandscape. Mode=P, any other value, or
             ' no Mode keeps A4 upright.
             If Not IsNothing(Request("Mode")) Then
                 If (Request("Mode") = "L") Then
-                    blnPortrait = True
+                    blnLandscape = True
                 ElseIf (Request("Mode") = "P") Then
-                    blnPortrait = False
+                    blnLandscape = False
                 End If
             Else
-                blnPortrait = False
+                blnLandscape = False
             End If
-            If blnPortrait Then
+            If blnLandscape Then
                 varmyDocument.SetPageSize(PageSize.A4.Rotate())
             End If
             Dim DV As DataView = New DataView(Dt)
@@ -84,7 +84,6 @@ Partial Class LabResult_ResultPrintPreview
             ' below are set. Those headers still reach the client only while the response is
             ' buffered.
             Dim writer As PdfWriter = PdfWriter.GetInstance(varmyDocument, Response.OutputStream)
-            Dim utf8 As UTF8Encoding = New UTF8Encoding()
             varmyDocument.AddAuthor("Cylaza Info Solutions")
             varmyDocument.AddCreationDate()
             varmyDocument.AddProducer()
@@ -100,37 +99,32 @@ Partial Class LabResult_ResultPrintPreview
             writer.PageEvent = FooterEvent
             Dim strMISResult As String = ""
             Dim Headinginfo As String = ""
-            Dim dtUrineBmno As New ArrayList
-            Dim dtLfk As New ArrayList
             Dim dthisBmno As New ArrayList
             Dim dtBloodhisBmno As New ArrayList
             Dim dtDchisBmno As New ArrayList
             Dim dtGTThisBmno As New ArrayList
             Dim dtStoolhisBmno As New ArrayList
             Dim dtTypeRHhisBmno As New ArrayList
-            Dim BmNloop As Integer = 0
-            Dim strcount As String = ""
             Dim dtNoBmno As New ArrayList
             Dim dtBloodBmno As New ArrayList
             Dim dtDcBmno As New ArrayList
             Dim dtGTT As New ArrayList
             Dim DTstool As New ArrayList
             Dim DTTypeRH As New ArrayList
-            Dim Hosid As String
+            Dim LabCode As String
 
-            Hosid = ""
+            LabCode = ""
             ' The lab outlet comes from session when present and is otherwise looked up from the
             ' hospital code. It selects the lab parameters below.
             If Not IsNothing(Session("LbCode")) Then
-                Hosid = Session("LbCode").ToString.Trim
+                LabCode = Session("LbCode").ToString.Trim
             Else
-                Hosid = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString.Trim()).Trim()
+                LabCode = New LabResultBLL().GetLabOutLet(Session("HoCode").ToString.Trim()).Trim()
             End If
 
-            Dim LABPARMS As New LABParameterSettingDTO()
             ' These settings decide the panic-result hold, whether interpretation is printed, and
             ' which checked user signs machine results.
-            LABPARMS = New LabResultBLL().GetLabParameter(Session("HoCode"), Hosid)
+            Dim LABPARMS As LABParameterSettingDTO = New LabResultBLL().GetLabParameter(Session("HoCode"), LabCode)
             ''---------- for print the Selected Row on Cheif complaint window
             For i As Integer = 0 To DTProcedure.Rows.Count - 1
 
@@ -236,8 +230,7 @@ Partial Class LabResult_ResultPrintPreview
                             ' The panic hold is on when the setting contains Y anywhere, not only
                             ' when it equals Y.
                             If LABPARMS.PanicResultAfterDRview.ToString.Contains("Y") Then
-                                Dim DTDRview As New DataTable
-                                DTDRview = New LabResultBLL().ConfirmPanicResultDoctorViewed(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes)
+                                Dim DTDRview As DataTable = New LabResultBLL().ConfirmPanicResultDoctorViewed(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes)
                                 ' Only the first returned row is checked. A panic result that was
                                 ' checked but not yet viewed by a doctor is held back.
                                 If DTDRview.Rows.Count > 0 AndAlso DTDRview.Rows(0).Item("TSC_PANIC").ToString.ToUpper() = "Y" AndAlso DTDRview.Rows(0).Item("TDC_DOCTORVIEW").ToString.ToUpper() = "N" AndAlso DTDRview.Rows(0).Item("TSC_CHECKED").ToString.ToUpper() = "Y" Then
@@ -278,14 +271,13 @@ Partial Class LabResult_ResultPrintPreview
                             End If
                             If LABPARMS.ShowInterpretation = "Y" AndAlso showIntprtn = "Y" Then
 
-                                ' DTSubcodes is split from pbcNos and DTIntrprets from pdCodes.
+                                ' bmcCntValues is split from pbcNos and pdCodeValues from pdCodes.
                                 ' Only the first entry of each is used, so a group prints at most
                                 ' one interpretation.
-                                Dim DTSubcodes As String() = pbcNos.Replace("'", "").Split(New Char() {","c})
-                                Dim DTIntrprets As String() = pdCodes.Replace("'", "").Split(New Char() {","c})
-                                If New LabResultBLL().LoadInterpretationStatus(DTIntrprets(0), Session("HoCode")) = "Y" Then
-                                    Dim InterPretationDt As New DataTable
-                                    InterPretationDt = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), DTSubcodes(0), DTIntrprets(0), DTIntrprets(0), "Y"c, "Y"c, "N")
+                                Dim bmcCntValues As String() = pbcNos.Replace("'", "").Split(New Char() {","c})
+                                Dim pdCodeValues As String() = pdCodes.Replace("'", "").Split(New Char() {","c})
+                                If New LabResultBLL().LoadInterpretationStatus(pdCodeValues(0), Session("HoCode")) = "Y" Then
+                                    Dim InterPretationDt As DataTable = New LabResultBLL().GetInterPretation(DTProcedure.Rows(i).Item("bmcslno"), bmcCntValues(0), pdCodeValues(0), pdCodeValues(0), "Y"c, "Y"c, "N")
                                     If InterPretationDt.Rows.Count > 0 Then
                                         If Not IsDBNull(InterPretationDt.Rows(0).Item("interepretation")) Then
                                             strMISResult = strMISResult.Replace("[GroupInterpretation]", InterPretationDt.Rows(0).Item("interepretation"))
@@ -387,12 +379,11 @@ Partial Class LabResult_ResultPrintPreview
 
                             PatientInformationCombined(DTProcedure.Rows(i).Item("bmcslno"), Headinginfo)
 
-                            Dim BL_str As String = ""
                             DrawAuthorizedData(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes, strMISResult)
 
                             ' Along with the full BMCSLNO list, this gets the current row's
                             ' REPTYPE, which is A or B.
-                            BL_str = DrawBloodGroupTestCombined(Bmcslnos, pbcNos, pdCodes, subCodes, DTProcedure.Rows(i).Item("REPTYPE"), strMISResult, Headinginfo)
+                            DrawBloodGroupTestCombined(Bmcslnos, pbcNos, pdCodes, subCodes, DTProcedure.Rows(i).Item("REPTYPE"), strMISResult, Headinginfo)
                             Combined_ucResultPrint.Text = Headinginfo
                         End If
                     Case "C"
@@ -615,10 +606,10 @@ Partial Class LabResult_ResultPrintPreview
 
                         histoResult = Dt.Select("BMCSLNO='" & DTProcedure.Rows(i).Item("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K') AND [PDCODE]='" & DTProcedure.Rows(i).Item("PDCODE") & "'").CopyToDataTable()
                         Dim FolderName As String = Server.MapPath("~") & "/LabResult/html/"
-                        Dim steam As New FileInfo(FolderName & "HistopathologyPrint.html")
-                        Dim Steamstreamreader As StreamReader = steam.OpenText()
-                        strMISResult = Server.HtmlDecode(Steamstreamreader.ReadToEnd())
-                        Steamstreamreader.Close()
+                        Dim histofileInfo As New FileInfo(FolderName & "HistopathologyPrint.html")
+                        Dim histoReadFile As StreamReader = histofileInfo.OpenText()
+                        strMISResult = Server.HtmlDecode(histoReadFile.ReadToEnd())
+                        histoReadFile.Close()
 
                         Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
@@ -653,10 +644,10 @@ Partial Class LabResult_ResultPrintPreview
                             subHeadinginfo = subHeadinginfo + strMISResult
 
                             FolderName = Server.MapPath("~") & "/LabResult/html/"
-                            Dim steam1 As New FileInfo(FolderName & "HistopathologyPrint.html")
-                            Dim Steamstreamreader1 As StreamReader = steam1.OpenText()
-                            strMISResult = Server.HtmlDecode(Steamstreamreader1.ReadToEnd())
-                            Steamstreamreader1.Close()
+                            Dim histofileInfo1 As New FileInfo(FolderName & "HistopathologyPrint.html")
+                            Dim histoReadFile1 As StreamReader = histofileInfo1.OpenText()
+                            strMISResult = Server.HtmlDecode(histoReadFile1.ReadToEnd())
+                            histoReadFile1.Close()
 
 
                             Dim delstartValue1 As String = "[HeaderStart]"
@@ -1127,8 +1118,8 @@ Partial Class LabResult_ResultPrintPreview
                             delstartIndexTypr = strMISResult.IndexOf(delstartValueTypr)
                             delendIndexTypr = strMISResult.IndexOf(delendValueTypr)
                             If (delstartIndexTypr > -1 AndAlso delendIndexTypr > -1) Then
-                                Dim delvaluetyphoid As String = Mid(strMISResult, delstartIndexTypr + delstartValueTypr.Length + 1, delendIndexTypr - delstartIndexTypr - delstartValueTypr.Length)
-                                strMISResult = strMISResult.Replace(delvaluetyphoid, "")
+                                Dim delvalueTypr As String = Mid(strMISResult, delstartIndexTypr + delstartValueTypr.Length + 1, delendIndexTypr - delstartIndexTypr - delstartValueTypr.Length)
+                                strMISResult = strMISResult.Replace(delvalueTypr, "")
                             End If
                             strMISResult = strMISResult.Replace("[HeaderStart]", "")
                             strMISResult = strMISResult.Replace("[HeaderEnd]", "")
@@ -1247,7 +1238,6 @@ Partial Class LabResult_ResultPrintPreview
                 ' Each group starts on a new page through the footer event before its HTML is
                 ' parsed; the first group opens the document.
                 If varmyDocument.IsOpen() Then FooterEvent.newPage(varmyDocument, True) Else varmyDocument.Open()
-                BmNloop = 1
                 ' Relative image paths become physical paths under LabResult/Img, e.g.
                 ' "../Img/x.png" becomes "<app root>/LabResult/Img/x.png", so the image tag
                 ' processor can read the files from disk.
@@ -1257,8 +1247,6 @@ Partial Class LabResult_ResultPrintPreview
                 Dim hw As HtmlTextWriter = New HtmlTextWriter(sw)
                 ' Rendering the Literal gives the page HTML as it stands.
                 Combined_ucResultPrint.RenderControl(hw)
-
-                Dim sr As StringReader = New StringReader(sw.ToString())
 
                 Dim cssResolver1 As StyleAttrCSSResolver = New StyleAttrCSSResolver()
                 ' The same CommonStyles.css is applied to every group and is read again on each
@@ -1281,10 +1269,9 @@ Partial Class LabResult_ResultPrintPreview
                 ' rather than strict XML.
                 Dim worker As XMLWorker = New XMLWorker(combined, True)
                 Dim xmlParser As XMLParser = New XMLParser(True, worker)
-                Dim logging As Integer = 0
                 ' With LogGenFile set to 1, each group's HTML is saved. A missing setting converts
                 ' to 0.
-                logging = ConfigurationManager.AppSettings("LogGenFile")
+                Dim logging As Integer = ConfigurationManager.AppSettings("LogGenFile")
 
                 If IsNothing(logging) Then logging = 0
                 If (logging = 1) Then
@@ -1302,9 +1289,8 @@ Partial Class LabResult_ResultPrintPreview
                     Else
                         fs = New FileStream(fileName, FileMode.Append)
                     End If
-                    Dim html As String = sw.ToString()
                     txtWriter = New StreamWriter(fs)
-                    txtWriter.Write(html)
+                    txtWriter.Write(sw.ToString())
                     txtWriter.Close()
                     fs.Dispose()
                 End If

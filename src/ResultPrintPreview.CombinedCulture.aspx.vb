@@ -27,8 +27,8 @@ Partial Class LabResult_ResultPrintPreview
     Private Sub DrawCultureResultTestCombined(bmcSlno As String, bmccnt As String, mastpdcode As String, pdcode As String, ByRef FileData As String, ByRef FileDataCombined As String)
         Dim gnfn As New GenFunction
         Dim BllLab As New Cylaza.Mediware.CAS.Domain.LabResultBLL
-        Dim GenData As New DataTable
-        Dim AntibioticsData As New DataTable
+        Dim GenData As DataTable
+        Dim AntibioticsData As DataTable
 
         Try
 
@@ -50,7 +50,6 @@ Partial Class LabResult_ResultPrintPreview
                 ElseIf GenData.Rows(0)("TSC_PRINTED") = "Y" Then
                     If PrintStat = "D" Then
                         Dim ShowDuplicate As Integer
-                        ShowDuplicate = 0
                         ' A missing ShowDuplicate setting converts to 0. A setting that is not a
                         ' number throws when converted, and the Catch below handles it.
                         ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
@@ -345,7 +344,6 @@ Partial Class LabResult_ResultPrintPreview
                                                 Dim bytes As Byte() = SignSeldect(0)("SIG")
                                                 Dim ms As New MemoryStream(bytes)
 
-                                                Dim img As New System.Web.UI.HtmlControls.HtmlImage
                                                 ' The stored signature bytes are embedded as a
                                                 ' base64 data URI, so the image renders without a
                                                 ' separate request.
@@ -375,10 +373,9 @@ Partial Class LabResult_ResultPrintPreview
                 dt = (New MenuBLL).GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
                 If Not IsNothing(dt) Then
                     If dt.Rows.Count > 0 Then
-                        Dim Report As Integer = 0
-                        Report = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
+                        Dim signatureCount As Integer = dt.Select("[CMENU_UNIQUEID]='SIGNATURE'").Count()
 
-                        If Report > 0 Then
+                        If signatureCount > 0 Then
 
                         Else
                             LabTechSig = LabTechNames

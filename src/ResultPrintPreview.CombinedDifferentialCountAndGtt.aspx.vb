@@ -80,7 +80,7 @@ Partial Public Class LabResult_ResultPrintPreview
                             ' String.Replace swaps every [TestGroup] at once, so only the first
                             ' row that reaches any of these branches sets the heading. Later rows
                             ' find no placeholder and change nothing.
-                            _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup") & "(PROVISIONAL RESULT)", String))
+                            _FileData = _FileData.Replace("[TestGroup]", data("ResultGroup") & "(PROVISIONAL RESULT)")
                         ElseIf (data("TSC_PRINTED")) = "Y" Then
                             If PrintStat = "D" Then
                                 Dim ShowDuplicate As Integer = 0
@@ -92,7 +92,7 @@ Partial Public Class LabResult_ResultPrintPreview
                                     ShowDuplicate = 0
                                 End If
                                 If ShowDuplicate = 1 Then
-                                    _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup") & "(DUPLICATE)", String))
+                                    _FileData = _FileData.Replace("[TestGroup]", data("ResultGroup") & "(DUPLICATE)")
                                 Else
                                     _FileData = _FileData.Replace("[TestGroup]", CType(data("ResultGroup"), String))
                                 End If
@@ -152,9 +152,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
-                                Dim Image As Byte() = CType(drSign(0)("SIG"), Byte())
-                                Dim imagestream As New System.IO.MemoryStream(Image)
-                                Dim img As New System.Web.UI.HtmlControls.HtmlImage()
+                                Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
+                                Dim imagestream As New System.IO.MemoryStream(imageBytes)
                                 ' The signature bytes go inline as base64, which grows them by
                                 ' about a third. For example, a 3,000 byte image becomes 4,000
                                 ' characters in the HTML.
@@ -305,9 +304,8 @@ Partial Public Class LabResult_ResultPrintPreview
                         If Not IsNothing(dtSign) AndAlso dtSign.Rows.Count > 0 Then
                             Dim drSign As DataRow() = dtSign.Select("[DO_CODE]='" & dtgroup.Rows(i)("LT_CODE").ToString() & "'")
                             If Not IsNothing(drSign) AndAlso drSign.Count > 0 Then
-                                Dim Image As Byte() = CType(drSign(0)("SIG"), Byte())
-                                Dim imagestream As New System.IO.MemoryStream(Image)
-                                Dim img As New System.Web.UI.HtmlControls.HtmlImage()
+                                Dim imageBytes As Byte() = CType(drSign(0)("SIG"), Byte())
+                                Dim imagestream As New System.IO.MemoryStream(imageBytes)
                                 Dim imageURL As String = "data:image/png;base64," & Convert.ToBase64String(imagestream.ToArray(), 0, imagestream.ToArray().Length)
                                 LabTechnician &= "<img src='" & imageURL & "'  height='50' /> <br/>"
                             End If

@@ -60,7 +60,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
                 Dim sigrows() As DataRow
                 Dim imagebyte As Byte()
-                Dim dosignimg As HtmlImage
                 Dim strm As MemoryStream
                 Dim base64String As String
                 ' Holds the distinct LT_CODE values, so each technician on the result gets one
@@ -75,7 +74,6 @@ Partial Public Class LabResult_ResultPrintPreview
                 Else
                     If dt.Rows(0)("TSC_PRINTED") = "Y" Then
                         If PrintStat = "D" Then
-                            ShowDuplicate = 0
                             ' The ShowDuplicate setting must hold an integer; other text fails the
                             ' conversion and goes to the catch block.
                             ShowDuplicate = ConfigurationManager.AppSettings("ShowDuplicate")
@@ -161,8 +159,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                                 imagebyte = sigrows(0)("SIG")
 
                                                 strm = New MemoryStream(imagebyte)
-
-                                                dosignimg = New HtmlImage()
                                                 ' The signature bytes go into a base64 data URI so
                                                 ' the image stays inside the HTML passed to the
                                                 ' report, scaled to 50 pixels high.
@@ -193,8 +189,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     If smsdt.Rows.Count > 0 Then
                         Dim rows() As DataRow
                         rows = smsdt.Select("[CMENU_UNIQUEID]='SIGNATURE'")
-                        Dim hsStr = rows.Count()
-                        If hsStr > 0 Then
+                        Dim signatureCount = rows.Count()
+                        If signatureCount > 0 Then
                         Else
                             ' The images are dropped; every technician's name is kept.
                             str = ltnames
@@ -351,7 +347,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
                                             Dim strm As New MemoryStream(imagebyte)
 
-                                            Dim dosignimg As New HtmlImage()
                                             Dim base64String As String = "data:image/png;base64," + Convert.ToBase64String(strm.ToArray(), 0, strm.ToArray().Length)
 
                                             sign = sign & "<img src='" + base64String + "'  height='50' /> <br/>"
@@ -376,8 +371,8 @@ Partial Public Class LabResult_ResultPrintPreview
                     If smsdt.Rows.Count > 0 Then
                         Dim rows() As DataRow
                         rows = smsdt.Select("[CMENU_UNIQUEID]='SIGNATURE'")
-                        Dim hsStr = rows.Count()
-                        If hsStr > 0 Then
+                        Dim signatureCount = rows.Count()
+                        If signatureCount > 0 Then
                         Else
                             sign = ltname
                         End If
