@@ -784,7 +784,7 @@ Partial Class LabResult_ResultPrintPreview
                         DrawMicrobiologyTestCombined(DTProcedure.Rows(i).Item("bmcslno"), pbcNos, pdCodes, subCodes, strMISResult, Headinginfo)
                         ' This runs after the microbiology merge and works on the combined page
                         ' text, Headinginfo, rather than on the per-test template.
-                        DrowApprovedDoctorBasedOnUser(Headinginfo, DTProcedure.Rows(i).Item("bmcslno"), subCodes)
+                        DrawApprovedDoctorBasedOnUser(Headinginfo, DTProcedure.Rows(i).Item("bmcslno"), subCodes)
 
                         Combined_ucResultPrint.Text = Headinginfo
 

@@ -282,7 +282,7 @@ Partial Class LabResult_ResultPrintPreview
                     FileData = FileData.Replace("[ApprovedBYTag]", "Approved By")
 
                 Else
-                    Call DrowApprovedDoctorBasedOnUser(FileData, BmcSlno, pdcode)
+                    Call DrawApprovedDoctorBasedOnUser(FileData, BmcSlno, pdcode)
                 End If
 
                 dtLabSignList = New LabResultBLL().GetLabTechnicianSignatures("L")
@@ -397,7 +397,7 @@ Partial Class LabResult_ResultPrintPreview
     ''' with the same signature. The first checker (FCHKDOC) goes into the First placeholders. Only
     ''' the first row is read.
     ''' </summary>
-    Private Sub DrowApprovedDoctorBasedOnUser(ByRef FileData As String, ByVal BmcSlno As String, ByVal pdcode As String)
+    Private Sub DrawApprovedDoctorBasedOnUser(ByRef FileData As String, ByVal BmcSlno As String, ByVal pdcode As String)
 
         Dim dtAppdocuser As DataTable
         Dim dtsig As DataTable

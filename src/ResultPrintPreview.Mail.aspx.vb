@@ -453,7 +453,7 @@ Partial Public Class LabResult_ResultPrintPreview
                         bmccnt = bmccnt.TrimEnd(BmcSlnoChar)
                         pdcode = pdcode.TrimEnd(BmcSlnoChar)
                         PatientInformation(DtDistinct.Rows(i)("bmcslno"), DtDistinct.Rows(i)("SMC_SLNO") & "", FileHTML, "")
-                        DrowApprovedDoctorBasedOnUser(FileHTML, DtDistinct.Rows(i)("bmcslno"), bmcsubcode)
+                        DrawApprovedDoctorBasedOnUser(FileHTML, DtDistinct.Rows(i)("bmcslno"), bmcsubcode)
                         DrawMicrobiologyTest(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode, FileHTML)
                         FileHTML = FileHTML.Replace("[HeaderStart]", "")
                         FileHTML = FileHTML.Replace("[HeaderEnd]", "")

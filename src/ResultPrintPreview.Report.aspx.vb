@@ -689,7 +689,7 @@ Partial Class LabResult_ResultPrintPreview
 
                         DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
 
-                        DrowApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), PdSubcodes)
+                        DrawApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), PdSubcodes)
                         DrawMicrobiologyTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
 
                         k = k.Replace("[HeaderStart]", "")
@@ -761,7 +761,7 @@ Partial Class LabResult_ResultPrintPreview
                         PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
 
                         DrawFormattedFormTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrowApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), pdcodes)
+                        DrawApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), pdcodes)
                         DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
 
                         k = k.Replace("[HeaderStart]", "")

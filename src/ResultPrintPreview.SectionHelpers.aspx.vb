@@ -66,13 +66,13 @@ Partial Public Class LabResult_ResultPrintPreview
 #Region "Authorized Data"
     ''' <summary>
     ''' Fills the block of the doctor who authorised the result ([AuthSignature], [AuthorizedBy],
-    ''' [AuthorizeQualification], [AuthorizeDesignation]) through DrowApprovedDoctorBasedOnUser for
+    ''' [AuthorizeQualification], [AuthorizeDesignation]) through DrawApprovedDoctorBasedOnUser for
     ''' the section's sub-codes (which also fills its approval tokens where a template still has
     ''' them), then blanks the block when no such doctor is found.
     ''' </summary>
     Private Sub DrawAuthorizedData(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal pdcodesub As String, ByRef _FileData As String)
         Try
-            DrowApprovedDoctorBasedOnUser(_FileData, bmcslno, pdcodesub)
+            DrawApprovedDoctorBasedOnUser(_FileData, bmcslno, pdcodesub)
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
