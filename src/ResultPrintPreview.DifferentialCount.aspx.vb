@@ -27,8 +27,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
     Dim _genFun As GenFunction
     Dim PrintStat As String
-    Dim pdcode As String
-    Dim bmcslno As String
 
 #Region "DC Button"
     Private Sub DrawDCResult(ByVal bmcslno As String, ByVal bmccnt As String, ByVal mastpdcode As String, ByVal pdcode As String, ByRef _FileData As String)

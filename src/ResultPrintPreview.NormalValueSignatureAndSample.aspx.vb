@@ -24,7 +24,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
 #Region "Local Variables"
 
-    Private Billno As String
 
 #End Region
 
