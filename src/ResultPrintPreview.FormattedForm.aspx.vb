@@ -164,7 +164,7 @@ Partial Class LabResult_ResultPrintPreview
                     If (IsDBNull(dtmain.Rows(0)("SCANDATA"))) Then
                         strTemplate = ""
                     Else
-                        strTemplate = ConvertRtfToText(dtmain.Rows(0)("SCANDATA"), False, False)
+                        strTemplate = ConvertRtfToHtml(dtmain.Rows(0)("SCANDATA"), False, False)
                         ' Comment markers are removed so the style rules and text are not
                         ' commented out once spliced into the template.
                         strTemplate = strTemplate.Replace("<!--", "")
@@ -210,7 +210,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' Same body and style extraction as for the result text. This branch
                         ' always uses the heading "Impression", whatever the ImpressionInCaps
                         ' setting.
-                        strImpression = ConvertRtfToText(dtmain.Rows(0)("IMPRESSION"), False, False)
+                        strImpression = ConvertRtfToHtml(dtmain.Rows(0)("IMPRESSION"), False, False)
                         strImpression = strImpression.Replace("<!--", "")
                         strImpression = strImpression.Replace("-->", "")
 

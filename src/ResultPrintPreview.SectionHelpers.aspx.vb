@@ -155,7 +155,7 @@ Partial Public Class LabResult_ResultPrintPreview
     ''' followed by the text between a bare "&lt;body&gt;" and "&lt;/body&gt;". The two flags are not
     ''' read; the callers pass False for both.
     ''' </summary>
-    Private Function ConvertRtfToText(ByVal rtf As String, ByVal flag1 As Boolean, ByVal flag2 As Boolean) As String
+    Private Function ConvertRtfToHtml(ByVal rtf As String, ByVal flag1 As Boolean, ByVal flag2 As Boolean) As String
         Return "<style type=""text/css""></style><body>" & RtfPipe.Rtf.ToHtml(rtf) & "</body>"
     End Function
 #End Region
