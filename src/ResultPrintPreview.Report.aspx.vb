@@ -133,7 +133,7 @@ Partial Class LabResult_ResultPrintPreview
             Dim DtDistBmcSlno As DataTable = dv.ToTable(True, "BmcSlno")
             Dim FooterEvent As New PDFFooter(DtDistBmcSlno, "N")
             writer.PageEvent = FooterEvent
-            Dim k As String = ""
+            Dim FileHTML As String = ""
             Dim PrintPgncode As New ArrayList
             Dim ShowbmcSno As New ArrayList
             Dim ShowBloodGrpSno As New ArrayList
@@ -232,7 +232,7 @@ Partial Class LabResult_ResultPrintPreview
                 Dim litarr As New Literal
                 Dim PdSubcodes As String = ""
                 Dim pdcodes As String = ""
-                Dim ConnectionStr As String = ""
+                Dim BmcCnts As String = ""
 
                 Dim interpreatnDtl As New List(Of InterpretationList)
 
@@ -246,7 +246,7 @@ Partial Class LabResult_ResultPrintPreview
                     Case "N", "X", "I"
 
 
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             ' When SMC_SLNO is DBNull the sample filter is left out, and rows from
@@ -286,14 +286,14 @@ Partial Class LabResult_ResultPrintPreview
                         ' HtmlDecode runs on the template before any placeholder is filled.
                         ' Entity-encoded markup in the file becomes real tags, while values
                         ' inserted later are not decoded.
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         ' Example: rows with pdsubcode S1 and S2 build "'S1','S2',". The TrimEnd
                         ' below turns this into "'S1','S2'". DT2 always has at least one row here,
                         ' so the lists are never empty.
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                             pdcodes = pdcodes & "'" & DT2.Rows(Cnt1)("pdcode") & "',"
 
                             If DT2.Columns.Contains("InterPrint") Then
@@ -302,11 +302,11 @@ Partial Class LabResult_ResultPrintPreview
 
                         Next
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
                         ' >>>>>>>>>   Starting Panic Result Clics Coding <<<<<<<<<<<<<<<
@@ -316,7 +316,7 @@ Partial Class LabResult_ResultPrintPreview
                         ' the error label shown, and its section is held back: no page is added.
                         If LabwisePara.PanicResultAfterDRview.ToString().Contains("Y") Then
                             Dim dt_Req As DataTable
-                            dt_Req = New LabResultBLL().ConfirmPanicResultDoctorViewed(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
+                            dt_Req = New LabResultBLL().ConfirmPanicResultDoctorViewed(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes)
                             If dt_Req.Rows.Count > 0 Then
                                 If dt_Req.Rows(0)("TSC_PANIC").ToString().ToUpper() = "Y" Then
                                     If dt_Req.Rows(0)("TDC_DOCTORVIEW").ToString().ToUpper() = "N" Then
@@ -333,7 +333,7 @@ Partial Class LabResult_ResultPrintPreview
                                             Bmcdr("BmcSlno") = DT1.Rows(Cnt)("bmcslno")
                                             ' Quotes are stripped so the row holds plain lists:
                                             ' "'S1','S2'" becomes "S1,S2".
-                                            Bmcdr("BmcCnt") = ConnectionStr.Replace("'", "")
+                                            Bmcdr("BmcCnt") = BmcCnts.Replace("'", "")
                                             Bmcdr("PdCode") = pdcodes.Replace("'", "")
                                             Bmcdr("PdSubCode") = PdSubcodes.Replace("'", "")
                                             Bmcdt.Rows.Add(Bmcdr)
@@ -350,11 +350,11 @@ Partial Class LabResult_ResultPrintPreview
                         End If
 
                         ' ^^^^^^<<<<<<  Ending Panic Result Clics Coding >>>>>>>
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
-                        DrawTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k, interpreatnDtl, LabwisePara)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
+                        DrawTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML, interpreatnDtl, LabwisePara)
 
                         ' An absent "interprtn" parameter reads as Nothing, which VB treats as
                         ' equal to "", so both tests fail and the default "Y" applies. A parameter
@@ -369,14 +369,14 @@ Partial Class LabResult_ResultPrintPreview
                             If showIntprtn = "Y" Then
                                 ' Only the first entry of each list is used, so the group
                                 ' interpretation comes from the first test of the section.
-                                Dim bmccnt() As String = ConnectionStr.Replace("'", "").Split(",")
+                                Dim bmccnt() As String = BmcCnts.Replace("'", "").Split(",")
                                 Dim pdcode() As String = pdcodes.Replace("'", "").Split(",")
                                 Dim CheckIsPrintOptionEnable As String = New LabResultBLL().LoadInterpretationStatus(pdcode(0), Session("HoCode"))
                                 If CheckIsPrintOptionEnable = "Y" Then
                                     interpretnDt = New LabResultBLL().GetInterPretation(DT1.Rows(Cnt)("bmcslno"), bmccnt(0), pdcode(0), pdcode(0), "Y"c, "Y"c, "N")
                                     If interpretnDt.Rows.Count > 0 Then
                                         If Not IsDBNull(interpretnDt.Rows(0)("interepretation")) Then
-                                            k = k.Replace("[GroupInterpretation]", interpretnDt.Rows(0)("interepretation"))
+                                            FileHTML = FileHTML.Replace("[GroupInterpretation]", interpretnDt.Rows(0)("interepretation"))
                                         End If
                                     End If
                                 End If
@@ -385,15 +385,15 @@ Partial Class LabResult_ResultPrintPreview
                         ' Removes the placeholder when no interpretation was inserted, so the raw
                         ' token never reaches the PDF. It must stay after the conditional insert
                         ' above.
-                        k = k.Replace("[GroupInterpretation]", "")
-                        DrawSignatureForNormalValue(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k, LabwisePara.CheckedUserForMacineResultPrint)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        litarr.Text = k
+                        FileHTML = FileHTML.Replace("[GroupInterpretation]", "")
+                        DrawSignatureForNormalValue(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML, LabwisePara.CheckedUserForMacineResultPrint)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        litarr.Text = FileHTML
 
                     Case "A", "B"
 
                         Dim Param As Char() = {","}
-                        k = ""
+                        FileHTML = ""
                         If Pagebrk = "Y" Then
                             ' Besides bill, sample and group, the PDCODE filter limits DT2 to this
                             ' section's procedure.
@@ -406,7 +406,7 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "BloodBroupDeterminationPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
 
@@ -419,26 +419,26 @@ Partial Class LabResult_ResultPrintPreview
                         End If
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
                         Dim BloodGroup As String = ""
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
-                        BloodGroup = DrawBloodGroupTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, DT1.Rows(Cnt)("REPTYPE"), k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
+                        BloodGroup = DrawBloodGroupTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, DT1.Rows(Cnt)("REPTYPE"), FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
 
                     Case "C"
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('C') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -450,30 +450,30 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "SerologyPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
-                        DrawSerologyTest(k, DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
+                        DrawSerologyTest(FileHTML, DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "D"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('D') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "' " & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -484,30 +484,30 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "DCResultPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawDCResult(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawDCResult(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "F"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('F') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -527,29 +527,29 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "FreeFormPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(PagePharcount)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(PagePharcount)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(PagePharcount)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(PagePharcount)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawFreeFormResult(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawFreeFormResult(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
-                        litarr.Text = k
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
+                        litarr.Text = FileHTML
                         PagePharcount = PagePharcount + 1
 
                     Case "G"
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('G') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & "  AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -560,32 +560,32 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "GttResultPrint.htm")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawGTTTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawGTTTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "H", "J", "K"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('H','J','K') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -596,29 +596,29 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "HistopathologyPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawHistopathologyresult(k, DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawHistopathologyresult(FileHTML, DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
 
                     Case "L"
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('L') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -631,31 +631,31 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "CultureAndSensitivityPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawCultureResultTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawCultureResultTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
 
                     Case "M"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('M') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -675,33 +675,33 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "MicrobiologyResultPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(MicroPagecount)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(MicroPagecount)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(MicroPagecount)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(MicroPagecount)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        DrawApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), PdSubcodes)
-                        DrawMicrobiologyTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawApprovedDoctorBasedOnUser(FileHTML, DT1.Rows(Cnt)("bmcslno"), PdSubcodes)
+                        DrawMicrobiologyTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
                         MicroPagecount = MicroPagecount + 1
 
                     Case "P"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('P') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -712,31 +712,31 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "MicroscopyResultPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                             pdcodes = pdcodes & "'" & DT2.Rows(Cnt1)("pdcode") & "',"
                         Next
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawMicroScopyTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawMicroScopyTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "R"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('R') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -747,25 +747,25 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "FormatedFormResultPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
 
                         PdSubcodes = PdSubcodes & "'" & DT2.Rows(0)("pdsubcode") & "',"
-                        ConnectionStr = ConnectionStr & "'" & DT2.Rows(0)("bmccnt") & "',"
+                        BmcCnts = BmcCnts & "'" & DT2.Rows(0)("bmccnt") & "',"
                         pdcodes = pdcodes & "'" & DT2.Rows(0)("pdcode") & "',"
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, PdSubcodes)
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
 
-                        DrawFormattedFormTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawApprovedDoctorBasedOnUser(k, DT1.Rows(Cnt)("bmcslno"), pdcodes)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawFormattedFormTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawApprovedDoctorBasedOnUser(FileHTML, DT1.Rows(Cnt)("bmcslno"), pdcodes)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
                         Dim appurl As String = ""
                         ' The hospital's MultiStaticIP is the base of the QR link. With no row or
                         ' an empty value the QR placeholder is removed and no code is drawn.
@@ -798,20 +798,20 @@ Partial Class LabResult_ResultPrintPreview
                             ' written to disk. Its img tag goes through the custom image processor
                             ' registered below.
                             Dim imageUrl As String = "data:image/png;base64," & qrCodeImageAsBase64_APP
-                            k = k.Replace("[QRCODE]", "<img class='clsimgQrcode' src='" & imageUrl & "'/>")
+                            FileHTML = FileHTML.Replace("[QRCODE]", "<img class='clsimgQrcode' src='" & imageUrl & "'/>")
 
 
                         Else
-                            k = k.Replace("[QRCODE]", "")
+                            FileHTML = FileHTML.Replace("[QRCODE]", "")
 
                         End If
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "S"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('S') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -822,34 +822,34 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "StoolResultPrint.html")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                             pdcodes = pdcodes & "'" & DT2.Rows(Cnt1)("pdcode") & "',"
                         Next
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
 
                         ' S, U, Y, E and T, like N, X and I, pass "" as the sub-code list to
                         ' PatientInformation. The other types pass PdSubcodes.
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
 
-                        DrawStoolTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawStoolTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "U"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('U') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -860,32 +860,32 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "urineMicroResult.htm")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         ' For U, Y, E and T only sub-codes and counts are collected. pdcodes stays
                         ' "" and is passed empty to DrawAuthorizedData.
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                         Next
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
 
-                        DrawUrineMicroResult(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawUrineMicroResult(DT1.Rows(Cnt)("bmcslno"), BmcCnts, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "Y"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('Y') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -896,30 +896,30 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "TypeRHprint.htm")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                         Next
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
 
-                        DrawTypeRHTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawTypeRHTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "E"
 
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('E') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -930,29 +930,29 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "SemenAnalysisResultPrint.htm")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                         Next
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
 
-                        DrawSemenAnalysisTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawSemenAnalysisTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
 
                     Case "T"
                         Dim FilePath As String
-                        k = ""
+                        FileHTML = ""
                         Dim Param As Char() = {","}
                         If Pagebrk = "Y" Then
                             DT2 = Dt.Select("BMCSLNO='" & DT1.Rows(Cnt)("BMCSLNO") & "' AND [REPTYPE]IN ('T') AND [PGCODE]='" & DT1.Rows(Cnt)("pgcode") & "'" & IIf(IsDBNull(DT1.Rows(Cnt)("SMC_SLNO")), "", "AND SMC_SLNO='" & DT1.Rows(Cnt)("SMC_SLNO") & "'") & " AND [PDCODE]='" & DT1.Rows(Cnt)("PDCODE") & "'").CopyToDataTable()
@@ -963,25 +963,25 @@ Partial Class LabResult_ResultPrintPreview
                         FilePath = Server.MapPath("~") & "/LabResult/html/"
                         Dim fl1 As New FileInfo(FilePath & "CytologyResultPrint.htm")
                         Dim fromfl2 As StreamReader = fl1.OpenText()
-                        k = Server.HtmlDecode(fromfl2.ReadToEnd())
+                        FileHTML = Server.HtmlDecode(fromfl2.ReadToEnd())
                         fromfl2.Close()
                         For Cnt1 As Integer = 0 To DT2.Rows.Count - 1
                             PdSubcodes = PdSubcodes & "'" & DT2.Rows(Cnt1)("pdsubcode") & "',"
-                            ConnectionStr = ConnectionStr & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
+                            BmcCnts = BmcCnts & "'" & DT2.Rows(Cnt1)("bmccnt") & "',"
                         Next
 
                         PdSubcodes = PdSubcodes.TrimEnd(Param)
-                        ConnectionStr = ConnectionStr.TrimEnd(Param)
+                        BmcCnts = BmcCnts.TrimEnd(Param)
                         pdcodes = pdcodes.TrimEnd(Param)
-                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", k, "")
+                        PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, "")
 
-                        DrawCytologyTest(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, PdSubcodes, k)
-                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), ConnectionStr, pdcodes, PdSubcodes, k)
+                        DrawCytologyTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, PdSubcodes, FileHTML)
+                        DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
-                        k = k.Replace("[HeaderStart]", "")
-                        k = k.Replace("[HeaderEnd]", "")
+                        FileHTML = FileHTML.Replace("[HeaderStart]", "")
+                        FileHTML = FileHTML.Replace("[HeaderEnd]", "")
 
-                        litarr.Text = k
+                        litarr.Text = FileHTML
                     Case Else
 
                         Continue For
