@@ -265,7 +265,6 @@ Partial Class LabResult_ResultPrintPreview
                         If result.Count > 0 Then
                             Dim btsig() As Byte = result(0)("SIG")
                             Dim ms2 As New IO.MemoryStream(btsig)
-                            Dim ig As New HtmlControls.HtmlImage
                             ' The signature bytes are embedded in the page as a base64 data URI,
                             ' so no separate image file is needed.
                             Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
@@ -318,7 +317,6 @@ Partial Class LabResult_ResultPrintPreview
                                             If result1.Count > 0 Then
                                                 Dim btsig() As Byte = result1(0)("SIG")
                                                 Dim ms2 As New IO.MemoryStream(btsig)
-                                                Dim ig As New HtmlControls.HtmlImage
                                                 Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                                                 strSignLab = strSignLab & "<img src='" & ImageData & "'  height='50' /> <br/>"
@@ -423,7 +421,6 @@ Partial Class LabResult_ResultPrintPreview
                         ' placeholder gets an empty string.
                         If (IsValidImage(btsig)) Then
                             Dim ms2 As New IO.MemoryStream(btsig)
-                            Dim ig As New HtmlControls.HtmlImage()
                             Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                             strStamp = "<img src='" & ImageData & "'  id='imgSignature' />"
@@ -465,7 +462,6 @@ Partial Class LabResult_ResultPrintPreview
                         Dim btsig() As Byte = results(0)("SIG")
                         If (IsValidImage(btsig)) Then
                             Dim ms2 As New IO.MemoryStream(btsig)
-                            Dim ig As New HtmlControls.HtmlImage()
                             Dim ImageData As String = "data:image/png;base64," & Convert.ToBase64String(ms2.ToArray, 0, ms2.ToArray.Length)
 
                             strStamp = "<img src='" & ImageData & "'  id='imgSignature' />"

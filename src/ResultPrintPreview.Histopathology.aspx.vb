@@ -431,7 +431,6 @@ Partial Class LabResult_ResultPrintPreview
                                             If foundRowss.Count > 0 Then
                                                 Dim data As Byte() = foundRowss(0)("SIG")
                                                 Dim ms As MemoryStream = New MemoryStream(data)
-                                                Dim DocSign As HtmlImage = New HtmlImage
                                                 Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                                 doctext = doctext & "<img src='" & Signature & "'  height='50' /> <br/>"
                                             End If
@@ -468,7 +467,6 @@ Partial Class LabResult_ResultPrintPreview
                                 If Not IsNothing(foundRows) AndAlso foundRows.Count > 0 Then
                                     Dim data As Byte() = foundRows(0)("SIG")
                                     Dim ms As MemoryStream = New MemoryStream(data)
-                                    Dim DocSign As HtmlImage = New HtmlImage
                                     Dim Signature As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                     VerifiedDoctors = VerifiedDoctors & "<img src='" & Signature & "'  height='50' /> <br/>"
                                     VerifiedDoctors = VerifiedDoctors & "" & VerifiedBy & " <br/>"

@@ -220,7 +220,6 @@ Partial Public Class LabResult_ResultPrintPreview
                                 If Not IsNothing(dt1) AndAlso dt1.Count > 0 Then
                                     Dim imageBytes As Byte() = dt1(0)("SIG")
                                     Dim ms1 As New MemoryStream(imageBytes)
-                                    Dim signatureImage As New HtmlImage()
                                     ' The signature bytes are embedded inline as base64, so the
                                     ' report carries the image without a separate request.
                                     imageUrl = "data:image/png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
@@ -470,7 +469,6 @@ Partial Public Class LabResult_ResultPrintPreview
                             If Not IsNothing(dt1) AndAlso dt1.Count > 0 Then
                                 Dim imageBytes As Byte() = dt1(0)("SIG")
                                 Dim ms1 As New MemoryStream(imageBytes)
-                                Dim signatureImage As New HtmlImage()
                                 imageUrl = "data:image/png;base64," & Convert.ToBase64String(ms1.ToArray(), 0, ms1.ToArray().Length)
                                 LabTechSign = LabTechSign & "<img src='" & imageUrl & "'  height='50' /> <br/>"
                             End If

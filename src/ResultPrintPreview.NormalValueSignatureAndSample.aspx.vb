@@ -89,7 +89,6 @@ sCheckedUserMachineResult = "Y" Then
                         If _bytes.Length > 0 Then
                             If IsValidImage(_bytes) Then
                                 Dim ms As New MemoryStream(_bytes)
-                                Dim compSig As New Web.UI.HtmlControls.HtmlImage
                                 Dim base64String As String = "data:image/png;base64," & Convert.ToBase64String(ms.ToArray(), 0, ms.ToArray().Length)
                                 _Signature = _Signature + "<img src='" + base64String + "' width='90' /> <br/>"
                             End If

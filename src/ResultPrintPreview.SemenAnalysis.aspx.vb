@@ -403,7 +403,6 @@ Partial Class LabResult_ResultPrintPreview
                 Dim designation As String = ""
                 Dim filteredDtl1() As DataRow
                 Dim signature As Byte()
-                Dim file As HtmlImage
                 Dim strm As MemoryStream
                 Dim imageUrl As String
                 Dim i As Integer
@@ -439,7 +438,6 @@ Partial Class LabResult_ResultPrintPreview
                                             If filteredDtl.Count > 0 Then
                                                 signature = filteredDtl(0).Item("SIG")
                                                 strm = New MemoryStream(signature)
-                                                file = New HtmlImage()
                                                 ' The stored bytes are embedded inline as base64, so
                                                 ' the printable page needs no separate image
                                                 ' request. The image is fixed at a height of 50
