@@ -186,7 +186,6 @@ Partial Class LabResult_ResultPrintPreview
                             strMISResult = Server.HtmlDecode(NorreadFile.ReadToEnd())
                             NorreadFile.Close()
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -347,7 +346,6 @@ Partial Class LabResult_ResultPrintPreview
                             BloodbroupreadFile.Close()
 
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -398,7 +396,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(SerreadFile.ReadToEnd())
                         SerreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -461,7 +458,6 @@ Partial Class LabResult_ResultPrintPreview
                             DcreadFile.Close()
 
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -505,7 +501,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(FreeformreadFile.ReadToEnd())
                         FreeformreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -566,7 +561,6 @@ Partial Class LabResult_ResultPrintPreview
                             GTTReadFile.Close()
 
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -611,7 +605,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(histoReadFile.ReadToEnd())
                         histoReadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -702,7 +695,6 @@ Partial Class LabResult_ResultPrintPreview
                         culturereadFile.Close()
 
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -749,7 +741,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(microbiologyreadFile.ReadToEnd())
                         microbiologyreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -799,7 +790,6 @@ Partial Class LabResult_ResultPrintPreview
                         microscopyreadFile.Close()
 
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -850,7 +840,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(FormatedforReadFile.ReadToEnd())
                         FormatedforReadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -991,7 +980,6 @@ Partial Class LabResult_ResultPrintPreview
                             strMISResult = Server.HtmlDecode(stoolreadFile.ReadToEnd())
                             stoolreadFile.Close()
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -1037,7 +1025,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(UrinemicroreadFile.ReadToEnd())
                         UrinemicroreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -1104,7 +1091,6 @@ Partial Class LabResult_ResultPrintPreview
                             typeReadFile.Close()
 
 
-                            Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                             Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                             Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                             Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -1151,7 +1137,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(semenreadFile.ReadToEnd())
                         semenreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
@@ -1196,7 +1181,6 @@ Partial Class LabResult_ResultPrintPreview
                         strMISResult = Server.HtmlDecode(cytologyreadFile.ReadToEnd())
                         cytologyreadFile.Close()
 
-                        Dim combfolderName As String = Server.MapPath("~") & "/LabResult/html/"
                         Dim combinedFileinfo As New FileInfo(FolderName & "CombinedPrint.html")
                         Dim combinedreadFile As StreamReader = combinedFileinfo.OpenText()
                         Headinginfo = Server.HtmlDecode(combinedreadFile.ReadToEnd())
