@@ -80,9 +80,6 @@ Partial Public Class LabResult_ResultPrintPreview
             mPdfWriter.PageEvent = FtrPDFEvnt
 
             Dim FileHTML As String = ""
-            Dim PrevPgCode As String = ""
-            Dim PrevReporType As String = ""
-            Dim FirstTestDone As Integer = 0
             Dim PrevPdSubCode As String = ""
             Dim PrevBmcCnt As String = ""
             Dim PrevpdCode As String = ""
@@ -240,8 +237,7 @@ Partial Public Class LabResult_ResultPrintPreview
 
                         PatientInformation(DtDistinct.Rows(i)("bmcslno"), DtDistinct.Rows(i)("SMC_SLNO") & "", FileHTML, "")
 
-                        Dim BloodGroup = ""
-                        BloodGroup = DrawBloodGroupTest(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode, DtDistinct.Rows(i)("REPTYPE"), FileHTML)
+                        DrawBloodGroupTest(DtDistinct.Rows(i)("bmcslno"), bmccnt, pdcode, bmcsubcode, DtDistinct.Rows(i)("REPTYPE"), FileHTML)
                         FileHTML = FileHTML.Replace("[GroupInterpretation]", "")
                         FileHTML = FileHTML.Replace("[HeaderStart]", "")
                         FileHTML = FileHTML.Replace("[HeaderEnd]", "")
@@ -695,7 +691,6 @@ Partial Public Class LabResult_ResultPrintPreview
 
 
                 If doc.IsOpen() Then FtrPDFEvnt.newPage(doc) Else doc.Open()
-                FirstTestDone = 1
 
                 LabelPDF.Text = LabelPDF.Text.Replace("../Img/", HttpContext.Current.Server.MapPath("~") & "/LabResult/Img/")
 

@@ -427,11 +427,10 @@ Partial Class LabResult_ResultPrintPreview
                         pdcodes = pdcodes.TrimEnd(Param)
 
                         PatientInformation(DT1.Rows(Cnt)("bmcslno"), DT1.Rows(Cnt)("SMC_SLNO") & "", FileHTML, PdSubcodes)
-                        Dim BloodGroup As String = ""
 
                         FileHTML = FileHTML.Replace("[HeaderStart]", "")
                         FileHTML = FileHTML.Replace("[HeaderEnd]", "")
-                        BloodGroup = DrawBloodGroupTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, DT1.Rows(Cnt)("REPTYPE"), FileHTML)
+                        DrawBloodGroupTest(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, DT1.Rows(Cnt)("REPTYPE"), FileHTML)
                         DrawAuthorizedData(DT1.Rows(Cnt)("bmcslno"), BmcCnts, pdcodes, PdSubcodes, FileHTML)
 
                         litarr.Text = FileHTML
